@@ -3,7 +3,7 @@ Option Explicit On
 Imports SAPbobsCOM
 Imports SAPbouiCOM
 
-Imports Sylario.Logger
+Imports Avatax.Logger
 
 ''' <summary>
 ''' Fills SAP Business One combo boxes. Only the loaders that query the database clear the combo

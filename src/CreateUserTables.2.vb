@@ -1330,7 +1330,7 @@ Partial Public Class CreateUserTables
             ' AvataxSettings.VATEuropeEnabled is True at that moment. The vateuroen flag itself is
             ' added above, unconditionally, so the flag column can exist while these
             ' place-of-supply, import and order-acceptance fields do not.
-            If AvataxSettings.VATEuropeEnabled = True Then
+            If Valrabex.AvataxLogic.AvataxSettings.VATEuropeEnabled = True Then
                 oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
                 oUserFieldsMD.TableName = "@VALRABEX_ATX_SETT"
                 oUserFieldsMD.Name = "gpsradll"

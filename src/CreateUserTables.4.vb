@@ -19,7 +19,7 @@ Partial Public Class CreateUserTables
             Dim sMod As String = "Avatax Log Master"
 
             'Add DocType
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             ' User fields address the table by the name passed to CreateTable with an "@" prefix.
             ' Every TableName below must match "@VALRABEX_ATX_LOG" exactly, or the field is not
             ' attached to this log table.
@@ -31,7 +31,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'Add CustCode
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "CustCode"
             oUserFieldsMD.Description = "CustomerCode"
@@ -43,7 +43,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'Add ExempNo
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "ExempNo"
             oUserFieldsMD.Description = "ExemptionNo"
@@ -52,7 +52,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'Add CusUsTy
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "CusUsTy"
             oUserFieldsMD.Description = "CustomerUsageType"
@@ -61,7 +61,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'EntUsCod
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "EntUsCod"
             oUserFieldsMD.Description = "EntityUseCode"
@@ -70,7 +70,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'CompCode
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "CompCode"
             oUserFieldsMD.Description = "CompanyCode"
@@ -79,7 +79,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'DocCode
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "DocCode"
             oUserFieldsMD.Description = "DocCode"
@@ -88,7 +88,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'DocDate
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "DocDate"
             oUserFieldsMD.Description = "DocDate"
@@ -100,7 +100,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'Commit
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "Commit"
             oUserFieldsMD.Description = "Commit"
@@ -110,7 +110,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'Discount
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "Discount"
             oUserFieldsMD.Description = "Discount"
@@ -122,7 +122,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'SalPCod
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "SalPCod"
             oUserFieldsMD.Description = "SalespersonCode"
@@ -131,7 +131,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'OLine1
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "OLine1"
             oUserFieldsMD.Description = "Origin Line1"
@@ -143,7 +143,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'OLine2
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "OLine2"
             oUserFieldsMD.Description = "Origin Lin21"
@@ -152,7 +152,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'OCity
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "OCity"
             oUserFieldsMD.Description = "Origin City"
@@ -161,7 +161,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'ORegion
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "ORegion"
             oUserFieldsMD.Description = "Origin Region"
@@ -170,7 +170,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'OCountry
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "OCountry"
             oUserFieldsMD.Description = "Origin Country"
@@ -179,7 +179,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'OZip
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "OZip"
             oUserFieldsMD.Description = "Origin Postal Code"
@@ -190,7 +190,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'DLine1
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "DLine1"
             oUserFieldsMD.Description = "Dest Line1"
@@ -199,7 +199,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'DLine2
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "DLine2"
             oUserFieldsMD.Description = "Dest Lin21"
@@ -208,7 +208,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'DCity
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "DCity"
             oUserFieldsMD.Description = "Dest City"
@@ -217,7 +217,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'DRegion
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "DRegion"
             oUserFieldsMD.Description = "Dest Region"
@@ -226,7 +226,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'DCountry
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "DCountry"
             oUserFieldsMD.Description = "Dest Country"
@@ -235,7 +235,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'DZip
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "DZip"
             oUserFieldsMD.Description = "Dest Postal Code"
@@ -244,7 +244,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'ORReason
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "ORReason"
             oUserFieldsMD.Description = "Tax Override Reason"
@@ -253,7 +253,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'ORTaxDate
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "ORTaxDate"
             oUserFieldsMD.Description = "Tax Override TaxDate"
@@ -262,7 +262,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'ResCode
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "ResCode"
             oUserFieldsMD.Description = "Result Code"
@@ -272,7 +272,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'ResMsg
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "ResMsg"
             oUserFieldsMD.Description = "Result Message"
@@ -281,7 +281,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'ORTaxAmount
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             ' The override and result amounts are alpha 200 rather than float like Discount, so
             ' they hold numbers as text and must be converted before any arithmetic or numeric
             ' comparison.
@@ -293,7 +293,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'ORType
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "ORType"
             oUserFieldsMD.Description = "Override Type"
@@ -302,7 +302,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'ResTaxDate
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "ResTaxDate"
             oUserFieldsMD.Description = "Result Tax Date"
@@ -311,7 +311,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'ResAmount
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "ResAmount"
             oUserFieldsMD.Description = "Result Amount"
@@ -320,7 +320,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'ResDiscount
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "ResDiscount"
             oUserFieldsMD.Description = "Result Discount"
@@ -329,7 +329,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'ResExempt
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "ResExempt"
             oUserFieldsMD.Description = "Result Exempt"
@@ -338,7 +338,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'ResTaxable
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "ResTaxable"
             oUserFieldsMD.Description = "Result Taxable"
@@ -347,7 +347,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'ResTax
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "ResTax"
             oUserFieldsMD.Description = "Result Tax"
@@ -356,7 +356,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'SAPDoc
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "SAPDoc"
             oUserFieldsMD.Description = "SAP Doc"
@@ -365,7 +365,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'SAPDocStr
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "SAPDocStr"
             oUserFieldsMD.Description = "SAP Doc Str"
@@ -374,7 +374,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'CalcMethod
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "CalcMethod"
             oUserFieldsMD.Description = "Calculation Method"
@@ -383,7 +383,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'MachineName
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "MachineName"
             oUserFieldsMD.Description = "Machine Name"
@@ -392,7 +392,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'VATID
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "VATID"
             oUserFieldsMD.Description = "Default Company"
@@ -401,7 +401,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'VALRABEX_DFLTCMPNY
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "VALRABEX_DFLTCMPNY"
             oUserFieldsMD.Description = "VAT ID"
@@ -410,7 +410,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'TransactionID
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "TransactionID"
             oUserFieldsMD.Description = "Transaction ID"
@@ -420,7 +420,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'AdjReason
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "AdjReason"
             oUserFieldsMD.Description = "Adjustment Reason"
@@ -430,7 +430,7 @@ Partial Public Class CreateUserTables
             oCommon.AddUDF(oUserFieldsMD, sMod)
 
             'Version
-            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFieldsMD)
+            oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "Version"
             oUserFieldsMD.Description = "Version"

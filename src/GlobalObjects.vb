@@ -28,7 +28,7 @@ Module GlobalObjects
 #End Region
 
 
-    Public gLineMap As List(Of Valrabex.AvataxLogic.LineMap)
+    Public gLineMap As List(Of LineMap)
 
     Public Const ConstDownPaymentPrefix As String = "DP"
     Public Const ConstCancelInvoicePrefix As String = "C"

@@ -30,6 +30,7 @@ Public Class Initialize
             If AvataxLogic.Globals.SapCompanyLocalization = AvataxLogic.Globals.CompanyLocalization.US_ARGN Then
                 AvataxCommonBiz.SetStatusBarMessage(String.Format("AvaTax. Your SAP localization {0} is not supported", AvataxLogic.Globals.SapCompanyLocalization), "error", "StartAddon", False, False)
                 System.Windows.Forms.Application.Exit()
+                Exit Sub
             End If
 
             AvataxCommonBiz.SetStatusBarMessage("Starting AvaTax add-on...", "warning", "StartAddon", False, False)

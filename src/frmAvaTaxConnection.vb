@@ -112,7 +112,7 @@ Partial Public Class frmAvaTaxConnection
                     If pVal.BeforeAction Then Exit Sub
                     Dim res = AvataxCommon.Ping
                     If res.succeed = True Then
-                        AvataxCommonBiz.SetStatusBarMessage(res.returnObject.ToString, "success", "PingAvaTax", showalways:=False, useMsgBox:=False)
+                        AvataxCommonBiz.SetStatusBarMessage(res.returnObject.ToString, "success", "PingAvaTax")
                         SBO_Application.MessageBox(res.returnObject.ToString, 1, "Ok")
                     Else
                         AvataxCommonBiz.SetStatusBarMessage(res.error, "error", "PingAvaTax")
@@ -149,7 +149,7 @@ Partial Public Class frmAvaTaxConnection
             End If
             Dim cmbCmpCod = CType(SBO_Application.Forms.Item(formId).Items.Item("cmbCmpCod").Specific, SAPbouiCOM.ComboBox)
             ' Cleared first so repeated loads do not add duplicate entries.
-            ClearValidValues(cmbCmpCod.ValidValues)
+            ComboData.ClearValidValues(cmbCmpCod.ValidValues)
             Dim companies = DirectCast(funRes.returnObject, System.Collections.Generic.List(Of Avalara.AvaTax.RestClient.CompanyModel))
             For Each c In companies
                 ' Value is the company code and the description is name plus id; e.g. "Main" with

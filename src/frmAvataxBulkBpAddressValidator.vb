@@ -95,7 +95,7 @@ Public Class frmAvataxBulkBpAddressValidator
             If pVal.BeforeAction Then
                 If SBO_Application.Forms.Item(FormUID).DataSources.DataTables.Item("dt").GetValue("flag", 0) <> 2 Then
                     BubbleEvent = False
-                    SetStatusBarMessage("Form cannot be closed while processing. Stop the process or wait until it finish.", "error", "Event_FormClose", False, False)
+                    AvataxCommonBiz.SetStatusBarMessage("Form cannot be closed while processing. Stop the process or wait until it finish.", "error", "Event_FormClose", False, False)
                 End If
 
             End If
@@ -302,7 +302,7 @@ Public Class frmAvataxBulkBpAddressValidator
         Catch ex As Exception
             Logger.Ex(ex, "", True)
             Logger.g.Info(sql)
-            SetStatusBarMessage("Error getting addresses. " & ex.Message, "error", "QueryAddresses", False, False)
+            AvataxCommonBiz.SetStatusBarMessage("Error getting addresses. " & ex.Message, "error", "QueryAddresses", False, False)
         End Try
     End Sub
 

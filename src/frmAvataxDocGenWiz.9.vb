@@ -2,8 +2,8 @@ Option Compare Text
 Option Explicit On
 Imports SAPbobsCOM
 Imports SAPbouiCOM
-Imports Argns.AvataxLogic
-Imports Argns.AvataxLogic.Models
+Imports Valrabex.AvataxLogic
+Imports Valrabex.AvataxLogic.Models
 
 Partial Public Class frmAvataxDocGenWiz
 
@@ -11,7 +11,7 @@ Partial Public Class frmAvataxDocGenWiz
     ''Replace Old process
     ''-----------------------------------------------
     Private Sub ProcessServiceLayer()
-        Dim oForm As Form = HandleSAPB1.SBO_Application.Forms.Item("ARGNS_ATX_DGW")
+        Dim oForm As Form = HandleSAPB1.SBO_Application.Forms.Item("VALRABEX_ATX_DGW")
         Dim oDtParams As DataTable = Nothing
         Dim oDocGenWizModel As New DocGenTargetModel
         Try
@@ -181,21 +181,21 @@ Partial Public Class frmAvataxDocGenWiz
             oDocGenWizModel.PostingDate = oDtParams.GetValue("postdate", 0)
             oDocGenWizModel.DocDueDate = oDtParams.GetValue("deldate", 0)
             If (oDtParams.GetValue("postdat", 0) = "Y") Then
-                oDocGenWizModel.PostingDateMode = Models.Enums.DocDateModeType.PostingDate
+                oDocGenWizModel.PostingDateMode = Models.Enums.DocDateModeType.CurrentDate
             Else
-                oDocGenWizModel.PostingDateMode = Models.Enums.DocDateModeType.Actual
+                oDocGenWizModel.PostingDateMode = Models.Enums.DocDateModeType.DocDate
             End If
 
             Dim oDelMode As Object = oDtParams.GetValue("delmode", 0)
             ' An unrecognised delivery mode leaves DocDueDateMode at the model's default.
             If (oDelMode = "UI") Then
-                oDocGenWizModel.DocDueDateMode = Models.Enums.DocDueDateModeType.FromUi
+                oDocGenWizModel.DocDueDateMode = Models.Enums.DocDueDateModeType.UseTargetDeliveryDateAsDueDate
             ElseIf (oDelMode = "TT") Then
-                oDocGenWizModel.DocDueDateMode = Models.Enums.DocDueDateModeType.TtCalc
+                oDocGenWizModel.DocDueDateMode = Models.Enums.DocDueDateModeType.AddTargetTemplatePaymentTermDays
             ElseIf (oDelMode = "DT") Then
-                oDocGenWizModel.DocDueDateMode = Models.Enums.DocDueDateModeType.DtCalc
+                oDocGenWizModel.DocDueDateMode = Models.Enums.DocDueDateModeType.AddDocumentDateDays
             ElseIf (oDelMode = "UT") Then
-                oDocGenWizModel.DocDueDateMode = Models.Enums.DocDueDateModeType.UtCalc
+                oDocGenWizModel.DocDueDateMode = Models.Enums.DocDueDateModeType.UseTargetTemplateAsDueDate
             End If
 
             ' Only one target type is chosen for the whole run, and every queued base document is
@@ -265,7 +265,7 @@ Partial Public Class frmAvataxDocGenWiz
     ''Enable or disable buttons
     Private Sub SetButtonsStatus(ByVal pState As Boolean)
         Try
-            Dim oForm As Form = HandleSAPB1.SBO_Application.Forms.Item("ARGNS_ATX_DGW")
+            Dim oForm As Form = HandleSAPB1.SBO_Application.Forms.Item("VALRABEX_ATX_DGW")
 
             oForm.Items.Item("btnDo").Enabled = pState
             oForm.Items.Item("btnPrint").Enabled = pState

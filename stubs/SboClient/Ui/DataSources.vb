@@ -1,0 +1,437 @@
+' Client stand-in (UI API): a form's data sources - data tables, DB data sources (rows of a company table)
+' and user data sources - held in memory; queries run on the company database through StandInDb.
+Imports System.Globalization
+Imports System.Xml
+
+Namespace SAPbouiCOM
+
+    Public Class DataSources
+        Friend Sub New(form As Form)
+            DataTables = New DataTables()
+            DBDataSources = New DBDataSources()
+            UserDataSources = New UserDataSources()
+        End Sub
+
+        Public ReadOnly Property DataTables As DataTables
+        Public ReadOnly Property DBDataSources As DBDataSources
+        Public ReadOnly Property UserDataSources As UserDataSources
+    End Class
+
+    Public Class DataTables
+        Private ReadOnly list As New List(Of DataTable)
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return list.Count
+            End Get
+        End Property
+
+        Public Function Add(uid As String) As DataTable
+            If list.Any(Function(x) x.UniqueID = uid) Then Throw New ArgumentException("DataTables.Add: data table " & uid & " already exists")
+            Dim t As New DataTable(uid)
+            list.Add(t)
+            Return t
+        End Function
+
+        Public Function Item(index As Object) As DataTable
+            If TypeOf index Is String Then
+                Dim t = list.FirstOrDefault(Function(x) x.UniqueID = CStr(index))
+                If t Is Nothing Then Throw New ArgumentException("DataTables.Item: no data table " & CStr(index))
+                Return t
+            End If
+            Return list(CInt(index))
+        End Function
+    End Class
+
+    ''' <summary>A table of typed columns and rows (values: String, Integer, Double, Date by column type).</summary>
+    Public Class DataTable
+        Friend ReadOnly Cols As New List(Of DataColumn)
+        Friend ReadOnly Data As New List(Of Object())
+
+        Friend Sub New(uid As String)
+            UniqueID = uid
+            Columns = New DataColumns(Me)
+            Rows = New DataRows(Me)
+        End Sub
+
+        Public ReadOnly Property UniqueID As String
+        Public ReadOnly Property Columns As DataColumns
+        Public ReadOnly Property Rows As DataRows
+
+        Public ReadOnly Property IsEmpty As Boolean
+            Get
+                Return Data.Count = 0
+            End Get
+        End Property
+
+        ''' <summary>Removes all columns and rows.</summary>
+        Public Sub Clear()
+            Cols.Clear()
+            Data.Clear()
+        End Sub
+
+        Public Function GetValue(column As Object, rowIndex As Object) As Object
+            Return Data(CheckRow(rowIndex))(ColumnIndex(column))
+        End Function
+
+        Public Sub SetValue(column As Object, rowIndex As Object, value As Object)
+            Dim c = ColumnIndex(column)
+            Data(CheckRow(rowIndex))(c) = Convert(Cols(c).Type, value)
+        End Sub
+
+        ''' <summary>Takes the other table's columns and rows (a copy).</summary>
+        Public Sub CopyFrom(source As DataTable)
+            Clear()
+            For Each c In source.Cols
+                Cols.Add(New DataColumn(c.Name, c.Type, c.MaxLength))
+            Next
+            For Each r In source.Data
+                Data.Add(CType(r.Clone(), Object()))
+            Next
+        End Sub
+
+        ''' <summary>Runs the statement on the company database; the table takes its columns and rows.</summary>
+        Public Sub ExecuteQuery(sql As String)
+            Dim t = SAPbobsCOM.StandInDb.Query(sql)
+            Clear()
+            For Each dc As System.Data.DataColumn In t.Columns
+                Dim ft As BoFieldsType
+                Select Case System.Type.GetTypeCode(dc.DataType)
+                    Case TypeCode.Int16, TypeCode.Int32, TypeCode.Int64, TypeCode.Byte : ft = BoFieldsType.ft_Integer
+                    Case TypeCode.Decimal, TypeCode.Double, TypeCode.Single : ft = BoFieldsType.ft_Float
+                    Case TypeCode.DateTime : ft = BoFieldsType.ft_Date
+                    Case Else : ft = BoFieldsType.ft_AlphaNumeric
+                End Select
+                Columns.Add(dc.ColumnName, ft, 254)
+            Next
+            For Each r As System.Data.DataRow In t.Rows
+                Dim vals(Cols.Count - 1) As Object
+                For i = 0 To Cols.Count - 1
+                    vals(i) = Convert(Cols(i).Type, r(i))
+                Next
+                Data.Add(vals)
+            Next
+        End Sub
+
+        ''' <summary>&lt;DataTable Uid&gt;&lt;Columns&gt;&lt;Column Uid Type MaxLength/&gt;…&lt;/Columns&gt;&lt;Rows&gt;&lt;Row&gt;
+        ''' &lt;Cell&gt;&lt;ColumnUid/&gt;&lt;Value/&gt;&lt;/Cell&gt;…&lt;/Row&gt;…&lt;/Rows&gt;&lt;/DataTable&gt;; dates as yyyyMMdd.</summary>
+        Public Function GetAsXML() As String
+            Dim doc As New XmlDocument()
+            Dim root = CType(doc.AppendChild(doc.CreateElement("DataTable")), XmlElement)
+            root.SetAttribute("Uid", UniqueID)
+            Dim cs = root.AppendChild(doc.CreateElement("Columns"))
+            For Each c In Cols
+                Dim e = CType(cs.AppendChild(doc.CreateElement("Column")), XmlElement)
+                e.SetAttribute("Uid", c.Name)
+                e.SetAttribute("Type", c.Type.ToString())
+                e.SetAttribute("MaxLength", c.MaxLength.ToString())
+            Next
+            Dim rs = root.AppendChild(doc.CreateElement("Rows"))
+            For Each r In Data
+                Dim row = rs.AppendChild(doc.CreateElement("Row"))
+                For i = 0 To Cols.Count - 1
+                    Dim cell = row.AppendChild(doc.CreateElement("Cell"))
+                    cell.AppendChild(doc.CreateElement("ColumnUid")).InnerText = Cols(i).Name
+                    cell.AppendChild(doc.CreateElement("Value")).InnerText = AsText(r(i))
+                Next
+            Next
+            Return doc.OuterXml
+        End Function
+
+        Friend Function ColumnIndex(column As Object) As Integer
+            If TypeOf column Is String Then
+                Dim i = Cols.FindIndex(Function(c) c.Name = CStr(column))
+                If i < 0 Then Throw New ArgumentException("DataTable " & UniqueID & ": no column " & CStr(column))
+                Return i
+            End If
+            Dim n = CInt(column)
+            If n < 0 OrElse n >= Cols.Count Then Throw New ArgumentOutOfRangeException("column", "DataTable " & UniqueID & ": no column " & n)
+            Return n
+        End Function
+
+        Private Function CheckRow(rowIndex As Object) As Integer
+            Dim r = CInt(rowIndex)
+            If r < 0 OrElse r >= Data.Count Then Throw New ArgumentOutOfRangeException("rowIndex", "DataTable " & UniqueID & ": no row " & r)
+            Return r
+        End Function
+
+        Friend Shared Function DefaultValue(t As BoFieldsType) As Object
+            Select Case t
+                Case BoFieldsType.ft_Integer : Return 0
+                Case BoFieldsType.ft_Float : Return 0.0
+                Case BoFieldsType.ft_Date : Return Nothing
+                Case Else : Return ""
+            End Select
+        End Function
+
+        Friend Shared Function Convert(t As BoFieldsType, value As Object) As Object
+            If value Is Nothing OrElse TypeOf value Is DBNull Then Return DefaultValue(t)
+            Select Case t
+                Case BoFieldsType.ft_Integer
+                    If TypeOf value Is String AndAlso CStr(value).Trim() = "" Then Return 0
+                    Return CInt(value)
+                Case BoFieldsType.ft_Float
+                    If TypeOf value Is String Then
+                        If CStr(value).Trim() = "" Then Return 0.0
+                        Return Double.Parse(CStr(value), CultureInfo.InvariantCulture)
+                    End If
+                    Return CDbl(value)
+                Case BoFieldsType.ft_Date
+                    If TypeOf value Is Date Then Return value
+                    Dim s = CStr(value).Trim()
+                    If s = "" Then Return Nothing
+                    Dim d As Date
+                    If Date.TryParseExact(s, "yyyyMMdd", CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then Return d
+                    Return Date.Parse(s, CultureInfo.InvariantCulture)
+                Case Else
+                    If TypeOf value Is Date Then Return CDate(value).ToString("yyyyMMdd")
+                    If TypeOf value Is IFormattable Then Return CType(value, IFormattable).ToString(Nothing, CultureInfo.InvariantCulture)
+                    Return value.ToString()
+            End Select
+        End Function
+
+        Friend Shared Function AsText(v As Object) As String
+            If v Is Nothing Then Return ""
+            If TypeOf v Is Date Then Return CDate(v).ToString("yyyyMMdd")
+            If TypeOf v Is IFormattable Then Return CType(v, IFormattable).ToString(Nothing, CultureInfo.InvariantCulture)
+            Return v.ToString()
+        End Function
+    End Class
+
+    Public Class DataColumns
+        Private ReadOnly table As DataTable
+
+        Friend Sub New(table As DataTable)
+            Me.table = table
+        End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return table.Cols.Count
+            End Get
+        End Property
+
+        ''' <summary>Adds a column (existing rows get its empty value); a second column of the same name is refused.</summary>
+        Public Function Add(uid As String, type As BoFieldsType, Optional size As Integer = 254) As DataColumn
+            If table.Cols.Any(Function(c) c.Name = uid) Then Throw New ArgumentException("DataTable " & table.UniqueID & ": column " & uid & " already exists")
+            Dim col As New DataColumn(uid, type, size)
+            table.Cols.Add(col)
+            For i = 0 To table.Data.Count - 1
+                Dim r = table.Data(i)
+                ReDim Preserve r(table.Cols.Count - 1)
+                r(table.Cols.Count - 1) = DataTable.DefaultValue(type)
+                table.Data(i) = r
+            Next
+            Return col
+        End Function
+
+        Public Function Item(index As Object) As DataColumn
+            Return table.Cols(table.ColumnIndex(index))
+        End Function
+    End Class
+
+    Public Class DataColumn
+        Friend Sub New(name As String, type As BoFieldsType, size As Integer)
+            Me.Name = name
+            Me.Type = type
+            MaxLength = size
+        End Sub
+
+        Public ReadOnly Property Name As String
+        Public ReadOnly Property Type As BoFieldsType
+        Public ReadOnly Property MaxLength As Integer
+    End Class
+
+    Public Class DataRows
+        Private ReadOnly table As DataTable
+
+        Friend Sub New(table As DataTable)
+            Me.table = table
+        End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return table.Data.Count
+            End Get
+        End Property
+
+        ''' <summary>Appends rows of empty values.</summary>
+        Public Sub Add(Optional count As Integer = 1)
+            For n = 1 To count
+                table.Data.Add(table.Cols.Select(Function(c) DataTable.DefaultValue(c.Type)).ToArray())
+            Next
+        End Sub
+
+        Public Sub Remove(rowIndex As Integer)
+            table.Data.RemoveAt(rowIndex)
+        End Sub
+
+        Public Sub Clear()
+            table.Data.Clear()
+        End Sub
+    End Class
+
+    Public Class DBDataSources
+        Private ReadOnly list As New List(Of DBDataSource)
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return list.Count
+            End Get
+        End Property
+
+        Public Function Add(tableName As String) As DBDataSource
+            If list.Any(Function(x) x.TableName = tableName) Then Throw New ArgumentException("DBDataSources.Add: " & tableName & " already exists")
+            Dim d As New DBDataSource(tableName)
+            list.Add(d)
+            Return d
+        End Function
+
+        Public Function Item(index As Object) As DBDataSource
+            If TypeOf index Is String Then
+                Dim d = list.FirstOrDefault(Function(x) x.TableName = CStr(index))
+                If d Is Nothing Then Throw New ArgumentException("DBDataSources.Item: no DB data source " & CStr(index))
+                Return d
+            End If
+            Return list(CInt(index))
+        End Function
+    End Class
+
+    ''' <summary>Records of one company table (values as text: numbers invariant, dates yyyyMMdd); Query reads
+    ''' them from the database, the form's save writes them back.</summary>
+    Public Class DBDataSource
+        Private rows As System.Data.DataTable
+
+        Friend Sub New(tableName As String)
+            Me.TableName = tableName
+        End Sub
+
+        Public ReadOnly Property TableName As String
+        ''' <summary>The current record (the one bound items show).</summary>
+        Public Property Offset As Integer
+
+        ''' <summary>The records held (columns are the table's, read from the database on first use).</summary>
+        Friend ReadOnly Property Table As System.Data.DataTable
+            Get
+                If rows Is Nothing Then Load("SELECT * FROM """ & TableName & """ LIMIT 0")
+                Return rows
+            End Get
+        End Property
+
+        Public ReadOnly Property Size As Integer
+            Get
+                Return Table.Rows.Count
+            End Get
+        End Property
+
+        ''' <summary>Reads the table's rows that meet all the conditions (each "field" = value).</summary>
+        Public Sub Query(Optional conditions As Conditions = Nothing)
+            Dim sql = "SELECT * FROM """ & TableName & """"
+            Dim args As New List(Of Object)
+            If conditions IsNot Nothing AndAlso conditions.Count > 0 Then
+                Dim parts As New List(Of String)
+                For i = 0 To conditions.Count - 1
+                    Dim c = conditions.Item(i)
+                    parts.Add("CAST(""" & c.Alias & """ AS TEXT) = @p" & args.Count)
+                    args.Add(c.CondVal)
+                Next
+                sql &= " WHERE " & String.Join(" AND ", parts)
+            End If
+            Load(sql, args.ToArray())
+            Offset = 0
+        End Sub
+
+        Private Sub Load(sql As String, ParamArray args() As Object)
+            Dim t = SAPbobsCOM.StandInDb.Query(sql, args)
+            rows = New System.Data.DataTable(TableName)
+            For Each c As System.Data.DataColumn In t.Columns
+                rows.Columns.Add(c.ColumnName, GetType(String))
+            Next
+            For Each r As System.Data.DataRow In t.Rows
+                rows.Rows.Add(r.ItemArray.Select(Function(v) If(TypeOf v Is DBNull, "", DataTable.AsText(v))).ToArray())
+            Next
+        End Sub
+
+        Public Function GetValue(field As Object, record As Integer) As String
+            Return CStr(Table.Rows(record)(FieldIndex(field)))
+        End Function
+
+        Public Sub SetValue(field As Object, record As Integer, value As Object)
+            Table.Rows(record)(FieldIndex(field)) = DataTable.AsText(value)
+        End Sub
+
+        ''' <summary>Inserts an empty record at the position (Size or more appends).</summary>
+        Public Sub InsertRecord(record As Integer)
+            Dim r = Table.NewRow()
+            For Each c As System.Data.DataColumn In Table.Columns
+                r(c) = ""
+            Next
+            Table.Rows.InsertAt(r, Math.Min(record, Table.Rows.Count))
+        End Sub
+
+        Public Sub RemoveRecord(record As Integer)
+            Table.Rows.RemoveAt(record)
+        End Sub
+
+        Public Sub Clear()
+            Table.Rows.Clear()
+        End Sub
+
+        Private Function FieldIndex(field As Object) As Integer
+            If TypeOf field Is String Then
+                Dim i = Table.Columns.IndexOf(CStr(field))
+                If i < 0 Then Throw New ArgumentException("DBDataSource " & TableName & ": no field " & CStr(field))
+                Return i
+            End If
+            Return CInt(field)
+        End Function
+    End Class
+
+    Public Class UserDataSources
+        Private ReadOnly list As New List(Of UserDataSource)
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return list.Count
+            End Get
+        End Property
+
+        Public Function Add(uid As String, dataType As BoDataType, Optional length As Integer = 0) As UserDataSource
+            If list.Any(Function(x) x.UID = uid) Then Throw New ArgumentException("UserDataSources.Add: " & uid & " already exists")
+            Dim u As New UserDataSource(uid, dataType, length)
+            list.Add(u)
+            Return u
+        End Function
+
+        Public Function Item(index As Object) As UserDataSource
+            If TypeOf index Is String Then
+                Dim u = list.FirstOrDefault(Function(x) x.UID = CStr(index))
+                If u Is Nothing Then Throw New ArgumentException("UserDataSources.Item: no user data source " & CStr(index))
+                Return u
+            End If
+            Return list(CInt(index))
+        End Function
+    End Class
+
+    Public Class UserDataSource
+        Friend Sub New(uid As String, dataType As BoDataType, length As Integer)
+            Me.UID = uid
+            Me.DataType = dataType
+            Me.Length = length
+        End Sub
+
+        Public ReadOnly Property UID As String
+        Public ReadOnly Property DataType As BoDataType
+        Public ReadOnly Property Length As Integer
+        Public Property Value As String = ""
+        Public Property ValueEx As String
+            Get
+                Return Value
+            End Get
+            Set(v As String)
+                Value = v
+            End Set
+        End Property
+    End Class
+
+End Namespace

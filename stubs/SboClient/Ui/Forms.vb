@@ -1,0 +1,314 @@
+' Client stand-in (UI API): open forms and their items, choose-from-lists and query conditions (in memory).
+Namespace SAPbouiCOM
+
+    Public Class Forms
+        Private ReadOnly list As New List(Of Form)
+        Private active As Form
+        Friend ReadOnly App As Application
+
+        Friend Sub New(app As Application)
+            Me.App = app
+        End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return list.Count
+            End Get
+        End Property
+
+        ''' <summary>An open form by UniqueID (or by index); throws when it is not open.</summary>
+        Public Function Item(index As Object) As Form
+            If TypeOf index Is String Then
+                Dim f = Find(CStr(index))
+                If f Is Nothing Then Throw New ArgumentException("Forms.Item: form " & CStr(index) & " is not open")
+                Return f
+            End If
+            Return list(CInt(index))
+        End Function
+
+        Public ReadOnly Property ActiveForm As Form
+            Get
+                If active Is Nothing Then Throw New InvalidOperationException("Forms.ActiveForm: no form is open")
+                Return active
+            End Get
+        End Property
+
+        Public Function GetFormByTypeAndCount(type As Object, count As Integer) As Form
+            Dim t = CStr(type)
+            Dim f = list.FirstOrDefault(Function(x) x.TypeEx = t AndAlso x.TypeCount = count)
+            If f Is Nothing Then Throw New ArgumentException("Forms.GetFormByTypeAndCount: no open form of type " & t & " count " & count)
+            Return f
+        End Function
+
+        Friend ReadOnly Property ActiveOrNothing As Form
+            Get
+                Return active
+            End Get
+        End Property
+
+        Friend ReadOnly Property All As List(Of Form)
+            Get
+                Return list
+            End Get
+        End Property
+
+        Friend Function Find(uid As String) As Form
+            Return list.FirstOrDefault(Function(x) x.UniqueID = uid)
+        End Function
+
+        ''' <summary>Opens a new (empty) form and makes it the active one; the stand-in's side of opening forms.</summary>
+        Friend Function Open(uid As String, typeEx As String) As Form
+            If Find(uid) IsNot Nothing Then Throw New ArgumentException("Forms: a form with UniqueID " & uid & " is already open")
+            Dim n = 1
+            While list.Any(Function(x) x.TypeEx = typeEx AndAlso x.TypeCount = n)
+                n += 1
+            End While
+            Dim f As New Form(Me, uid, typeEx, n)
+            list.Add(f)
+            active = f
+            Return f
+        End Function
+
+        Friend Sub Activate(f As Form)
+            active = f
+        End Sub
+
+        ''' <summary>Closes a form: et_FORM_CLOSE before (the add-on may cancel it), the form leaves the
+        ''' collection, then et_FORM_CLOSE and et_FORM_UNLOAD after. Returns False if cancelled.</summary>
+        Friend Function Close(f As Form) As Boolean
+            If Not App.RaiseItemEvent(f.NewEvent(BoEventTypes.et_FORM_CLOSE, True)) Then Return False
+            list.Remove(f)
+            If active Is f Then active = list.LastOrDefault()
+            App.RaiseItemEvent(f.NewEvent(BoEventTypes.et_FORM_CLOSE, False))
+            App.RaiseItemEvent(f.NewEvent(BoEventTypes.et_FORM_UNLOAD, False))
+            Return True
+        End Function
+    End Class
+
+    Public Class Form
+        Private ReadOnly owner As Forms
+
+        Friend Sub New(owner As Forms, uid As String, typeEx As String, typeCount As Integer)
+            Me.owner = owner
+            UniqueID = uid
+            Me.TypeEx = typeEx
+            Me.TypeCount = typeCount
+            Items = New Items(Me)
+            DataSources = New DataSources(Me)
+            ChooseFromLists = New ChooseFromLists()
+        End Sub
+
+        Public ReadOnly Property UniqueID As String
+        Public ReadOnly Property TypeEx As String
+        Public ReadOnly Property TypeCount As Integer
+        Public Property Title As String = ""
+        Public Property Mode As BoFormMode = BoFormMode.fm_OK_MODE
+        Public Property SupportedModes As Integer = -1
+        Public Property PaneLevel As Integer = 1
+        Public Property Visible As Boolean = True
+        Public Property VisibleEx As Boolean = True
+        Public ReadOnly Property Items As Items
+        Public ReadOnly Property DataSources As DataSources
+        Public ReadOnly Property ChooseFromLists As ChooseFromLists
+        Friend Property Frozen As Boolean
+
+        ''' <summary>The numeric form type (0 for a user form type).</summary>
+        Public ReadOnly Property Type As Integer
+            Get
+                Dim t As Integer
+                Integer.TryParse(TypeEx, t)
+                Return t
+            End Get
+        End Property
+
+        Public Sub Freeze(newVal As Boolean)
+            Frozen = newVal
+        End Sub
+
+        Public Sub [Select]()
+            owner.Activate(Me)
+        End Sub
+
+        Public Sub Close()
+            owner.Close(Me)
+        End Sub
+
+        Friend ReadOnly Property App As Application
+            Get
+                Return owner.App
+            End Get
+        End Property
+
+        Friend Function NewEvent(t As BoEventTypes, before As Boolean, Optional itemUid As String = "") As ItemEvent
+            Return New ItemEvent With {.EventType = t, .FormUID = UniqueID, .FormTypeEx = TypeEx, .FormMode = Mode,
+                                       .ItemUID = itemUid, .BeforeAction = before, .ActionSuccess = Not before}
+        End Function
+    End Class
+
+    Public Class Items
+        Private ReadOnly list As New List(Of Item)
+        Friend ReadOnly Form As Form
+
+        Friend Sub New(form As Form)
+            Me.Form = form
+        End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return list.Count
+            End Get
+        End Property
+
+        ''' <summary>An item by UniqueID (or index); throws when the form has no such item.</summary>
+        Public Function Item(index As Object) As Item
+            If TypeOf index Is String Then
+                Dim it = list.FirstOrDefault(Function(x) x.UniqueID = CStr(index))
+                If it Is Nothing Then Throw New ArgumentException("Items.Item: form " & Form.UniqueID & " has no item " & CStr(index))
+                Return it
+            End If
+            Return list(CInt(index))
+        End Function
+
+        Public Function Add(uid As String, type As BoFormItemTypes) As Item
+            If list.Any(Function(x) x.UniqueID = uid) Then Throw New ArgumentException("Items.Add: item " & uid & " already exists on form " & Form.UniqueID)
+            Dim it As New Item(Me, uid, type)
+            list.Add(it)
+            Return it
+        End Function
+
+        Friend ReadOnly Property All As List(Of Item)
+            Get
+                Return list
+            End Get
+        End Property
+    End Class
+
+    Public Class Item
+        Private ReadOnly owner As Items
+        Private spec As Object
+
+        Friend Sub New(owner As Items, uid As String, type As BoFormItemTypes)
+            Me.owner = owner
+            UniqueID = uid
+            Me.Type = type
+        End Sub
+
+        Public ReadOnly Property UniqueID As String
+        Public ReadOnly Property Type As BoFormItemTypes
+        Public Property Visible As Boolean = True
+        Public Property Enabled As Boolean = True
+        Public Property AffectsFormMode As Boolean = True
+        Public Property TextStyle As Integer
+        Public Property ForeColor As Integer = -1
+        Public Property Left As Integer
+        Public Property Top As Integer
+        Public Property Width As Integer
+        Public Property Height As Integer
+        Public Property FromPane As Integer
+        Public Property ToPane As Integer
+        Public Property Description As String = ""
+
+        Friend ReadOnly Property Form As Form
+            Get
+                Return owner.Form
+            End Get
+        End Property
+
+        ''' <summary>The item's specific object (EditText, ComboBox, CheckBox, OptionBtn, Button, StaticText,
+        ''' Folder, LinkedButton, Grid or Matrix by the item type).</summary>
+        Public ReadOnly Property Specific As Object
+            Get
+                If spec Is Nothing Then
+                    Select Case Type
+                        Case BoFormItemTypes.it_EDIT : spec = New EditText(Me)
+                        Case BoFormItemTypes.it_COMBO_BOX : spec = New ComboBox(Me)
+                        Case BoFormItemTypes.it_CHECK_BOX : spec = New CheckBox(Me)
+                        Case BoFormItemTypes.it_OPTION_BUTTON : spec = New OptionBtn(Me)
+                        Case BoFormItemTypes.it_BUTTON : spec = New Button(Me)
+                        Case BoFormItemTypes.it_STATIC : spec = New StaticText(Me)
+                        Case BoFormItemTypes.it_FOLDER : spec = New Folder(Me)
+                        Case BoFormItemTypes.it_LINKED_BUTTON : spec = New LinkedButton(Me)
+                        Case BoFormItemTypes.it_GRID : spec = New Grid(Me)
+                        Case BoFormItemTypes.it_MATRIX : spec = New Matrix(Me)
+                    End Select
+                End If
+                Return spec
+            End Get
+        End Property
+
+        Public Sub Click(Optional clickType As BoCellClickType = BoCellClickType.ct_Regular)
+            Throw New NotImplementedException("Item.Click: pressing items comes with the forms issue")
+        End Sub
+    End Class
+
+    Public Interface IChooseFromList
+        ReadOnly Property UniqueID As String
+        ReadOnly Property ObjectType As String
+    End Interface
+
+    Public Class ChooseFromList
+        Implements IChooseFromList
+
+        Friend Sub New(uid As String, objectType As String)
+            Me.UniqueID = uid
+            Me.ObjectType = objectType
+        End Sub
+
+        Public ReadOnly Property UniqueID As String Implements IChooseFromList.UniqueID
+        ''' <summary>The business object the list chooses from (e.g. "2" business partners).</summary>
+        Public ReadOnly Property ObjectType As String Implements IChooseFromList.ObjectType
+        Friend ReadOnly Property Conditions As New Global.SAPbouiCOM.Conditions
+    End Class
+
+    Public Class ChooseFromLists
+        Private ReadOnly list As New List(Of ChooseFromList)
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return list.Count
+            End Get
+        End Property
+
+        Public Function Item(index As Object) As ChooseFromList
+            If TypeOf index Is String Then
+                Dim c = list.FirstOrDefault(Function(x) x.UniqueID = CStr(index))
+                If c Is Nothing Then Throw New ArgumentException("ChooseFromLists.Item: no choose-from-list " & CStr(index))
+                Return c
+            End If
+            Return list(CInt(index))
+        End Function
+
+        Friend Function Add(uid As String, objectType As String) As ChooseFromList
+            Dim c As New ChooseFromList(uid, objectType)
+            list.Add(c)
+            Return c
+        End Function
+    End Class
+
+    Public Class Conditions
+        Private ReadOnly list As New List(Of Condition)
+
+        Public Function Add() As Condition
+            Dim c As New Condition
+            list.Add(c)
+            Return c
+        End Function
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return list.Count
+            End Get
+        End Property
+
+        Public Function Item(index As Integer) As Condition
+            Return list(index)
+        End Function
+    End Class
+
+    Public Class Condition
+        Public Property [Alias] As String = ""
+        Public Property CondVal As String = ""
+        Public Property Operation As BoConditionOperation = BoConditionOperation.co_EQUAL
+    End Class
+
+End Namespace

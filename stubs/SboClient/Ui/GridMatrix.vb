@@ -1,0 +1,327 @@
+' Client stand-in (UI API): grids (showing a form data table) and matrices (rows of cells, loaded from and
+' flushed to DB data sources), held in memory.
+Namespace SAPbouiCOM
+
+    Public Class Grid
+        Inherits ItemSpecific
+
+        Private table As DataTable
+
+        Friend Sub New(item As Item)
+            MyBase.New(item)
+            Columns = New GridColumns(Me)
+            Rows = New GridRows(Me)
+        End Sub
+
+        Public ReadOnly Property Columns As GridColumns
+        Public ReadOnly Property Rows As GridRows
+        Public Property SelectionMode As BoMatrixSelect = BoMatrixSelect.ms_Auto
+
+        ''' <summary>The data table the grid shows; setting another one resets the columns and selection.</summary>
+        Public Property DataTable As DataTable
+            Get
+                Return table
+            End Get
+            Set(value As DataTable)
+                table = value
+                Columns.Reset()
+                Rows.SelectedRows.Clear()
+            End Set
+        End Property
+
+        ''' <summary>The data table row shown on the grid row (the stand-in neither sorts nor groups: the same).</summary>
+        Public Function GetDataTableRowIndex(rowIndex As Object) As Integer
+            Return CInt(rowIndex)
+        End Function
+    End Class
+
+    Public Class GridColumns
+        Private ReadOnly grid As Grid
+        Private ReadOnly cache As New Dictionary(Of String, GridColumn)
+
+        Friend Sub New(grid As Grid)
+            Me.grid = grid
+        End Sub
+
+        Friend Sub Reset()
+            cache.Clear()
+        End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return If(grid.DataTable Is Nothing, 0, grid.DataTable.Columns.Count)
+            End Get
+        End Property
+
+        ''' <summary>The grid column of a data table column (by name or index).</summary>
+        Public Function Item(index As Object) As GridColumn
+            If grid.DataTable Is Nothing Then Throw New InvalidOperationException("Grid " & grid.Item.UniqueID & ": no data table")
+            Dim name = grid.DataTable.Columns.Item(index).Name
+            Dim c As GridColumn = Nothing
+            If Not cache.TryGetValue(name, c) Then
+                c = New EditTextColumn(name)
+                cache(name) = c
+            End If
+            Return c
+        End Function
+    End Class
+
+    Public Class GridColumn
+        Friend Sub New(uid As String)
+            UniqueID = uid
+            TitleObject = New ColumnTitle With {.Caption = uid}
+        End Sub
+
+        Public ReadOnly Property UniqueID As String
+        Public ReadOnly Property TitleObject As ColumnTitle
+        Public Property Type As BoGridColumnType = BoGridColumnType.gct_EditText
+        Public Property Editable As Boolean = True
+        Public Property Visible As Boolean = True
+        Public Property Width As Integer
+        Public Property RightJustified As Boolean
+        Public Property Description As String = ""
+    End Class
+
+    Public Class EditTextColumn
+        Inherits GridColumn
+
+        Friend Sub New(uid As String)
+            MyBase.New(uid)
+        End Sub
+
+        ''' <summary>The business object the column's link arrow opens (e.g. "2").</summary>
+        Public Property LinkedObjectType As String = ""
+    End Class
+
+    Public Class ColumnTitle
+        Public Property Caption As String = ""
+        Public Property Sortable As Boolean
+    End Class
+
+    Public Class GridRows
+        Private ReadOnly grid As Grid
+
+        Friend Sub New(grid As Grid)
+            Me.grid = grid
+            SelectedRows = New SelectedRows()
+        End Sub
+
+        Public ReadOnly Property SelectedRows As SelectedRows
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return If(grid.DataTable Is Nothing, 0, grid.DataTable.Rows.Count)
+            End Get
+        End Property
+    End Class
+
+    Public Class SelectedRows
+        Private ReadOnly list As New List(Of Integer)
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return list.Count
+            End Get
+        End Property
+
+        ''' <summary>The grid row of the index-th selected row (in row order).</summary>
+        Public Function Item(index As Object, Optional orderType As BoOrderType = BoOrderType.ot_RowOrder) As Integer
+            Return list.OrderBy(Function(r) r).ElementAt(CInt(index))
+        End Function
+
+        Public Sub Add(rowIndex As Integer)
+            If Not list.Contains(rowIndex) Then list.Add(rowIndex)
+        End Sub
+
+        Public Sub Remove(rowIndex As Integer)
+            list.Remove(rowIndex)
+        End Sub
+
+        Public Sub Clear()
+            list.Clear()
+        End Sub
+    End Class
+
+    ''' <summary>A matrix: rows of cells (1-based) per column; bound columns load from / flush to their DB data source.</summary>
+    Public Class Matrix
+        Inherits ItemSpecific
+
+        Friend ReadOnly RowValues As New List(Of Dictionary(Of String, String))
+
+        Friend Sub New(item As Item)
+            MyBase.New(item)
+            Columns = New MatrixColumns(Me)
+        End Sub
+
+        Public ReadOnly Property Columns As MatrixColumns
+
+        Public ReadOnly Property RowCount As Integer
+            Get
+                Return RowValues.Count
+            End Get
+        End Property
+
+        ''' <summary>The rows shown (the stand-in hides no rows).</summary>
+        Public ReadOnly Property VisualRowCount As Integer
+            Get
+                Return RowValues.Count
+            End Get
+        End Property
+
+        Public Sub AddRow(Optional count As Integer = 1)
+            For n = 1 To count
+                RowValues.Add(New Dictionary(Of String, String))
+            Next
+        End Sub
+
+        Public Sub DeleteRow(row As Integer)
+            RowValues.RemoveAt(row - 1)
+        End Sub
+
+        Public Sub Clear()
+            RowValues.Clear()
+        End Sub
+
+        ''' <summary>One row per record of the DB data source of the bound columns, with the bound fields' values.</summary>
+        Public Sub LoadFromDataSource()
+            Dim bound = Columns.All.Where(Function(c) c.DataBind.DataBound AndAlso c.DataBind.TableName <> "").ToList()
+            RowValues.Clear()
+            If bound.Count = 0 Then Return
+            Dim ds = Item.Form.DataSources.DBDataSources.Item(bound(0).DataBind.TableName)
+            For r = 0 To ds.Size - 1
+                Dim row As New Dictionary(Of String, String)
+                For Each c In bound
+                    row(c.UniqueID) = Item.Form.DataSources.DBDataSources.Item(c.DataBind.TableName).GetValue(c.DataBind.Alias, r)
+                Next
+                RowValues.Add(row)
+            Next
+        End Sub
+
+        ''' <summary>Writes the bound cells back to the DB data source's records (records added as needed).</summary>
+        Public Sub FlushToDataSource()
+            For Each c In Columns.All.Where(Function(x) x.DataBind.DataBound AndAlso x.DataBind.TableName <> "")
+                Dim ds = Item.Form.DataSources.DBDataSources.Item(c.DataBind.TableName)
+                While ds.Size > RowValues.Count
+                    ds.RemoveRecord(ds.Size - 1)
+                End While
+                For r = 0 To RowValues.Count - 1
+                    If r >= ds.Size Then ds.InsertRecord(ds.Size)
+                    Dim v As String = Nothing
+                    RowValues(r).TryGetValue(c.UniqueID, v)
+                    ds.SetValue(c.DataBind.Alias, r, If(v, ""))
+                Next
+            Next
+        End Sub
+    End Class
+
+    Public Class MatrixColumns
+        Private ReadOnly matrix As Matrix
+        Private ReadOnly list As New List(Of Column)
+
+        Friend Sub New(matrix As Matrix)
+            Me.matrix = matrix
+        End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return list.Count
+            End Get
+        End Property
+
+        Public Function Item(index As Object) As Column
+            If TypeOf index Is String Then
+                Dim c = list.FirstOrDefault(Function(x) x.UniqueID = CStr(index))
+                If c Is Nothing Then Throw New ArgumentException("Matrix " & matrix.Item.UniqueID & ": no column " & CStr(index))
+                Return c
+            End If
+            Return list(CInt(index))
+        End Function
+
+        Public Function Add(uid As String, type As BoFormItemTypes) As Column
+            Dim c As New Column(matrix, uid, type)
+            list.Add(c)
+            Return c
+        End Function
+
+        Friend ReadOnly Property All As List(Of Column)
+            Get
+                Return list
+            End Get
+        End Property
+    End Class
+
+    Public Class Column
+        Friend ReadOnly Matrix As Matrix
+
+        Friend Sub New(matrix As Matrix, uid As String, type As BoFormItemTypes)
+            Me.Matrix = matrix
+            UniqueID = uid
+            Me.Type = type
+            Cells = New Cells(Me)
+            DataBind = New DataBind(Nothing)
+            TitleObject = New ColumnTitle With {.Caption = uid}
+        End Sub
+
+        Public ReadOnly Property UniqueID As String
+        Public ReadOnly Property Type As BoFormItemTypes
+        Public ReadOnly Property Cells As Cells
+        ''' <summary>The column's binding (used by LoadFromDataSource / FlushToDataSource).</summary>
+        Public ReadOnly Property DataBind As DataBind
+        Public ReadOnly Property TitleObject As ColumnTitle
+        Public Property Editable As Boolean = True
+        Public Property Visible As Boolean = True
+        Public Property Width As Integer
+        Public Property Description As String = ""
+    End Class
+
+    Public Class Cells
+        Private ReadOnly column As Column
+
+        Friend Sub New(column As Column)
+            Me.column = column
+        End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return column.Matrix.RowValues.Count
+            End Get
+        End Property
+
+        ''' <summary>The cell of the row (1-based); throws for a row the matrix does not have.</summary>
+        Public Function Item(row As Object) As Cell
+            Dim r = CInt(row)
+            If r < 1 OrElse r > column.Matrix.RowValues.Count Then Throw New ArgumentOutOfRangeException("row", "Matrix " & column.Matrix.Item.UniqueID & ": no row " & r)
+            Return New Cell(column, r)
+        End Function
+    End Class
+
+    Public Class Cell
+        Private ReadOnly column As Column
+
+        Friend Sub New(column As Column, row As Integer)
+            Me.column = column
+            Me.Row = row
+        End Sub
+
+        Public ReadOnly Property Row As Integer
+
+        ''' <summary>An edit text showing the cell's value (its Value and String read and write the cell).</summary>
+        Public ReadOnly Property Specific As Object
+            Get
+                Return New EditText(column.Matrix.Item) With {.CellOf = Me}
+            End Get
+        End Property
+
+        Friend Property Value As String
+            Get
+                Dim v As String = Nothing
+                column.Matrix.RowValues(Row - 1).TryGetValue(column.UniqueID, v)
+                Return If(v, "")
+            End Get
+            Set(v As String)
+                column.Matrix.RowValues(Row - 1)(column.UniqueID) = v
+            End Set
+        End Property
+    End Class
+
+End Namespace

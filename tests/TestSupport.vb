@@ -1,0 +1,51 @@
+Imports System.Diagnostics
+Imports System.IO
+Imports Npgsql
+
+''' <summary>
+''' Fresh company databases on the local PostgreSQL, and the add-on run as the client runs it.
+''' </summary>
+Public Module TestSupport
+    Public ReadOnly Property ServerConnection As String
+        Get
+            Return If(Environment.GetEnvironmentVariable("TEST_PG"), "Host=localhost;Username=postgres;Password=postgres")
+        End Get
+    End Property
+
+    ''' <summary>Drops and creates the database; returns its connection string.</summary>
+    Public Function FreshDatabase(name As String) As String
+        NpgsqlConnection.ClearAllPools()
+        Using con As New NpgsqlConnection(ServerConnection & ";Database=postgres")
+            con.Open()
+            Using cmd As New NpgsqlCommand("DROP DATABASE IF EXISTS " & name & " WITH (FORCE)", con) : cmd.ExecuteNonQuery() : End Using
+            Using cmd As New NpgsqlCommand("CREATE DATABASE " & name, con) : cmd.ExecuteNonQuery() : End Using
+        End Using
+        Return ServerConnection & ";Database=" & name
+    End Function
+
+    Public Function Scalar(db As String, sql As String) As Object
+        Using con As New NpgsqlConnection(db)
+            con.Open()
+            Using cmd As New NpgsqlCommand(sql, con)
+                Return cmd.ExecuteScalar()
+            End Using
+        End Using
+    End Function
+
+    ''' <summary>Starts Avatax.exe on the database, types the commands, and returns its output and exit code.</summary>
+    Public Function RunAddon(db As String, commands As String, ByRef exitCode As Integer) As String
+        Dim exe = Path.Combine(Path.GetDirectoryName(GetType(TestSupport).Assembly.Location), "Avatax.exe")
+        Dim psi As New ProcessStartInfo("mono", """" & exe & """ """ & db & """") With {
+            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True,
+            .WorkingDirectory = Path.GetDirectoryName(exe)}
+        psi.EnvironmentVariables.Remove("SBO_STANDIN_DB")
+        Using p = Process.Start(psi)
+            Dim output = p.StandardOutput.ReadToEndAsync()
+            p.StandardInput.Write(commands)
+            p.StandardInput.Close()
+            If Not p.WaitForExit(180000) Then p.Kill()
+            exitCode = p.ExitCode
+            Return output.Result
+        End Using
+    End Function
+End Module
