@@ -32,6 +32,39 @@ Public Module TestSupport
         End Using
     End Function
 
+    ''' <summary>Starts the add-on in this process, as the client does (New AvaTax), on a fresh database and a fresh
+    ''' tax-service store; returns the database's connection string.</summary>
+    Public Function StartAddon(dbName As String) As String
+        Dim db = FreshDatabase(dbName)
+        Environment.SetEnvironmentVariable("SBO_STANDIN_DB", db)
+        Dim store = Path.Combine(Path.GetTempPath(), dbName & "-store.json")
+        File.Delete(store)
+        Environment.SetEnvironmentVariable("TAXSERVICE_STORE", store)
+        Dim output = Capture(Sub()
+                                 Dim addon As New Global.Avatax.AvaTax()
+                             End Sub)
+        Assert.Contains("AvaTax add-on successfully started", output)
+        Return db
+    End Function
+
+    ''' <summary>Types one command into the client stand-in and returns what it printed.</summary>
+    Public Function Run(command As String) As String
+        Return Capture(Sub() SAPbouiCOM.StandInConsole.Execute(command))
+    End Function
+
+    Private Function Capture(work As Action) As String
+        Dim previous = Console.Out
+        Using sw As New StringWriter()
+            Console.SetOut(sw)
+            Try
+                work()
+            Finally
+                Console.SetOut(previous)
+            End Try
+            Return sw.ToString()
+        End Using
+    End Function
+
     ''' <summary>Starts Avatax.exe on the database, types the commands, and returns its output and exit code.</summary>
     Public Function RunAddon(db As String, commands As String, ByRef exitCode As Integer) As String
         Dim exe = Path.Combine(Path.GetDirectoryName(GetType(TestSupport).Assembly.Location), "Avatax.exe")
