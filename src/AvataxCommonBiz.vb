@@ -109,7 +109,7 @@ Public Class AvataxCommonBiz
                     Field = "U_autCal6"
                 Case "65300"
                     Field = "U_autCal7"
-                Case "2342345676"
+                Case "234234567"
                     Field = "U_autCal8"
                 Case "WARNING"
                     Field = "U_aucawr"

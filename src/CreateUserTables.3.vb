@@ -6,9 +6,9 @@ Partial Public Class CreateUserTables
 
     Private Sub AvaTaxSettingsLine1()
         Try
-            ' A document-lines table holds child rows of a document-type UDO, so each row is one
-            ' line under the settings header.
-            If Not CreateTable("VALRABEX_ATX_SET1", "AvaTax Addon Settings L1", SAPbobsCOM.BoUTBTableType.bott_DocumentLines) Then Exit Sub
+            ' A master-data-lines table holds child rows of a master-data UDO (Code, LineId), so each
+            ' row is one line under the settings header "1".
+            If Not CreateTable("VALRABEX_ATX_SET1", "AvaTax Addon Settings L1", SAPbobsCOM.BoUTBTableType.bott_MasterDataLines) Then Exit Sub
 
             Dim oUserFieldMd As SAPbobsCOM.UserFieldsMD
             Dim tCategory As String = "Avatax Expenses"
@@ -48,7 +48,7 @@ Partial Public Class CreateUserTables
 
     Private Sub AvaTaxSettingsLine2()
         Try
-            If Not CreateTable("VALRABEX_ATX_SET2", "AvaTax Addon Settings L2", SAPbobsCOM.BoUTBTableType.bott_DocumentLines) Then Exit Sub
+            If Not CreateTable("VALRABEX_ATX_SET2", "AvaTax Addon Settings L2", SAPbobsCOM.BoUTBTableType.bott_MasterDataLines) Then Exit Sub
 
             Dim oUserFieldMd As SAPbobsCOM.UserFieldsMD
             Dim tCategory As String = "Avatax Series"
@@ -99,7 +99,7 @@ Partial Public Class CreateUserTables
 
     Private Sub AvaTaxSettingsLine3()
         Try
-            If Not CreateTable("VALRABEX_ATX_SET3", "AvaTax Addon Settings L3", SAPbobsCOM.BoUTBTableType.bott_DocumentLines) Then Exit Sub
+            If Not CreateTable("VALRABEX_ATX_SET3", "AvaTax Addon Settings L3", SAPbobsCOM.BoUTBTableType.bott_MasterDataLines) Then Exit Sub
 
             Dim oUserFieldMd As SAPbobsCOM.UserFieldsMD
             Dim tCategory As String = "Avatax Series"
@@ -144,7 +144,7 @@ Partial Public Class CreateUserTables
 
     Private Sub AvaTaxSettingsLine4()
         Try
-            If Not CreateTable("VALRABEX_ATX_SET4", "AvaTax Settings Branches", SAPbobsCOM.BoUTBTableType.bott_DocumentLines) Then Exit Sub
+            If Not CreateTable("VALRABEX_ATX_SET4", "AvaTax Settings Branches", SAPbobsCOM.BoUTBTableType.bott_MasterDataLines) Then Exit Sub
 
             Dim oUserFieldMd As SAPbobsCOM.UserFieldsMD
             Dim tCategory As String = "Avatax Branches"

@@ -305,6 +305,8 @@ Public Class SapForms
                     If Not AvataxSettings.HideAddressValidationButtons Then AddValidateButton(FormUID)
                 Case "13000000"
                     If Not AvataxSettings.HideAddressValidationButtons Then AddValidateButton(FormUID)
+                Case "133", "139", "140", "149", "179", "180", "65300", "60090", "60091", "234234567"
+                    AddTaxButtons(FormUID)
                 Case "65021"
                     oForm = HandleSAPB1.SBO_Application.Forms.Item(FormUID)
                     If oForm.Items.Item("5").Enabled = True Then
@@ -318,6 +320,30 @@ Public Class SapForms
                     End If
             End Select
 
+        Catch ex As Exception
+            Logger.Ex(ex, "", True)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The document's "btnCalcTax" (left per U_cbleftof/U_cbleftdi, top like U_cbtopof plus U_cbtopdi) and, unless
+    ''' U_hidePrevTax, "btnPrevTax" to its right.
+    ''' </summary>
+    Private Sub AddTaxButtons(ByVal pFormUID As String)
+        Dim vForm As SAPbouiCOM.Form = HandleSAPB1.SBO_Application.Forms.Item(pFormUID)
+        Dim vAnchor As String = "2"
+        Dim vOffset As Int32 = 6
+        Try
+            AvataxCommonBiz.GetButtonDisplayLocation(vAnchor, vOffset, "calculate")
+            Dim vTop As Int32 = vForm.Items.Item(AvataxSettings.CalcButtonTopItem).Top + AvataxSettings.CalcButtonTopDistance
+            For Each vUid In If(AvataxSettings.HidePreviewTaxButton, {"btnCalcTax"}, {"btnCalcTax", "btnPrevTax"})
+                With vForm.Items.Add(vUid, SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+                    .Left = vForm.Items.Item(vAnchor).Left + vForm.Items.Item(vAnchor).Width + vOffset
+                    .Top = vTop : .Height = vForm.Items.Item("1").Height : .Width = 100
+                    .Specific.Caption = If(vUid = "btnCalcTax", "Calculate Tax", "Preview Tax")
+                End With
+                vAnchor = vUid
+            Next
         Catch ex As Exception
             Logger.Ex(ex, "", True)
         End Try
@@ -370,6 +396,12 @@ Public Class SapForms
                 .Width = 100
                 vateButt.Caption = AvataxSettings.ValButtCaption
             End With
+            If AvataxSettings.UseAisAddress Then
+                With vForm.Items.Add("AisValAdd", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
+                    .Left = vItemleft + 105 : .Top = vItemTop : .Height = vItemHeight : .Width = 100
+                    .Specific.Caption = "Address Info"
+                End With
+            End If
 
         Catch ex As Exception
             Logger.Ex(ex, "", True)

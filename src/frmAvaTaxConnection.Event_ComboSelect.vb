@@ -3,8 +3,17 @@
 ''' </summary>
 Partial Public Class frmAvaTaxConnection
 
+    ''' <summary>
+    ''' After a company is chosen in cmbCmpCod (bound to U_comcode), its service id, shown in the entry's
+    ''' description "name (id)", goes to U_comid of the settings record, so both are saved together.
+    ''' </summary>
     Private Shared Sub Event_ComboSelect(FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
-        Throw New NotImplementedException("frmAvaTaxConnection.Event_ComboSelect: comes with the connection issue")
+        If pVal.BeforeAction OrElse pVal.ItemUID <> "cmbCmpCod" Then Exit Sub
+        Dim oForm = SBO_Application.Forms.Item(FormUID)
+        Dim selected = CType(oForm.Items.Item("cmbCmpCod").Specific, SAPbouiCOM.ComboBox).Selected
+        If selected Is Nothing Then Exit Sub
+        Dim id = Text.RegularExpressions.Regex.Match(selected.Description, "\((\d+)\)$").Groups(1).Value
+        oForm.DataSources.DBDataSources.Item("@VALRABEX_ATX_SETT").SetValue("U_comid", 0, id)
     End Sub
 
 End Class

@@ -160,7 +160,7 @@ Partial Public Class frmAvaTaxConnection
             ' preselected if listed, else the first entry; an empty list leaves nothing at index 0
             ' and the error is logged.
             If companies.Where(Function(x) x.companyCode = AvataxSettings.CompanyCode).Count > 0 Then
-                cmbCmpCod.Select(AvataxSettings.CompanyCode)
+                cmbCmpCod.Select(AvataxSettings.CompanyCode, BoSearchKey.psk_ByValue)
             Else
                 cmbCmpCod.Select(0, BoSearchKey.psk_Index)
             End If

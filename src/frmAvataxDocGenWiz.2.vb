@@ -71,7 +71,7 @@ Partial Public Class frmAvataxDocGenWiz
             oDataTat.SetValue("chkARI", 0, key.GetValue("ChkARI"))
 
             'New Registry Fields
-            oDataTat.SetValue("chkDRAFT", 0, key.GetValue("ChkDRAFT"))
+            oDataTat.SetValue("chkDRAFT", 0, key.GetValue("chkDRAFT"))
             oDataTat.SetValue("chkPrinted", 0, key.GetValue("ChkPrinted"))
             oDataTat.SetValue("chkTaxCode", 0, key.GetValue("ChkTaxCode"))
             oDataTat.SetValue("chkCloBas", 0, key.GetValue("chkCloBas"))
@@ -85,10 +85,10 @@ Partial Public Class frmAvataxDocGenWiz
             oDataTat.SetValue("deldom", 0, key.GetValue("deldom"))
 
 
-            oDataTat.SetValue("consby1", 0, key.GetValue("consby1"))
-            oDataTat.SetValue("consby2", 0, key.GetValue("consby2"))
-            oDataTat.SetValue("consby3", 0, key.GetValue("consby3"))
-            oDataTat.SetValue("consby4", 0, key.GetValue("consby4"))
+            oDataTat.SetValue("consby1", 0, key.GetValue("ConsBy1"))
+            oDataTat.SetValue("consby2", 0, key.GetValue("ConsBy2"))
+            oDataTat.SetValue("consby3", 0, key.GetValue("ConsBy3"))
+            oDataTat.SetValue("consby4", 0, key.GetValue("ConsBy4"))
             oDataTat.SetValue("noconsblank", 0, key.GetValue("noconsblank"))
 
             oDataTat.SetValue("sort1", 0, key.GetValue("Sort1"))

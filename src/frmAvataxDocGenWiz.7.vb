@@ -24,7 +24,7 @@ Partial Public Class frmAvataxDocGenWiz
                     dynamicFrom = DbRes.GetString("frmAvataxDocGenWiz01")
                     Dim bps As List(Of String) = GetConsolidateBPList(.CardCode, BoFatherCardTypes.cDelivery_sum)
                     bps.Add(.CardCode)
-                    dynamicWhereJoin = IIf(.CardCode.Trim = "", "", String.Format(DbRes.GetString("frmAvataxDocGenWiz02"), Replace(.CardCode, "'", "''")))
+                    dynamicWhereJoin = IIf(.CardCode.Trim = "", "", String.Format(DbRes.GetString("frmAvataxDocGenWiz02"), .CardCode))
                     dynamicWhere &= String.Format(DbRes.GetString("frmAvataxDocGenWiz03")) & _
                                     IIf(.PostingFrom = Nothing, "", " " & String.Format(DbRes.GetString("frmAvataxDocGenWiz04"), Format(.PostingFrom, "MM/dd/yy"))) & _
                                     IIf(.PostingTo = Nothing, "", " " & String.Format(DbRes.GetString("frmAvataxDocGenWiz05"), Format(.PostingTo, "MM/dd/yy"))) & _
@@ -91,14 +91,14 @@ Partial Public Class frmAvataxDocGenWiz
                             ObjType = 14
                         Case "Delivery"
                             ObjType = 15
-                        Case "Returns"
+                        Case "Return"
                             ObjType = 16
                         Case "Sales Order"
                             ObjType = 17
                     End Select
                     dynamicFrom = DbRes.GetString("frmAvataxDocGenWiz11")
                     dynamicWhere &= " WHERE " & String.Format(DbRes.GetString("frmAvataxDocGenWizFilterObjType"), ObjType) & _
-                                    IIf(.CardCode.Trim = "", "", " " & String.Format(DbRes.GetString("frmAvataxDocGenWiz02"), Replace(.CardCode, "'", "''"))) & _
+                                    IIf(.CardCode.Trim = "", "", " " & String.Format(DbRes.GetString("frmAvataxDocGenWiz02"), .CardCode)) & _
                                     IIf(.PostingFrom = Nothing, "", " " & String.Format(DbRes.GetString("frmAvataxDocGenWiz04"), Format(.PostingFrom, "MM/dd/yy"))) & _
                                     IIf(.PostingTo = Nothing, "", " " & String.Format(DbRes.GetString("frmAvataxDocGenWiz05"), Format(.PostingTo, "MM/dd/yy"))) & _
                                     IIf(.DeliveryFrom = Nothing, "", " " & String.Format(DbRes.GetString("frmAvataxDocGenWiz06"), Format(.DeliveryFrom, "MM/dd/yy"))) & _

@@ -166,10 +166,6 @@ Partial Public Class frmAvataxDocGenWiz
             ' Exit Sub inside Try still runs the Finally block, so the buttons are re-enabled and
             ' the form unfrozen even when nothing was selected.
             If (gDataServiceLayer.BaseDocs.Count() < 1) Then
-                Exit Sub
-            End If
-
-            If (gDataServiceLayer.BaseDocs.Count() < 1) Then
                 oDtParams.SetValue("flag", 0, 2)
                 Exit Sub
             End If

@@ -21,7 +21,7 @@ Partial Public Class frmAvataxDocGenWiz
             Try
                 ' The permission is checked on every menu click, even when the wizard is already
                 ' open.
-                If Data.CheckUserHasPermission("AvataxReconcile") = False Then
+                If Data.CheckUserHasPermission("AvataxDGW") = False Then
                     HandleSAPB1.SBO_Application.StatusBar.SetText("You don't have authorization for this module", SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
                     BubbleEvent = False
                     Exit Sub

@@ -142,9 +142,10 @@ Partial Public Class frmAvataxDocGenWiz
             Next
 
             ' If nothing is selected, or every selected row already has a created document, the
-            ' sub exits before building the target model. Finally still re-enables the buttons and
-            ' unfreezes the form, but the flag stays at 0.
+            ' sub exits before building the target model, with the run marked done. Finally still
+            ' re-enables the buttons and unfreezes the form.
             If gData.BaseDocs.Count < 1 Then
+                oDtMatParam.SetValue("flag", 0, 2)
                 Exit Sub
             End If
 

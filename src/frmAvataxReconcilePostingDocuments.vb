@@ -15,14 +15,14 @@ Public Class frmAvataxReconcilePostingDocuments
     Private gCountActualRow As Integer
 
     ''' <summary>
-    ''' This acts only after the menu action and only for users with the "AvataxDGW" permission. An
+    ''' This acts only after the menu action and only for users with the "AvataxReconcile" permission. An
     ''' open form is just shown again.
     ''' </summary>
     Public Sub MenuEvent(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
         If Not pVal.BeforeAction Then
             Dim oForm As SAPbouiCOM.Form
             Try
-                If Valrabex.AvataxLogic.Data.CheckUserHasPermission("AvataxDGW") = False Then
+                If Valrabex.AvataxLogic.Data.CheckUserHasPermission("AvataxReconcile") = False Then
                     HandleSAPB1.SBO_Application.StatusBar.SetText("You don't have authorization for this module", SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
                     Exit Sub
                 End If

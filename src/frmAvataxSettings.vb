@@ -111,14 +111,7 @@ Partial Public Class frmAvataxSettings
                     ComboData.SelectItemValue(oForm.Items.Item("cmbCouTax").Specific, GetData.GetDiscriminateTaxFreightCode(Avalara.AvaTax.RestClient.JurisdictionType.County))
                     ComboData.SelectItemValue(oForm.Items.Item("cmbSpcTax").Specific, GetData.GetDiscriminateTaxFreightCode(Avalara.AvaTax.RestClient.JurisdictionType.Special))
 
-                    ComboData.SelectItemValue(oForm.Items.Item("cmbpostas").Specific, Valrabex.AvataxLogic.AvataxSettings.PostAsCommittedOrUncommitted)
                     ComboData.SelectItemValue(oForm.Items.Item("cmShEsyFr").Specific, Valrabex.AvataxLogic.AvataxSettings.ShipEasyFreight)
-
-                    GetItemPriceMode(sObj)
-
-                    If Not sObj = "" Then
-                        ComboData.SelectItemValue(oForm.Items.Item("cmbplist").Specific, sObj)
-                    End If
 
                     oCombo = oForm.Items.Item("cmbMode").Specific
                     Valrabex.AvataxLogic.ComboData.ComboFillAvataxModes(oCombo)
@@ -128,10 +121,16 @@ Partial Public Class frmAvataxSettings
                     comboPriceLists.Add(oCombo)
 
                     ComboData.LoadPriceLists(comboPriceLists, False)
+                    GetItemPriceMode(sObj)
+
+                    If Not sObj = "" Then
+                        ComboData.SelectItemValue(oForm.Items.Item("cmbplist").Specific, sObj)
+                    End If
                     Dim comboPostAs As New List(Of SAPbouiCOM.ComboBox)
                     oCombo = oForm.Items.Item("cmbpostas").Specific
                     comboPostAs.Add(oCombo)
                     ComboData.LoadCommittedUncommitted(oCombo)
+                    ComboData.SelectItemValue(oForm.Items.Item("cmbpostas").Specific, Valrabex.AvataxLogic.AvataxSettings.PostAsCommittedOrUncommitted)
 
                     oCombo = oForm.Items.Item("cmbcuscod").Specific
                     comboPostAs.Add(oCombo)
@@ -615,8 +614,8 @@ Partial Public Class frmAvataxSettings
                                   Select x).FirstOrDefault
                         oDs.SetValue("U_extaxstat", 0, objSta.Type.ToString)
                     End If
-                ' cmbExtCty reads U_extaxcou and writes U_extaxcout. cmbExtCit below uses the
-                ' U_extaxcty fields.
+                ' cmbExtCty is the county combo (the form binds it to U_extaxcou) and cmbExtCit below
+                ' the city one (U_extaxcty).
                 Case "cmbExtCty"
                     splittedValues = oDs.GetValue("U_extaxcou", 0).ToString.Trim.Split(New String() {" -- "}, 2, StringSplitOptions.None)
                     If splittedValues.Length = 2 Then
@@ -959,7 +958,7 @@ Partial Public Class frmAvataxSettings
     End Sub
     ''' <summary>
     ''' Returns False to cancel the save. The branch rules apply only when U_frbybr is "Y":
-    ''' U_useaddex must then be "1" and U_taxdis must not be "Y". If an exception is caught, the
+    ''' U_taxMode must then be Freight and U_taxdis must not be "Y". If an exception is caught, the
     ''' function falls through to its default False, so the save is blocked as well.
     ''' </summary>
     Private Function ValidateBeforeSave() As Boolean
@@ -967,7 +966,7 @@ Partial Public Class frmAvataxSettings
             Dim oDs As SAPbouiCOM.DBDataSource = SBO_Application.Forms.Item("VALRABEX_ATX_SETT").DataSources.DBDataSources.Item("@VALRABEX_ATX_SETT")
 
             If oDs.GetValue("U_frbybr", 0).Trim.ToUpper = "Y" Then
-                If oDs.GetValue("U_useaddex", 0).Trim.ToUpper <> "1" Then
+                If oDs.GetValue("U_taxMode", 0).Trim.ToUpper <> "FREIGHT" Then
                     SBO_Application.StatusBar.SetText("When additional expense by branch is enabled you must select Additional Expense mode at the calculation tab", SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
                     Return False
                 End If

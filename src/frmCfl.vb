@@ -72,9 +72,9 @@ Public Class frmCfl
 
             Select Case gSelectionMode
                 Case SelectionMode.Single
-                    oGrid.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Auto
-                Case SelectionMode.Multiple
                     oGrid.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Single
+                Case SelectionMode.Multiple
+                    oGrid.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Auto
             End Select
 
 
@@ -91,7 +91,7 @@ Public Class frmCfl
             Select Case itemEvent.EventType
                 Case SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED
                     EventItemPressed(formUID, itemEvent, bubbleEvent)
-                Case SAPbouiCOM.BoEventTypes.et_FORM_UNLOAD
+                Case SAPbouiCOM.BoEventTypes.et_FORM_CLOSE
                     GlobalObjects.ClearModal()
             End Select
         Catch ex As Exception

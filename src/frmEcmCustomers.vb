@@ -176,12 +176,11 @@ Public Class frmEcmCustomers
 
                         Dim pageNum As Integer
                         Dim res As Boolean
-                        ' From page 1 this stores 0. LoadFromEcm turns any value below 1 into 1,
-                        ' so pressing Prev on the first page reloads page 1. An unreadable value
-                        ' also becomes 1.
+                        ' Prev on page 1 stays on page 1, so it reloads page 1. An unreadable
+                        ' value also becomes 1.
                         res = Integer.TryParse(dt.GetValue("page", 0), pageNum)
                         If res Then
-                            If pageNum >= 1 Then
+                            If pageNum > 1 Then
                                 pageNum = pageNum - 1
                             Else
                                 pageNum = 1

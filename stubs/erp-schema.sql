@@ -36,8 +36,18 @@ CREATE TABLE IF NOT EXISTS "OCRD" ("CardCode" varchar(15) PRIMARY KEY, "CardName
 CREATE TABLE IF NOT EXISTS "CRD1" ("CardCode" varchar(15), "Address" varchar(50), "AdresType" varchar(1), "LineNum" integer,
   "Street" varchar(100), "StreetNo" varchar(100), "Block" varchar(100), "Building" varchar(100), "City" varchar(100), "ZipCode" varchar(20),
   "County" varchar(100), "State" varchar(3), "Country" varchar(3), PRIMARY KEY ("CardCode", "Address", "AdresType"));
+ALTER TABLE "CRD1" ADD COLUMN IF NOT EXISTS "TaxCode" varchar(8);
 CREATE TABLE IF NOT EXISTS "OCRG" ("GroupCode" integer PRIMARY KEY, "GroupName" varchar(20), "GroupType" varchar(1) DEFAULT 'C');
 CREATE TABLE IF NOT EXISTS "OCQG" ("GroupCode" integer PRIMARY KEY, "GroupName" varchar(20));
+-- Business partners' VAT status, remarks and properties 1-12; default names of the 64 properties (OCQG).
+ALTER TABLE "OCRD" ADD COLUMN IF NOT EXISTS "VatStatus" varchar(1) DEFAULT 'Y', ADD COLUMN IF NOT EXISTS "Notes" varchar(100),
+  ADD COLUMN IF NOT EXISTS "QryGroup1" varchar(1) DEFAULT 'N', ADD COLUMN IF NOT EXISTS "QryGroup2" varchar(1) DEFAULT 'N',
+  ADD COLUMN IF NOT EXISTS "QryGroup3" varchar(1) DEFAULT 'N', ADD COLUMN IF NOT EXISTS "QryGroup4" varchar(1) DEFAULT 'N',
+  ADD COLUMN IF NOT EXISTS "QryGroup5" varchar(1) DEFAULT 'N', ADD COLUMN IF NOT EXISTS "QryGroup6" varchar(1) DEFAULT 'N',
+  ADD COLUMN IF NOT EXISTS "QryGroup7" varchar(1) DEFAULT 'N', ADD COLUMN IF NOT EXISTS "QryGroup8" varchar(1) DEFAULT 'N',
+  ADD COLUMN IF NOT EXISTS "QryGroup9" varchar(1) DEFAULT 'N', ADD COLUMN IF NOT EXISTS "QryGroup10" varchar(1) DEFAULT 'N',
+  ADD COLUMN IF NOT EXISTS "QryGroup11" varchar(1) DEFAULT 'N', ADD COLUMN IF NOT EXISTS "QryGroup12" varchar(1) DEFAULT 'N';
+INSERT INTO "OCQG" SELECT g, 'Property ' || g FROM generate_series(1, 64) g ON CONFLICT DO NOTHING;
 
 -- Items and item groups, freight (additional expenses), price lists, sales employees, tax codes, branches, warehouses.
 CREATE TABLE IF NOT EXISTS "OITM" ("ItemCode" varchar(50) PRIMARY KEY, "ItemName" varchar(200), "ItmsGrpCod" integer, "SWW" varchar(16),
@@ -45,8 +55,17 @@ CREATE TABLE IF NOT EXISTS "OITM" ("ItemCode" varchar(50) PRIMARY KEY, "ItemName
 CREATE TABLE IF NOT EXISTS "OITB" ("ItmsGrpCod" integer PRIMARY KEY, "ItmsGrpNam" varchar(20));
 CREATE TABLE IF NOT EXISTS "OEXD" ("ExpnsCode" integer PRIMARY KEY, "ExpnsName" varchar(20));
 CREATE TABLE IF NOT EXISTS "OPLN" ("ListNum" integer PRIMARY KEY, "ListName" varchar(32));
+CREATE TABLE IF NOT EXISTS "ITM1" ("ItemCode" varchar(50), "PriceList" integer, "Price" numeric(19,6), PRIMARY KEY ("ItemCode", "PriceList"));
 CREATE TABLE IF NOT EXISTS "OSLP" ("SlpCode" integer PRIMARY KEY, "SlpName" varchar(155));
 CREATE TABLE IF NOT EXISTS "OSTC" ("Code" varchar(8) PRIMARY KEY, "Name" varchar(100), "Rate" numeric(19,6));
+-- Sales tax authority types, authorities (jurisdictions) and the authorities of each sales tax code.
+CREATE TABLE IF NOT EXISTS "OSTT" ("AbsId" integer PRIMARY KEY, "Name" varchar(50));
+CREATE TABLE IF NOT EXISTS "OSTA" ("Code" varchar(8), "Type" integer, "Name" varchar(100), "Rate" numeric(19,6), PRIMARY KEY ("Code", "Type"));
+CREATE TABLE IF NOT EXISTS "STC1" ("STCCode" varchar(8), "Line_ID" integer, "STACode" varchar(8), "STAType" integer, PRIMARY KEY ("STCCode", "Line_ID"));
+-- Cost accounting dimensions (always five; the ERP starts with the first active).
+CREATE TABLE IF NOT EXISTS "ODIM" ("DimCode" integer PRIMARY KEY, "DimName" varchar(20), "DimDesc" varchar(100), "DimActive" varchar(1) DEFAULT 'N');
+INSERT INTO "ODIM" VALUES (1, 'Dimension 1', 'Dimension 1', 'Y'), (2, 'Dimension 2', 'Dimension 2', 'N'), (3, 'Dimension 3', 'Dimension 3', 'N'),
+  (4, 'Dimension 4', 'Dimension 4', 'N'), (5, 'Dimension 5', 'Dimension 5', 'N') ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS "OBPL" ("BPLId" integer PRIMARY KEY, "BPLName" varchar(100), "Disabled" varchar(1) DEFAULT 'N', "DflWhs" varchar(8));
 CREATE TABLE IF NOT EXISTS "OWHS" ("WhsCode" varchar(8) PRIMARY KEY, "WhsName" varchar(100), "Street" varchar(100), "StreetNo" varchar(100),
   "Block" varchar(100), "Building" varchar(100), "City" varchar(100), "ZipCode" varchar(20), "County" varchar(100), "State" varchar(3),
@@ -86,11 +105,27 @@ BEGIN
     EXECUTE format('CREATE TABLE IF NOT EXISTS %I ('
       '"DocEntry" integer, "LineNum" integer, "ObjType" varchar(20), "ExpnsCode" integer, "LineTotal" numeric(19,6) DEFAULT 0, '
       '"VatSum" numeric(19,6) DEFAULT 0, "TaxCode" varchar(8), "TaxStatus" varchar(1) DEFAULT ''Y'', PRIMARY KEY ("DocEntry", "LineNum"))', k || '3');
+    -- the lines' tax jurisdiction amounts (…4)
+    EXECUTE format('CREATE TABLE IF NOT EXISTS %I ("DocEntry" integer, "LineNum" integer, "StaCode" varchar(8), "StaType" integer, '
+      '"TaxRate" numeric(19,6) DEFAULT 0, "TaxSum" numeric(19,6) DEFAULT 0)', k || '4');
     EXECUTE format('CREATE TABLE IF NOT EXISTS %I ('
       '"DocEntry" integer PRIMARY KEY, "ObjectType" varchar(20), '
       '"StreetS" varchar(100), "StreetNoS" varchar(100), "BlockS" varchar(100), "BuildingS" varchar(100), "CityS" varchar(100), '
       '"ZipCodeS" varchar(20), "CountyS" varchar(100), "StateS" varchar(3), "CountryS" varchar(3), '
       '"StreetB" varchar(100), "StreetNoB" varchar(100), "BlockB" varchar(100), "BuildingB" varchar(100), "CityB" varchar(100), '
       '"ZipCodeB" varchar(20), "CountyB" varchar(100), "StateB" varchar(3), "CountryB" varchar(3))', k || '12');
+  END LOOP;
+END $$;
+
+-- Payment terms (OCRD."GroupNum"), consolidating business partners (OCRD."FatherCard", "FatherType": 'D' delivery,
+-- 'P' payment consolidation) and the A/R reserve invoice flag ("isIns") of the sales documents.
+CREATE TABLE IF NOT EXISTS "OCTG" ("GroupNum" integer PRIMARY KEY, "PymntGroup" varchar(100), "ExtraDays" integer DEFAULT 0);
+ALTER TABLE "OCRD" ADD COLUMN IF NOT EXISTS "GroupNum" integer, ADD COLUMN IF NOT EXISTS "FatherCard" varchar(15),
+  ADD COLUMN IF NOT EXISTS "FatherType" varchar(1);
+DO $$
+DECLARE k text;
+BEGIN
+  FOREACH k IN ARRAY ARRAY['QUT', 'RDR', 'DLN', 'RDN', 'INV', 'RIN', 'DPI', 'RRR', 'DRF'] LOOP
+    EXECUTE format('ALTER TABLE %I ADD COLUMN IF NOT EXISTS "isIns" varchar(1) DEFAULT ''N''', 'O' || k);
   END LOOP;
 END $$;

@@ -53,11 +53,18 @@ Namespace Global.Valrabex.AvataxLogic
         Public Shared Property SAPManageFreights As Boolean = True
         Public Shared Property ShipEasyFreight As String = ""
         Public Shared Property VATEuropeEnabled As Boolean
+        ''' <summary>ExternalTax mode: per jurisdiction type the ERP's tax authority (U_extaxsta… up to " -- ") and its type (U_extaxstat…).</summary>
+        Public Shared Property ExternalTaxAuthorities As New Dictionary(Of Avalara.AvaTax.RestClient.JurisdictionType, KeyValuePair(Of String, Integer))
+        ' Document forms' tax buttons: the calculate button's top (like item U_cbtopof, plus U_cbtopdi); no preview button (U_hidePrevTax)
+        Public Shared Property CalcButtonTopItem As String = "2"
+        Public Shared Property CalcButtonTopDistance As Integer
+        Public Shared Property HidePreviewTaxButton As Boolean
 
         ' Address validation
         Public Shared Property HideAddressValidationButtons As Boolean
         Public Shared Property ValButtCaption As String = "Validate Address"
         Public Shared Property AddressValidationSetTaxCode As Boolean = True
+        Public Shared Property UseAisAddress As Boolean
 
         ' Service layer
         Public Shared Property ServiceLayerEnabled As Boolean
@@ -107,10 +114,20 @@ Namespace Global.Valrabex.AvataxLogic
                     ItemCodeField = F(rs, "U_itmcodfld")
                     ShipEasyFreight = F(rs, "U_shEasyFreight")
                     VATEuropeEnabled = F(rs, "U_vateuroen") = "Y"
+                    ExternalTaxAuthorities.Clear()
+                    For Each j In {"ctr", "sta", "cou", "cty", "spc"}
+                        Dim type = {Avalara.AvaTax.RestClient.JurisdictionType.Country, Avalara.AvaTax.RestClient.JurisdictionType.State, Avalara.AvaTax.RestClient.JurisdictionType.County,
+                                    Avalara.AvaTax.RestClient.JurisdictionType.City, Avalara.AvaTax.RestClient.JurisdictionType.Special}(Array.IndexOf({"ctr", "sta", "cou", "cty", "spc"}, j))
+                        ExternalTaxAuthorities(type) = New KeyValuePair(Of String, Integer)(F(rs, "U_extax" & j).Split({" -- "}, StringSplitOptions.None)(0), CInt(Val(F(rs, "U_extax" & j & "t"))))
+                    Next
+                    CalcButtonTopItem = F(rs, "U_cbtopof")
+                    CalcButtonTopDistance = CInt(Val(F(rs, "U_cbtopdi")))
+                    HidePreviewTaxButton = F(rs, "U_hidePrevTax") = "Y"
 
                     HideAddressValidationButtons = F(rs, "U_hideValidateButton") = "Y"
                     ValButtCaption = F(rs, "U_valButtCaption")
                     AddressValidationSetTaxCode = F(rs, "U_advalsettax") = "Y"
+                    UseAisAddress = F(rs, "U_useAISadd") = "Y"
                 End If
                 Globals.ReleaseObject(rs)
 

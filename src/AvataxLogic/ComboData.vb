@@ -1,4 +1,4 @@
-' Own library class: fills the settings screen's combo boxes whose entries are the add-on's own.
+' Own library class: fills the settings screen's combo boxes of the tax modes and of the company's dimensions.
 Namespace Global.Valrabex.AvataxLogic
 
     Public Class ComboData
@@ -9,9 +9,21 @@ Namespace Global.Valrabex.AvataxLogic
                  {"ExternalTax", "Sales tax code (third party)"}, {"EventSpecific", "Event specific"})
         End Sub
 
-        ''' <summary>The ERP's five cost accounting dimensions, and 0 for none.</summary>
+        ''' <summary>The company's active cost accounting dimensions (ODIM), after 0 for none.</summary>
         Public Shared Sub ComboFillDimensions(pCombo As SAPbouiCOM.ComboBox)
-            Fill(pCombo, {"0", "None"}, {"1", "Dimension 1"}, {"2", "Dimension 2"}, {"3", "Dimension 3"}, {"4", "Dimension 4"}, {"5", "Dimension 5"})
+            Dim rs As SAPbobsCOM.Recordset = Nothing
+            Try
+                Fill(pCombo, {"0", "None"})
+                rs = Globals.RunQuery("ComboDataDimensionsGet")
+                While Not rs.EoF
+                    pCombo.ValidValues.Add(rs.Fields.Item("DimCode").Value.ToString, rs.Fields.Item("DimDesc").Value.ToString)
+                    rs.MoveNext()
+                End While
+            Catch ex As Exception
+                Global.Avatax.Logger.Ex(ex, "ComboFillDimensions", False)
+            Finally
+                Globals.ReleaseObject(rs)
+            End Try
         End Sub
 
         Private Shared Sub Fill(pCombo As SAPbouiCOM.ComboBox, ParamArray entries()() As String)

@@ -40,16 +40,71 @@ Namespace Global.Valrabex.AvataxLogic
             Throw New ArgumentException("SapFormGetMainDatatable: no sales document form type " & formType)
         End Function
 
+        ''' <summary>The ERP's sales tax codes (code and name, no authorities); returnObject is a List(Of SalesTaxModel).</summary>
         Public Function SalesTaxesCodesGet() As Valrabex.Common.FunctionResult
-            Throw New NotImplementedException("Data.SalesTaxesCodesGet: the ERP's sales tax codes come with the external tax (third party) issue")
+            Dim result As New Valrabex.Common.FunctionResult
+            Dim rs As SAPbobsCOM.Recordset = Nothing
+            Try
+                rs = Globals.RunQuery("DataSalesTaxCodesGet")
+                Dim list As New List(Of Models.SalesTaxModel)
+                While Not rs.EoF
+                    list.Add(New Models.SalesTaxModel With {.Code = rs.Fields.Item("Code").Value.ToString.Trim, .Name = rs.Fields.Item("Name").Value.ToString.Trim})
+                    rs.MoveNext()
+                End While
+                result.SetSucceed(list)
+            Catch ex As Exception
+                result.SetFailed(ex)
+            Finally
+                Globals.ReleaseObject(rs)
+            End Try
+            Return result
         End Function
 
+        ''' <summary>
+        ''' The ERP's sales tax codes, each with its tax authorities (code, type and type name);
+        ''' returnObject is a List(Of SalesTaxModel).
+        ''' </summary>
         Public Function SalesTaxesGetAll() As Valrabex.Common.FunctionResult
-            Throw New NotImplementedException("Data.SalesTaxesGetAll: the ERP's sales tax codes and their authorities come with the external tax (third party) issue")
+            Dim result As New Valrabex.Common.FunctionResult
+            Dim rs As SAPbobsCOM.Recordset = Nothing
+            Try
+                rs = Globals.RunQuery("DataSalesTaxesGetAll")
+                Dim list As New List(Of Models.SalesTaxModel)
+                While Not rs.EoF
+                    Dim code = rs.Fields.Item("Code").Value.ToString.Trim
+                    If list.Count = 0 OrElse list(list.Count - 1).Code <> code Then
+                        list.Add(New Models.SalesTaxModel With {.Code = code, .Name = rs.Fields.Item("Name").Value.ToString.Trim})
+                    End If
+                    Dim staCode = rs.Fields.Item("STACode").Value.ToString.Trim
+                    If staCode <> "" Then
+                        list(list.Count - 1).STA.Add(New Models.SalesTaxAuthorityModel With {.Code = staCode,
+                            .Type = CInt(rs.Fields.Item("STAType").Value), .TypeName = rs.Fields.Item("TypeName").Value.ToString.Trim})
+                    End If
+                    rs.MoveNext()
+                End While
+                result.SetSucceed(list)
+            Catch ex As Exception
+                result.SetFailed(ex)
+            Finally
+                Globals.ReleaseObject(rs)
+            End Try
+            Return result
         End Function
 
+        ''' <summary>The names of the business partner properties (OCQG), keyed by their number as text ("1" to "64").</summary>
         Public Function BPPropertiesNamesGet() As Dictionary(Of String, String)
-            Throw New NotImplementedException("Data.BPPropertiesNamesGet: the business partner property names come with the exemption certificates issue")
+            Dim names As New Dictionary(Of String, String)
+            Dim rs As SAPbobsCOM.Recordset = Nothing
+            Try
+                rs = Globals.RunQuery("DataBPPropertiesNamesGet")
+                While Not rs.EoF
+                    names(rs.Fields.Item("GroupCode").Value.ToString.Trim) = rs.Fields.Item("GroupName").Value.ToString.Trim
+                    rs.MoveNext()
+                End While
+                Return names
+            Finally
+                Globals.ReleaseObject(rs)
+            End Try
         End Function
 
         Public Function FreightsCacheLoad() As Valrabex.Common.FunctionResult

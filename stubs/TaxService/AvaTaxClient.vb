@@ -1,7 +1,7 @@
 ' Tax-service replacement: the service client; answers from the local store (TaxServiceStore).
 Namespace Avalara.AvaTax.RestClient
 
-    Public Class AvaTaxClient
+    Partial Public Class AvaTaxClient
         Private ReadOnly _appName As String
         Private ReadOnly _appVersion As String
         Private ReadOnly _machineName As String

@@ -9,6 +9,9 @@ Namespace Avalara.AvaTax.RestClient
     Public Enum DocumentType
         SalesInvoice
         ReturnInvoice
+        ' Estimates: calculated, never stored.
+        SalesOrder
+        ReturnOrder
     End Enum
 
     Public Enum DocumentStatus
@@ -16,6 +19,8 @@ Namespace Avalara.AvaTax.RestClient
         Committed
         Cancelled
         Adjusted
+        ' An estimate's (SalesOrder / ReturnOrder) status.
+        Temporary
     End Enum
 
     Public Enum JurisdictionType

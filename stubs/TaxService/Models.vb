@@ -50,6 +50,8 @@ Namespace Avalara.AvaTax.RestClient
         Public Property region As String
         Public Property postalCode As String
         Public Property country As String
+        Public Property latitude As Decimal?
+        Public Property longitude As Decimal?
     End Class
 
     Public Class CustomerModel
@@ -69,6 +71,7 @@ Namespace Avalara.AvaTax.RestClient
         Public Property emailAddress As String
         Public Property createdDate As Date?
         Public Property modifiedDate As Date?
+        Public Property exposureZones As List(Of ExposureZoneModel)
     End Class
 
     Public Class ExposureZoneModel
@@ -128,6 +131,8 @@ Namespace Avalara.AvaTax.RestClient
         Public Property coverLettersOnly As Boolean
         Public Property deliveryMethod As CertificateRequestDeliveryMethod
         Public Property emailStatus As String
+        Public Property exposureZones As List(Of ExposureZoneModel)
+        Public Property exemptReasons As List(Of ExemptionReasonModel)
     End Class
 
     Public Class FileResult

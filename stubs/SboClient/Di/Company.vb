@@ -61,6 +61,9 @@ Namespace SAPbobsCOM
                 Case BoObjectTypes.oUserTables : Return New UserTablesMD(Me)
                 Case BoObjectTypes.oUserObjectsMD : Return New UserObjectsMD(Me)
                 Case BoObjectTypes.BoBridge : Return New SBObob(Me)
+                Case BoObjectTypes.oQuotations, BoObjectTypes.oOrders, BoObjectTypes.oDeliveryNotes, BoObjectTypes.oReturns,
+                     BoObjectTypes.oInvoices, BoObjectTypes.oCreditNotes, BoObjectTypes.oDownPayments, BoObjectTypes.oDrafts
+                    Return New Documents(Me, kind)
             End Select
             Throw New NotImplementedException("Company.GetBusinessObject: the stand-in has no DI object for " & kind.ToString())
         End Function
@@ -73,6 +76,13 @@ Namespace SAPbobsCOM
 
         Public Function GetCompanyService() As CompanyService
             Return New CompanyService(Me)
+        End Function
+
+        ' The key (DocEntry) of the last object this company added.
+        Friend NewObjectKey As String = ""
+
+        Public Function GetNewObjectKey() As String
+            Return NewObjectKey
         End Function
 
         Public Function GetLastErrorCode() As Integer

@@ -13,6 +13,7 @@ Namespace SAPbobsCOM
         oReturns = 16
         oOrders = 17
         oQuotations = 23
+        oDrafts = 112
         oDownPayments = 203
         oUserFields = 1001
         oUserTables = 1003
@@ -58,6 +59,12 @@ Namespace SAPbobsCOM
         mpPrice = 0
         mpMeasure = 1
         mpRate = 2
+    End Enum
+
+    ' A document's or document line's status (DocStatus / LineStatus "O" or "C").
+    Public Enum BoStatus
+        bost_Open = 0
+        bost_Close = 1
     End Enum
 
     Public Enum BoFatherCardTypes

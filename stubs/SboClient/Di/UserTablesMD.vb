@@ -55,7 +55,7 @@ Namespace SAPbobsCOM
                            """Canceled"" varchar(1) DEFAULT 'N', ""Status"" varchar(1) DEFAULT 'O', ""Object"" varchar(20), ""LogInst"" integer, " &
                            """UserSign"" integer, ""CreateDate"" date, ""UpdateDate"" date"
                 Case BoUTBTableType.bott_DocumentLines
-                    Return """DocEntry"" integer, ""Code"" varchar(50), ""LineId"" integer NOT NULL, ""VisOrder"" integer, ""Object"" varchar(20), " &
+                    Return """DocEntry"" integer, ""LineId"" integer NOT NULL, ""VisOrder"" integer, ""Object"" varchar(20), " &
                            """LogInst"" integer"
                 Case Else
                     Return """Code"" varchar(50) PRIMARY KEY, ""Name"" varchar(100)"

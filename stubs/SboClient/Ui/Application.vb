@@ -15,6 +15,7 @@ Namespace SAPbouiCOM
             If Not String.IsNullOrEmpty(env) Then connectionString = env
             If String.IsNullOrEmpty(connectionString) Then Throw New ArgumentException("SboGuiApi.Connect: no connection string (argument or SBO_STANDIN_DB)")
             SAPbobsCOM.StandInDb.ConnectionString = connectionString
+            UiGate.Start()
             app = New Application()
             Application.Current = app
             StandInConsole.Attach()
@@ -98,31 +99,46 @@ Namespace SAPbouiCOM
                 buttons.Add(b)
             Next
             Dim shown = String.Join(" ", buttons.Select(Function(b, i) String.Format("[{0}:{1}]", i + 1, b)))
-            Dim answer = If(Answers.Count > 0, Answers.Dequeue(), defaultBtn)
-            Console.WriteLine("[messagebox] {0} {1} -> {2}", text, shown, answer)
-            Return answer
+            Using UiGate.Hold()
+                Dim answer = If(Answers.Count > 0, Answers.Dequeue(), defaultBtn)
+                Console.WriteLine("[messagebox] {0} {1} -> {2}", text, shown, answer)
+                Return answer
+            End Using
         End Function
 
         ''' <summary>Runs the client's batch XML. Menus: &lt;Application&gt;&lt;Menus&gt;&lt;action type="add"&gt;&lt;Menu
         ''' UniqueID= String= FatherUID= Type= Position= Image= Enabled= /&gt;… (a Menu may nest &lt;Menus&gt;&lt;action…
         ''' for its sub-menus); a menu whose UniqueID exists, or whose father does not, is refused (the rest
-        ''' goes on) and GetLastBatchResults reports it.</summary>
+        ''' goes on) and GetLastBatchResults reports it. Forms: &lt;Application&gt;&lt;forms&gt;&lt;action type="add"&gt;
+        ''' &lt;form …&gt; in the shape FormXml.vb describes; a form that cannot be built (e.g. its UniqueID is open
+        ''' already) is refused, the rest goes on, and the call then throws with the refusals.</summary>
         Public Sub LoadBatchActions(xml As String)
             Dim doc As New XmlDocument()
             doc.LoadXml(xml)
             Dim errors As New List(Of String)
-            For Each menus As XmlElement In doc.SelectNodes("/Application/Menus")
-                AddMenus(menus, "", errors)
-            Next
-            If doc.SelectSingleNode("/Application/forms") IsNot Nothing Then
-                Throw New NotImplementedException("Application.LoadBatchActions: forms come with the forms issue")
-            End If
+            Dim formErrors As New List(Of String)
+            Using UiGate.Hold()
+                For Each menus As XmlElement In doc.SelectNodes("/Application/Menus")
+                    AddMenus(menus, "", errors)
+                Next
+                For Each action As XmlElement In doc.SelectNodes("/Application/forms/action")
+                    If action.GetAttribute("type") <> "add" Then Throw New NotImplementedException("Application.LoadBatchActions: form action '" & action.GetAttribute("type") & "' comes with the issue that needs it")
+                    For Each f As XmlElement In action.SelectNodes("form")
+                        Try
+                            FormXml.Build(Me, f)
+                        Catch ex As Exception
+                            formErrors.Add("Form " & f.GetAttribute("uid") & ": " & ex.Message)
+                        End Try
+                    Next
+                Next
+            End Using
             Dim res As New XmlDocument()
             Dim root = res.AppendChild(res.CreateElement("Results"))
-            For Each e In errors
+            For Each e In errors.Concat(formErrors)
                 root.AppendChild(res.CreateElement("Error")).InnerText = e
             Next
             lastBatch = res.OuterXml
+            If formErrors.Count > 0 Then Throw New InvalidOperationException(String.Join("; ", formErrors))
         End Sub
 
         ''' <summary>The Menu elements of a Menus element's add actions; a Menu may hold its sub-menus in its
@@ -170,7 +186,9 @@ Namespace SAPbouiCOM
         ' ---- raising events (the stand-in's side) ----
 
         Friend Sub RaiseAppEvent(t As BoAppEventTypes)
-            RaiseEvent AppEvent(t)
+            Using UiGate.Hold()
+                RaiseEvent AppEvent(t)
+            End Using
         End Sub
 
         ''' <summary>Raises one menu event; returns BubbleEvent. Menus of the add-on always reach it, others
@@ -182,24 +200,31 @@ Namespace SAPbouiCOM
                 If Not (Passes(BoEventTypes.et_MENU_CLICK, menuUid) OrElse (active IsNot Nothing AndAlso Passes(BoEventTypes.et_MENU_CLICK, active.TypeEx))) Then Return True
             End If
             Dim ev As New Global.SAPbouiCOM.MenuEvent With {.MenuUID = menuUid, .BeforeAction = before}
-            RaiseEvent MenuEvent(ev, bubble)
+            Using UiGate.Hold()
+                RaiseEvent MenuEvent(ev, bubble)
+            End Using
             Return bubble
         End Function
 
-        ''' <summary>Raises one item event if the filter lets it through; returns BubbleEvent.</summary>
+        ''' <summary>Raises one item event if the filter lets it through; returns BubbleEvent (always True for
+        ''' an after event).</summary>
         Friend Function RaiseItemEvent(ev As Global.SAPbouiCOM.ItemEvent) As Boolean
             Dim bubble = True
             If Not Passes(ev.EventType, ev.FormTypeEx) Then Return True
-            RaiseEvent ItemEvent(ev.FormUID, ev, bubble)
-            Return bubble
+            Using UiGate.Hold()
+                RaiseEvent ItemEvent(ev.FormUID, ev, bubble)
+            End Using
+            Return bubble OrElse Not ev.BeforeAction
         End Function
 
         ''' <summary>Raises one form-data event if the filter lets it through; returns BubbleEvent.</summary>
         Friend Function RaiseFormDataEvent(info As Global.SAPbouiCOM.BusinessObjectInfo) As Boolean
             Dim bubble = True
             If Not Passes(info.EventType, info.FormTypeEx) Then Return True
-            RaiseEvent FormDataEvent(info, bubble)
-            Return bubble
+            Using UiGate.Hold()
+                RaiseEvent FormDataEvent(info, bubble)
+            End Using
+            Return bubble OrElse Not info.BeforeAction
         End Function
 
         ''' <summary>No filter set: every event passes. Otherwise the event type must be in the filter and,

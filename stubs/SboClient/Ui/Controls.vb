@@ -20,20 +20,34 @@ Namespace SAPbouiCOM
         ''' kept on the item.</summary>
         Friend Property BoundValue As String
             Get
-                If CellOf IsNot Nothing Then Return CellOf.Value
-                If DataBind.DataBound Then Return DataBind.Read()
-                Return LocalValue
+                Using UiGate.Hold()
+                    If CellOf IsNot Nothing Then Return CellOf.Value
+                    If DataBind.DataBound Then Return DataBind.Read()
+                    Return LocalValue
+                End Using
             End Get
             Set(value As String)
-                If CellOf IsNot Nothing Then
-                    CellOf.Value = value
-                ElseIf DataBind.DataBound Then
-                    DataBind.Write(value)
-                Else
-                    LocalValue = value
-                End If
+                Using UiGate.Hold()
+                    value = If(value, "")
+                    Dim old = BoundValue
+                    If CellOf IsNot Nothing Then
+                        CellOf.Value = value
+                    ElseIf DataBind.DataBound Then
+                        DataBind.Write(value)
+                    Else
+                        LocalValue = value
+                    End If
+                    If old <> value Then Changed()
+                End Using
             End Set
         End Property
+
+        ''' <summary>A changed value of an item that affects the form mode turns OK mode into Update mode (as
+        ''' the client does for the user's edits and for values the add-on sets through the item).</summary>
+        Friend Sub Changed()
+            Dim f = Item.Form
+            If Item.AffectsFormMode AndAlso f.Mode = BoFormMode.fm_OK_MODE Then f.Mode = BoFormMode.fm_UPDATE_MODE
+        End Sub
     End Class
 
     Public Class DataBind
@@ -55,19 +69,33 @@ Namespace SAPbouiCOM
             _Alias = If([alias], "")
         End Sub
 
+        ''' <summary>The bound value: a user data source's, row 0 of a data table's column, or the DB data
+        ''' source's field at its Offset ("" while it holds no record).</summary>
         Friend Function Read() As String
             Dim ds = owner.Item.Form.DataSources
             If TableName = "" Then Return ds.UserDataSources.Item([Alias]).Value
+            If ds.DataTables.Has(TableName) Then
+                Dim t = ds.DataTables.Item(TableName)
+                If t.Rows.Count = 0 Then Return ""
+                Return DataTable.AsText(t.GetValue([Alias], 0))
+            End If
             Dim db = ds.DBDataSources.Item(TableName)
+            If db.Offset >= db.Size Then Return ""
             Return CStr(db.GetValue([Alias], db.Offset))
         End Function
 
+        ''' <summary>Writes the bound value (a data table or DB data source without a record gets one).</summary>
         Friend Sub Write(value As String)
             Dim ds = owner.Item.Form.DataSources
             If TableName = "" Then
                 ds.UserDataSources.Item([Alias]).Value = value
+            ElseIf ds.DataTables.Has(TableName) Then
+                Dim t = ds.DataTables.Item(TableName)
+                If t.Rows.Count = 0 Then t.Rows.Add()
+                t.SetValue([Alias], 0, value)
             Else
                 Dim db = ds.DBDataSources.Item(TableName)
+                If db.Offset >= db.Size Then db.InsertRecord(db.Size)
                 db.SetValue([Alias], db.Offset, value)
             End If
         End Sub
@@ -79,6 +107,10 @@ Namespace SAPbouiCOM
         Friend Sub New(item As Item)
             MyBase.New(item)
         End Sub
+
+        ''' <summary>The choose-from-list the item opens (from the XML) and the field it shows.</summary>
+        Friend Property ChooseFromListUID As String = ""
+        Friend Property ChooseFromListAlias As String = ""
 
         Public Property Value As String
             Get
@@ -165,35 +197,44 @@ Namespace SAPbouiCOM
         Public Property Caption As String = ""
         Friend Group As New List(Of OptionBtn)
 
+        ''' <summary>Bound: the bound field holds this button's ValOn (the buttons of a group share one
+        ''' field, each with its own ValOn). Unbound: choosing one clears the others of its group.</summary>
         Public Property Selected As Boolean
             Get
-                If DataBind.DataBound Then Return BoundValue = ValOn
-                Return LocalValue = "Y"
+                Using UiGate.Hold()
+                    If DataBind.DataBound Then Return BoundValue = ValOn
+                    Return LocalValue = "Y"
+                End Using
             End Get
             Set(v As Boolean)
-                If v Then
-                    For Each o In Group
-                        If o IsNot Me AndAlso Not o.DataBind.DataBound Then o.LocalValue = ""
-                    Next
-                End If
-                If DataBind.DataBound Then
-                    If v Then BoundValue = ValOn
-                Else
-                    LocalValue = If(v, "Y", "")
-                End If
+                Using UiGate.Hold()
+                    If v Then
+                        For Each o In Group
+                            If o IsNot Me AndAlso Not o.DataBind.DataBound Then o.LocalValue = ""
+                        Next
+                    End If
+                    If DataBind.DataBound Then
+                        If v Then BoundValue = ValOn
+                    ElseIf LocalValue <> If(v, "Y", "") Then
+                        LocalValue = If(v, "Y", "")
+                        Changed()
+                    End If
+                End Using
             End Set
         End Property
 
         Public Sub GroupWith(itemUid As String)
-            Dim other = CType(Item.Form.Items.Item(itemUid).Specific, OptionBtn)
-            For Each o In other.Group
-                If Not Group.Contains(o) Then Group.Add(o)
-            Next
-            If Not Group.Contains(Me) Then Group.Add(Me)
-            If Not Group.Contains(other) Then Group.Add(other)
-            For Each o In Group
-                o.Group = Group
-            Next
+            Using UiGate.Hold()
+                Dim other = CType(Item.Form.Items.Item(itemUid).Specific, OptionBtn)
+                For Each o In other.Group
+                    If Not Group.Contains(o) Then Group.Add(o)
+                Next
+                If Not Group.Contains(Me) Then Group.Add(Me)
+                If Not Group.Contains(other) Then Group.Add(other)
+                For Each o In Group
+                    o.Group = Group
+                Next
+            End Using
         End Sub
     End Class
 
@@ -216,23 +257,27 @@ Namespace SAPbouiCOM
 
         ''' <summary>Selects the folder (clears the others of its group) and shows its pane.</summary>
         Public Sub [Select]()
-            For Each f In Group
-                f.LocalValue = ""
-            Next
-            LocalValue = "Y"
-            If Pane > 0 Then Item.Form.PaneLevel = Pane
+            Using UiGate.Hold()
+                For Each f In Group
+                    f.LocalValue = ""
+                Next
+                LocalValue = "Y"
+                If Pane > 0 Then Item.Form.PaneLevel = Pane
+            End Using
         End Sub
 
         Public Sub GroupWith(itemUid As String)
-            Dim other = CType(Item.Form.Items.Item(itemUid).Specific, Folder)
-            For Each f In other.Group
-                If Not Group.Contains(f) Then Group.Add(f)
-            Next
-            If Not Group.Contains(Me) Then Group.Add(Me)
-            If Not Group.Contains(other) Then Group.Add(other)
-            For Each f In Group
-                f.Group = Group
-            Next
+            Using UiGate.Hold()
+                Dim other = CType(Item.Form.Items.Item(itemUid).Specific, Folder)
+                For Each f In other.Group
+                    If Not Group.Contains(f) Then Group.Add(f)
+                Next
+                If Not Group.Contains(Me) Then Group.Add(Me)
+                If Not Group.Contains(other) Then Group.Add(other)
+                For Each f In Group
+                    f.Group = Group
+                Next
+            End Using
         End Sub
     End Class
 
@@ -261,9 +306,11 @@ Namespace SAPbouiCOM
             End Get
         End Property
 
-        ''' <summary>Selects by index or by value; throws when there is no such valid value.</summary>
+        ''' <summary>Selects by index (the default) or by value; throws when there is no such valid value.</summary>
         Public Sub [Select](value As Object, Optional searchKey As BoSearchKey = BoSearchKey.psk_Index)
-            BoundValue = ValidValues.Find(value, searchKey).Value
+            Using UiGate.Hold()
+                BoundValue = ValidValues.Find(value, searchKey).Value
+            End Using
         End Sub
 
         Public Sub SelectExclusive(value As Object, Optional searchKey As BoSearchKey = BoSearchKey.psk_Index)
@@ -276,16 +323,20 @@ Namespace SAPbouiCOM
 
         Public ReadOnly Property Count As Integer
             Get
-                Return list.Count
+                Using UiGate.Hold()
+                    Return list.Count
+                End Using
             End Get
         End Property
 
         ''' <summary>Adds a value; a value that is already there is refused (throws).</summary>
         Public Function Add(value As String, description As String) As ValidValue
-            If list.Any(Function(x) x.Value = value) Then Throw New ArgumentException("ValidValues.Add: value " & value & " already exists")
-            Dim v As New ValidValue(value, description)
-            list.Add(v)
-            Return v
+            Using UiGate.Hold()
+                If list.Any(Function(x) x.Value = value) Then Throw New ArgumentException("ValidValues.Add: value " & value & " already exists")
+                Dim v As New ValidValue(value, description)
+                list.Add(v)
+                Return v
+            End Using
         End Function
 
         Public Function Item(index As Object) As ValidValue
@@ -293,18 +344,24 @@ Namespace SAPbouiCOM
         End Function
 
         Public Sub Remove(index As Object, Optional searchKey As BoSearchKey = BoSearchKey.psk_Index)
-            list.Remove(Find(index, searchKey))
+            Using UiGate.Hold()
+                list.Remove(Find(index, searchKey))
+            End Using
         End Sub
 
+        ''' <summary>By index (an index that is no number is refused) or by value.</summary>
         Friend Function Find(index As Object, searchKey As BoSearchKey) As ValidValue
             If searchKey = BoSearchKey.psk_Index Then
+                If TypeOf index Is String AndAlso Not IsNumeric(index) Then Throw New ArgumentException("ValidValues: '" & CStr(index) & "' is no index (select by value with psk_ByValue)")
                 Dim i = CInt(index)
                 If i < 0 OrElse i >= list.Count Then Throw New ArgumentOutOfRangeException("index", "ValidValues: no valid value at index " & i)
                 Return list(i)
             End If
-            Dim v = list.FirstOrDefault(Function(x) x.Value = CStr(index))
-            If v Is Nothing Then Throw New ArgumentException("ValidValues: no valid value " & CStr(index))
-            Return v
+            Using UiGate.Hold()
+                Dim v = list.FirstOrDefault(Function(x) x.Value = CStr(index))
+                If v Is Nothing Then Throw New ArgumentException("ValidValues: no valid value " & CStr(index))
+                Return v
+            End Using
         End Function
 
         Friend ReadOnly Property All As List(Of ValidValue)

@@ -27,19 +27,29 @@ Namespace SAPbouiCOM
         End Property
 
         Public Function Add(uid As String) As DataTable
-            If list.Any(Function(x) x.UniqueID = uid) Then Throw New ArgumentException("DataTables.Add: data table " & uid & " already exists")
-            Dim t As New DataTable(uid)
-            list.Add(t)
-            Return t
+            Using UiGate.Hold()
+                If list.Any(Function(x) x.UniqueID = uid) Then Throw New ArgumentException("DataTables.Add: data table " & uid & " already exists")
+                Dim t As New DataTable(uid)
+                list.Add(t)
+                Return t
+            End Using
         End Function
 
         Public Function Item(index As Object) As DataTable
-            If TypeOf index Is String Then
-                Dim t = list.FirstOrDefault(Function(x) x.UniqueID = CStr(index))
-                If t Is Nothing Then Throw New ArgumentException("DataTables.Item: no data table " & CStr(index))
-                Return t
-            End If
-            Return list(CInt(index))
+            Using UiGate.Hold()
+                If TypeOf index Is String Then
+                    Dim t = list.FirstOrDefault(Function(x) x.UniqueID = CStr(index))
+                    If t Is Nothing Then Throw New ArgumentException("DataTables.Item: no data table " & CStr(index))
+                    Return t
+                End If
+                Return list(CInt(index))
+            End Using
+        End Function
+
+        Friend Function Has(uid As String) As Boolean
+            Using UiGate.Hold()
+                Return list.Any(Function(x) x.UniqueID = uid)
+            End Using
         End Function
     End Class
 
@@ -66,33 +76,48 @@ Namespace SAPbouiCOM
 
         ''' <summary>Removes all columns and rows.</summary>
         Public Sub Clear()
-            Cols.Clear()
-            Data.Clear()
+            Using UiGate.Hold()
+                Cols.Clear()
+                Data.Clear()
+            End Using
         End Sub
 
         Public Function GetValue(column As Object, rowIndex As Object) As Object
-            Return Data(CheckRow(rowIndex))(ColumnIndex(column))
+            Using UiGate.Hold()
+                Return Data(CheckRow(rowIndex))(ColumnIndex(column))
+            End Using
         End Function
 
         Public Sub SetValue(column As Object, rowIndex As Object, value As Object)
-            Dim c = ColumnIndex(column)
-            Data(CheckRow(rowIndex))(c) = Convert(Cols(c).Type, value)
+            Using UiGate.Hold()
+                Dim c = ColumnIndex(column)
+                Data(CheckRow(rowIndex))(c) = Convert(Cols(c).Type, value)
+            End Using
         End Sub
 
         ''' <summary>Takes the other table's columns and rows (a copy).</summary>
         Public Sub CopyFrom(source As DataTable)
-            Clear()
-            For Each c In source.Cols
-                Cols.Add(New DataColumn(c.Name, c.Type, c.MaxLength))
-            Next
-            For Each r In source.Data
-                Data.Add(CType(r.Clone(), Object()))
-            Next
+            Using UiGate.Hold()
+                Clear()
+                For Each c In source.Cols
+                    Cols.Add(New DataColumn(c.Name, c.Type, c.MaxLength))
+                Next
+                For Each r In source.Data
+                    Data.Add(CType(r.Clone(), Object()))
+                Next
+            End Using
         End Sub
 
         ''' <summary>Runs the statement on the company database; the table takes its columns and rows.</summary>
         Public Sub ExecuteQuery(sql As String)
             Dim t = SAPbobsCOM.StandInDb.Query(sql)
+            Using UiGate.Hold()
+                Fill(t)
+            End Using
+        End Sub
+
+        ''' <summary>Takes the columns and rows of a query's result.</summary>
+        Friend Sub Fill(t As System.Data.DataTable)
             Clear()
             For Each dc As System.Data.DataColumn In t.Columns
                 Dim ft As BoFieldsType
@@ -116,6 +141,12 @@ Namespace SAPbouiCOM
         ''' <summary>&lt;DataTable Uid&gt;&lt;Columns&gt;&lt;Column Uid Type MaxLength/&gt;…&lt;/Columns&gt;&lt;Rows&gt;&lt;Row&gt;
         ''' &lt;Cell&gt;&lt;ColumnUid/&gt;&lt;Value/&gt;&lt;/Cell&gt;…&lt;/Row&gt;…&lt;/Rows&gt;&lt;/DataTable&gt;; dates as yyyyMMdd.</summary>
         Public Function GetAsXML() As String
+            Using UiGate.Hold()
+                Return AsXml()
+            End Using
+        End Function
+
+        Private Function AsXml() As String
             Dim doc As New XmlDocument()
             Dim root = CType(doc.AppendChild(doc.CreateElement("DataTable")), XmlElement)
             root.SetAttribute("Uid", UniqueID)
@@ -213,6 +244,12 @@ Namespace SAPbouiCOM
 
         ''' <summary>Adds a column (existing rows get its empty value); a second column of the same name is refused.</summary>
         Public Function Add(uid As String, type As BoFieldsType, Optional size As Integer = 254) As DataColumn
+            Using UiGate.Hold()
+                Return AddLocked(uid, type, size)
+            End Using
+        End Function
+
+        Private Function AddLocked(uid As String, type As BoFieldsType, size As Integer) As DataColumn
             If table.Cols.Any(Function(c) c.Name = uid) Then Throw New ArgumentException("DataTable " & table.UniqueID & ": column " & uid & " already exists")
             Dim col As New DataColumn(uid, type, size)
             table.Cols.Add(col)
@@ -257,17 +294,23 @@ Namespace SAPbouiCOM
 
         ''' <summary>Appends rows of empty values.</summary>
         Public Sub Add(Optional count As Integer = 1)
-            For n = 1 To count
-                table.Data.Add(table.Cols.Select(Function(c) DataTable.DefaultValue(c.Type)).ToArray())
-            Next
+            Using UiGate.Hold()
+                For n = 1 To count
+                    table.Data.Add(table.Cols.Select(Function(c) DataTable.DefaultValue(c.Type)).ToArray())
+                Next
+            End Using
         End Sub
 
         Public Sub Remove(rowIndex As Integer)
-            table.Data.RemoveAt(rowIndex)
+            Using UiGate.Hold()
+                table.Data.RemoveAt(rowIndex)
+            End Using
         End Sub
 
         Public Sub Clear()
-            table.Data.Clear()
+            Using UiGate.Hold()
+                table.Data.Clear()
+            End Using
         End Sub
     End Class
 
@@ -281,20 +324,30 @@ Namespace SAPbouiCOM
         End Property
 
         Public Function Add(tableName As String) As DBDataSource
-            If list.Any(Function(x) x.TableName = tableName) Then Throw New ArgumentException("DBDataSources.Add: " & tableName & " already exists")
-            Dim d As New DBDataSource(tableName)
-            list.Add(d)
-            Return d
+            Using UiGate.Hold()
+                If list.Any(Function(x) x.TableName = tableName) Then Throw New ArgumentException("DBDataSources.Add: " & tableName & " already exists")
+                Dim d As New DBDataSource(tableName)
+                list.Add(d)
+                Return d
+            End Using
         End Function
 
         Public Function Item(index As Object) As DBDataSource
-            If TypeOf index Is String Then
-                Dim d = list.FirstOrDefault(Function(x) x.TableName = CStr(index))
-                If d Is Nothing Then Throw New ArgumentException("DBDataSources.Item: no DB data source " & CStr(index))
-                Return d
-            End If
-            Return list(CInt(index))
+            Using UiGate.Hold()
+                If TypeOf index Is String Then
+                    Dim d = list.FirstOrDefault(Function(x) x.TableName = CStr(index))
+                    If d Is Nothing Then Throw New ArgumentException("DBDataSources.Item: no DB data source " & CStr(index))
+                    Return d
+                End If
+                Return list(CInt(index))
+            End Using
         End Function
+
+        Friend ReadOnly Property All As List(Of DBDataSource)
+            Get
+                Return list
+            End Get
+        End Property
     End Class
 
     ''' <summary>Records of one company table (values as text: numbers invariant, dates yyyyMMdd); Query reads
@@ -313,14 +366,18 @@ Namespace SAPbouiCOM
         ''' <summary>The records held (columns are the table's, read from the database on first use).</summary>
         Friend ReadOnly Property Table As System.Data.DataTable
             Get
-                If rows Is Nothing Then Load("SELECT * FROM """ & TableName & """ LIMIT 0")
-                Return rows
+                Using UiGate.Hold()
+                    If rows Is Nothing Then Load("SELECT * FROM """ & TableName & """ LIMIT 0")
+                    Return rows
+                End Using
             End Get
         End Property
 
         Public ReadOnly Property Size As Integer
             Get
-                Return Table.Rows.Count
+                Using UiGate.Hold()
+                    Return Table.Rows.Count
+                End Using
             End Get
         End Property
 
@@ -337,44 +394,66 @@ Namespace SAPbouiCOM
                 Next
                 sql &= " WHERE " & String.Join(" AND ", parts)
             End If
+            sql &= KeyOrder()
             Load(sql, args.ToArray())
             Offset = 0
         End Sub
 
+        ''' <summary>Records in the order of the table's line or key column.</summary>
+        Private Function KeyOrder() As String
+            Dim cols = SAPbobsCOM.StandInDb.TableColumns(TableName)
+            For Each k In {"LineId", "LineNum", "VisOrder", "DocEntry", "Code"}
+                If cols.ContainsKey(k) Then Return " ORDER BY """ & k & """"
+            Next
+            Return ""
+        End Function
+
         Private Sub Load(sql As String, ParamArray args() As Object)
             Dim t = SAPbobsCOM.StandInDb.Query(sql, args)
-            rows = New System.Data.DataTable(TableName)
-            For Each c As System.Data.DataColumn In t.Columns
-                rows.Columns.Add(c.ColumnName, GetType(String))
-            Next
-            For Each r As System.Data.DataRow In t.Rows
-                rows.Rows.Add(r.ItemArray.Select(Function(v) If(TypeOf v Is DBNull, "", DataTable.AsText(v))).ToArray())
-            Next
+            Using UiGate.Hold()
+                rows = New System.Data.DataTable(TableName)
+                For Each c As System.Data.DataColumn In t.Columns
+                    rows.Columns.Add(c.ColumnName, GetType(String))
+                Next
+                For Each r As System.Data.DataRow In t.Rows
+                    rows.Rows.Add(r.ItemArray.Select(Function(v) If(TypeOf v Is DBNull, "", DataTable.AsText(v))).ToArray())
+                Next
+            End Using
         End Sub
 
         Public Function GetValue(field As Object, record As Integer) As String
-            Return CStr(Table.Rows(record)(FieldIndex(field)))
+            Using UiGate.Hold()
+                Return CStr(Table.Rows(record)(FieldIndex(field)))
+            End Using
         End Function
 
         Public Sub SetValue(field As Object, record As Integer, value As Object)
-            Table.Rows(record)(FieldIndex(field)) = DataTable.AsText(value)
+            Using UiGate.Hold()
+                Table.Rows(record)(FieldIndex(field)) = DataTable.AsText(value)
+            End Using
         End Sub
 
         ''' <summary>Inserts an empty record at the position (Size or more appends).</summary>
         Public Sub InsertRecord(record As Integer)
-            Dim r = Table.NewRow()
-            For Each c As System.Data.DataColumn In Table.Columns
-                r(c) = ""
-            Next
-            Table.Rows.InsertAt(r, Math.Min(record, Table.Rows.Count))
+            Using UiGate.Hold()
+                Dim r = Table.NewRow()
+                For Each c As System.Data.DataColumn In Table.Columns
+                    r(c) = ""
+                Next
+                Table.Rows.InsertAt(r, Math.Min(record, Table.Rows.Count))
+            End Using
         End Sub
 
         Public Sub RemoveRecord(record As Integer)
-            Table.Rows.RemoveAt(record)
+            Using UiGate.Hold()
+                Table.Rows.RemoveAt(record)
+            End Using
         End Sub
 
         Public Sub Clear()
-            Table.Rows.Clear()
+            Using UiGate.Hold()
+                Table.Rows.Clear()
+            End Using
         End Sub
 
         Private Function FieldIndex(field As Object) As Integer
@@ -397,19 +476,23 @@ Namespace SAPbouiCOM
         End Property
 
         Public Function Add(uid As String, dataType As BoDataType, Optional length As Integer = 0) As UserDataSource
-            If list.Any(Function(x) x.UID = uid) Then Throw New ArgumentException("UserDataSources.Add: " & uid & " already exists")
-            Dim u As New UserDataSource(uid, dataType, length)
-            list.Add(u)
-            Return u
+            Using UiGate.Hold()
+                If list.Any(Function(x) x.UID = uid) Then Throw New ArgumentException("UserDataSources.Add: " & uid & " already exists")
+                Dim u As New UserDataSource(uid, dataType, length)
+                list.Add(u)
+                Return u
+            End Using
         End Function
 
         Public Function Item(index As Object) As UserDataSource
-            If TypeOf index Is String Then
-                Dim u = list.FirstOrDefault(Function(x) x.UID = CStr(index))
-                If u Is Nothing Then Throw New ArgumentException("UserDataSources.Item: no user data source " & CStr(index))
-                Return u
-            End If
-            Return list(CInt(index))
+            Using UiGate.Hold()
+                If TypeOf index Is String Then
+                    Dim u = list.FirstOrDefault(Function(x) x.UID = CStr(index))
+                    If u Is Nothing Then Throw New ArgumentException("UserDataSources.Item: no user data source " & CStr(index))
+                    Return u
+                End If
+                Return list(CInt(index))
+            End Using
         End Function
     End Class
 

@@ -48,6 +48,7 @@ Namespace SAPbouiCOM
         afm_Ok = 1
     End Enum
 
+    ' Also the item type of the batch XML (`type`="it_EDIT" or its number here), see FormXml.vb.
     Public Enum BoFormItemTypes
         it_BUTTON
         it_EDIT

@@ -12,32 +12,40 @@ Namespace SAPbouiCOM
 
         Public ReadOnly Property Count As Integer
             Get
-                Return list.Count
+                Using UiGate.Hold()
+                    Return list.Count
+                End Using
             End Get
         End Property
 
         ''' <summary>An open form by UniqueID (or by index); throws when it is not open.</summary>
         Public Function Item(index As Object) As Form
-            If TypeOf index Is String Then
-                Dim f = Find(CStr(index))
-                If f Is Nothing Then Throw New ArgumentException("Forms.Item: form " & CStr(index) & " is not open")
-                Return f
-            End If
-            Return list(CInt(index))
+            Using UiGate.Hold()
+                If TypeOf index Is String Then
+                    Dim f = Find(CStr(index))
+                    If f Is Nothing Then Throw New ArgumentException("Forms.Item: form " & CStr(index) & " is not open")
+                    Return f
+                End If
+                Return list(CInt(index))
+            End Using
         End Function
 
         Public ReadOnly Property ActiveForm As Form
             Get
-                If active Is Nothing Then Throw New InvalidOperationException("Forms.ActiveForm: no form is open")
-                Return active
+                Using UiGate.Hold()
+                    If active Is Nothing Then Throw New InvalidOperationException("Forms.ActiveForm: no form is open")
+                    Return active
+                End Using
             End Get
         End Property
 
         Public Function GetFormByTypeAndCount(type As Object, count As Integer) As Form
-            Dim t = CStr(type)
-            Dim f = list.FirstOrDefault(Function(x) x.TypeEx = t AndAlso x.TypeCount = count)
-            If f Is Nothing Then Throw New ArgumentException("Forms.GetFormByTypeAndCount: no open form of type " & t & " count " & count)
-            Return f
+            Using UiGate.Hold()
+                Dim t = CStr(type)
+                Dim f = list.FirstOrDefault(Function(x) x.TypeEx = t AndAlso x.TypeCount = count)
+                If f Is Nothing Then Throw New ArgumentException("Forms.GetFormByTypeAndCount: no open form of type " & t & " count " & count)
+                Return f
+            End Using
         End Function
 
         Friend ReadOnly Property ActiveOrNothing As Form
@@ -53,32 +61,45 @@ Namespace SAPbouiCOM
         End Property
 
         Friend Function Find(uid As String) As Form
-            Return list.FirstOrDefault(Function(x) x.UniqueID = uid)
+            Using UiGate.Hold()
+                Return list.FirstOrDefault(Function(x) x.UniqueID = uid)
+            End Using
         End Function
 
-        ''' <summary>Opens a new (empty) form and makes it the active one; the stand-in's side of opening forms.</summary>
+        ''' <summary>Opens a new (empty) form and makes it the active one; the stand-in's side of opening forms.
+        ''' A form whose UniqueID is open already is refused, as in the client.</summary>
         Friend Function Open(uid As String, typeEx As String) As Form
-            If Find(uid) IsNot Nothing Then Throw New ArgumentException("Forms: a form with UniqueID " & uid & " is already open")
-            Dim n = 1
-            While list.Any(Function(x) x.TypeEx = typeEx AndAlso x.TypeCount = n)
-                n += 1
-            End While
-            Dim f As New Form(Me, uid, typeEx, n)
-            list.Add(f)
-            active = f
-            Return f
+            Using UiGate.Hold()
+                If Find(uid) IsNot Nothing Then Throw New ArgumentException("Form - already open: a form with UniqueID " & uid & " is open")
+                Dim n = 1
+                While list.Any(Function(x) x.TypeEx = typeEx AndAlso x.TypeCount = n)
+                    n += 1
+                End While
+                Dim f As New Form(Me, uid, typeEx, n)
+                list.Add(f)
+                active = f
+                Return f
+            End Using
         End Function
 
         Friend Sub Activate(f As Form)
             active = f
         End Sub
 
+        ''' <summary>Drops a form without events (its building failed, or it closes).</summary>
+        Friend Sub Discard(f As Form)
+            Using UiGate.Hold()
+                list.Remove(f)
+                If active Is f Then active = list.LastOrDefault()
+            End Using
+        End Sub
+
         ''' <summary>Closes a form: et_FORM_CLOSE before (the add-on may cancel it), the form leaves the
         ''' collection, then et_FORM_CLOSE and et_FORM_UNLOAD after. Returns False if cancelled.</summary>
         Friend Function Close(f As Form) As Boolean
+            If Find(f.UniqueID) IsNot f Then Throw New ArgumentException("Form.Close: form " & f.UniqueID & " is not open")
             If Not App.RaiseItemEvent(f.NewEvent(BoEventTypes.et_FORM_CLOSE, True)) Then Return False
-            list.Remove(f)
-            If active Is f Then active = list.LastOrDefault()
+            Discard(f)
             App.RaiseItemEvent(f.NewEvent(BoEventTypes.et_FORM_CLOSE, False))
             App.RaiseItemEvent(f.NewEvent(BoEventTypes.et_FORM_UNLOAD, False))
             Return True
@@ -111,6 +132,11 @@ Namespace SAPbouiCOM
         Public ReadOnly Property DataSources As DataSources
         Public ReadOnly Property ChooseFromLists As ChooseFromLists
         Friend Property Frozen As Boolean
+        ''' <summary>The UDO code (add-on UDO forms) or the client's object type (client forms), from the XML.</summary>
+        Friend Property ObjectType As String = ""
+        ''' <summary>A client form's key column (its records are loaded by "open &lt;type&gt; &lt;key&gt;").</summary>
+        Friend Property KeyField As String = ""
+        Friend Property BrowseBy As String = ""
 
         ''' <summary>The numeric form type (0 for a user form type).</summary>
         Public ReadOnly Property Type As Integer
@@ -129,9 +155,16 @@ Namespace SAPbouiCOM
             owner.Activate(Me)
         End Sub
 
+        ''' <summary>Closes the form as the user does (FORM_CLOSE before may cancel it).</summary>
         Public Sub Close()
             owner.Close(Me)
         End Sub
+
+        Friend ReadOnly Property IsOpen As Boolean
+            Get
+                Return owner.Find(UniqueID) Is Me
+            End Get
+        End Property
 
         Friend ReadOnly Property App As Application
             Get
@@ -155,25 +188,31 @@ Namespace SAPbouiCOM
 
         Public ReadOnly Property Count As Integer
             Get
-                Return list.Count
+                Using UiGate.Hold()
+                    Return list.Count
+                End Using
             End Get
         End Property
 
         ''' <summary>An item by UniqueID (or index); throws when the form has no such item.</summary>
         Public Function Item(index As Object) As Item
-            If TypeOf index Is String Then
-                Dim it = list.FirstOrDefault(Function(x) x.UniqueID = CStr(index))
-                If it Is Nothing Then Throw New ArgumentException("Items.Item: form " & Form.UniqueID & " has no item " & CStr(index))
-                Return it
-            End If
-            Return list(CInt(index))
+            Using UiGate.Hold()
+                If TypeOf index Is String Then
+                    Dim it = list.FirstOrDefault(Function(x) x.UniqueID = CStr(index))
+                    If it Is Nothing Then Throw New ArgumentException("Items.Item: form " & Form.UniqueID & " has no item " & CStr(index))
+                    Return it
+                End If
+                Return list(CInt(index))
+            End Using
         End Function
 
         Public Function Add(uid As String, type As BoFormItemTypes) As Item
-            If list.Any(Function(x) x.UniqueID = uid) Then Throw New ArgumentException("Items.Add: item " & uid & " already exists on form " & Form.UniqueID)
-            Dim it As New Item(Me, uid, type)
-            list.Add(it)
-            Return it
+            Using UiGate.Hold()
+                If list.Any(Function(x) x.UniqueID = uid) Then Throw New ArgumentException("Items.Add: item " & uid & " already exists on form " & Form.UniqueID)
+                Dim it As New Item(Me, uid, type)
+                list.Add(it)
+                Return it
+            End Using
         End Function
 
         Friend ReadOnly Property All As List(Of Item)
@@ -207,6 +246,18 @@ Namespace SAPbouiCOM
         Public Property FromPane As Integer
         Public Property ToPane As Integer
         Public Property Description As String = ""
+        ''' <summary>The item this one labels or links (from the XML's linkto).</summary>
+        Friend Property LinkTo As String = ""
+
+        ''' <summary>Shown: visible and on the form's pane (from/to pane 0 = on every pane).</summary>
+        Friend ReadOnly Property Shown As Boolean
+            Get
+                If Not Visible Then Return False
+                If FromPane = 0 AndAlso ToPane = 0 Then Return True
+                Dim p = Form.PaneLevel
+                Return p >= FromPane AndAlso (ToPane = 0 OrElse p <= ToPane)
+            End Get
+        End Property
 
         Friend ReadOnly Property Form As Form
             Get
@@ -218,26 +269,32 @@ Namespace SAPbouiCOM
         ''' Folder, LinkedButton, Grid or Matrix by the item type).</summary>
         Public ReadOnly Property Specific As Object
             Get
-                If spec Is Nothing Then
-                    Select Case Type
-                        Case BoFormItemTypes.it_EDIT : spec = New EditText(Me)
-                        Case BoFormItemTypes.it_COMBO_BOX : spec = New ComboBox(Me)
-                        Case BoFormItemTypes.it_CHECK_BOX : spec = New CheckBox(Me)
-                        Case BoFormItemTypes.it_OPTION_BUTTON : spec = New OptionBtn(Me)
-                        Case BoFormItemTypes.it_BUTTON : spec = New Button(Me)
-                        Case BoFormItemTypes.it_STATIC : spec = New StaticText(Me)
-                        Case BoFormItemTypes.it_FOLDER : spec = New Folder(Me)
-                        Case BoFormItemTypes.it_LINKED_BUTTON : spec = New LinkedButton(Me)
-                        Case BoFormItemTypes.it_GRID : spec = New Grid(Me)
-                        Case BoFormItemTypes.it_MATRIX : spec = New Matrix(Me)
-                    End Select
-                End If
-                Return spec
+                Using UiGate.Hold()
+                    If spec Is Nothing Then spec = NewSpecific()
+                    Return spec
+                End Using
             End Get
         End Property
 
+        Private Function NewSpecific() As Object
+            Select Case Type
+                Case BoFormItemTypes.it_EDIT : Return New EditText(Me)
+                Case BoFormItemTypes.it_COMBO_BOX : Return New ComboBox(Me)
+                Case BoFormItemTypes.it_CHECK_BOX : Return New CheckBox(Me)
+                Case BoFormItemTypes.it_OPTION_BUTTON : Return New OptionBtn(Me)
+                Case BoFormItemTypes.it_BUTTON : Return New Button(Me)
+                Case BoFormItemTypes.it_STATIC : Return New StaticText(Me)
+                Case BoFormItemTypes.it_FOLDER : Return New Folder(Me)
+                Case BoFormItemTypes.it_LINKED_BUTTON : Return New LinkedButton(Me)
+                Case BoFormItemTypes.it_GRID : Return New Grid(Me)
+                Case Else : Return New Matrix(Me)
+            End Select
+        End Function
+
+        ''' <summary>Clicks the item as the user does (UserActions.Press: buttons and "1", folders, check
+        ''' boxes, option buttons).</summary>
         Public Sub Click(Optional clickType As BoCellClickType = BoCellClickType.ct_Regular)
-            Throw New NotImplementedException("Item.Click: pressing items comes with the forms issue")
+            UserActions.Press(Me)
         End Sub
     End Class
 
@@ -258,6 +315,7 @@ Namespace SAPbouiCOM
         ''' <summary>The business object the list chooses from (e.g. "2" business partners).</summary>
         Public ReadOnly Property ObjectType As String Implements IChooseFromList.ObjectType
         Friend ReadOnly Property Conditions As New Global.SAPbouiCOM.Conditions
+        Friend Property MultiSelection As Boolean
     End Class
 
     Public Class ChooseFromLists
@@ -270,18 +328,23 @@ Namespace SAPbouiCOM
         End Property
 
         Public Function Item(index As Object) As ChooseFromList
-            If TypeOf index Is String Then
-                Dim c = list.FirstOrDefault(Function(x) x.UniqueID = CStr(index))
-                If c Is Nothing Then Throw New ArgumentException("ChooseFromLists.Item: no choose-from-list " & CStr(index))
-                Return c
-            End If
-            Return list(CInt(index))
+            Using UiGate.Hold()
+                If TypeOf index Is String Then
+                    Dim c = list.FirstOrDefault(Function(x) x.UniqueID = CStr(index))
+                    If c Is Nothing Then Throw New ArgumentException("ChooseFromLists.Item: no choose-from-list " & CStr(index))
+                    Return c
+                End If
+                Return list(CInt(index))
+            End Using
         End Function
 
         Friend Function Add(uid As String, objectType As String) As ChooseFromList
-            Dim c As New ChooseFromList(uid, objectType)
-            list.Add(c)
-            Return c
+            Using UiGate.Hold()
+                If list.Any(Function(x) x.UniqueID = uid) Then Throw New ArgumentException("ChooseFromLists: " & uid & " already exists")
+                Dim c As New ChooseFromList(uid, objectType)
+                list.Add(c)
+                Return c
+            End Using
         End Function
     End Class
 

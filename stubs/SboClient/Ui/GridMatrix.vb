@@ -23,9 +23,11 @@ Namespace SAPbouiCOM
                 Return table
             End Get
             Set(value As DataTable)
-                table = value
-                Columns.Reset()
-                Rows.SelectedRows.Clear()
+                Using UiGate.Hold()
+                    table = value
+                    Columns.Reset()
+                    Rows.SelectedRows.Clear()
+                End Using
             End Set
         End Property
 
@@ -55,14 +57,16 @@ Namespace SAPbouiCOM
 
         ''' <summary>The grid column of a data table column (by name or index).</summary>
         Public Function Item(index As Object) As GridColumn
-            If grid.DataTable Is Nothing Then Throw New InvalidOperationException("Grid " & grid.Item.UniqueID & ": no data table")
-            Dim name = grid.DataTable.Columns.Item(index).Name
-            Dim c As GridColumn = Nothing
-            If Not cache.TryGetValue(name, c) Then
-                c = New EditTextColumn(name)
-                cache(name) = c
-            End If
-            Return c
+            Using UiGate.Hold()
+                If grid.DataTable Is Nothing Then Throw New InvalidOperationException("Grid " & grid.Item.UniqueID & ": no data table")
+                Dim name = grid.DataTable.Columns.Item(index).Name
+                Dim c As GridColumn = Nothing
+                If Not cache.TryGetValue(name, c) Then
+                    c = New EditTextColumn(name)
+                    cache(name) = c
+                End If
+                Return c
+            End Using
         End Function
     End Class
 
@@ -126,20 +130,34 @@ Namespace SAPbouiCOM
 
         ''' <summary>The grid row of the index-th selected row (in row order).</summary>
         Public Function Item(index As Object, Optional orderType As BoOrderType = BoOrderType.ot_RowOrder) As Integer
-            Return list.OrderBy(Function(r) r).ElementAt(CInt(index))
+            Using UiGate.Hold()
+                Return list.OrderBy(Function(r) r).ElementAt(CInt(index))
+            End Using
         End Function
 
         Public Sub Add(rowIndex As Integer)
-            If Not list.Contains(rowIndex) Then list.Add(rowIndex)
+            Using UiGate.Hold()
+                If Not list.Contains(rowIndex) Then list.Add(rowIndex)
+            End Using
         End Sub
 
         Public Sub Remove(rowIndex As Integer)
-            list.Remove(rowIndex)
+            Using UiGate.Hold()
+                list.Remove(rowIndex)
+            End Using
         End Sub
 
         Public Sub Clear()
-            list.Clear()
+            Using UiGate.Hold()
+                list.Clear()
+            End Using
         End Sub
+
+        Friend Function Contains(rowIndex As Integer) As Boolean
+            Using UiGate.Hold()
+                Return list.Contains(rowIndex)
+            End Using
+        End Function
     End Class
 
     ''' <summary>A matrix: rows of cells (1-based) per column; bound columns load from / flush to their DB data source.</summary>
@@ -154,6 +172,7 @@ Namespace SAPbouiCOM
         End Sub
 
         Public ReadOnly Property Columns As MatrixColumns
+        Public Property SelectionMode As BoMatrixSelect = BoMatrixSelect.ms_Auto
 
         Public ReadOnly Property RowCount As Integer
             Get
@@ -169,21 +188,38 @@ Namespace SAPbouiCOM
         End Property
 
         Public Sub AddRow(Optional count As Integer = 1)
-            For n = 1 To count
-                RowValues.Add(New Dictionary(Of String, String))
-            Next
+            Using UiGate.Hold()
+                For n = 1 To count
+                    RowValues.Add(New Dictionary(Of String, String))
+                Next
+            End Using
         End Sub
 
         Public Sub DeleteRow(row As Integer)
-            RowValues.RemoveAt(row - 1)
+            Using UiGate.Hold()
+                RowValues.RemoveAt(row - 1)
+            End Using
         End Sub
 
         Public Sub Clear()
-            RowValues.Clear()
+            Using UiGate.Hold()
+                RowValues.Clear()
+            End Using
         End Sub
 
         ''' <summary>One row per record of the DB data source of the bound columns, with the bound fields' values.</summary>
         Public Sub LoadFromDataSource()
+            Using UiGate.Hold()
+                LoadLocked()
+            End Using
+        End Sub
+
+        ''' <summary>The DB data sources the bound columns show.</summary>
+        Friend Function BoundTables() As List(Of String)
+            Return Columns.All.Where(Function(c) c.DataBind.DataBound AndAlso c.DataBind.TableName <> "").Select(Function(c) c.DataBind.TableName).Distinct().ToList()
+        End Function
+
+        Private Sub LoadLocked()
             Dim bound = Columns.All.Where(Function(c) c.DataBind.DataBound AndAlso c.DataBind.TableName <> "").ToList()
             RowValues.Clear()
             If bound.Count = 0 Then Return
@@ -199,6 +235,12 @@ Namespace SAPbouiCOM
 
         ''' <summary>Writes the bound cells back to the DB data source's records (records added as needed).</summary>
         Public Sub FlushToDataSource()
+            Using UiGate.Hold()
+                FlushLocked()
+            End Using
+        End Sub
+
+        Private Sub FlushLocked()
             For Each c In Columns.All.Where(Function(x) x.DataBind.DataBound AndAlso x.DataBind.TableName <> "")
                 Dim ds = Item.Form.DataSources.DBDataSources.Item(c.DataBind.TableName)
                 While ds.Size > RowValues.Count
@@ -229,18 +271,23 @@ Namespace SAPbouiCOM
         End Property
 
         Public Function Item(index As Object) As Column
-            If TypeOf index Is String Then
-                Dim c = list.FirstOrDefault(Function(x) x.UniqueID = CStr(index))
-                If c Is Nothing Then Throw New ArgumentException("Matrix " & matrix.Item.UniqueID & ": no column " & CStr(index))
-                Return c
-            End If
-            Return list(CInt(index))
+            Using UiGate.Hold()
+                If TypeOf index Is String Then
+                    Dim c = list.FirstOrDefault(Function(x) x.UniqueID = CStr(index))
+                    If c Is Nothing Then Throw New ArgumentException("Matrix " & matrix.Item.UniqueID & ": no column " & CStr(index))
+                    Return c
+                End If
+                Return list(CInt(index))
+            End Using
         End Function
 
         Public Function Add(uid As String, type As BoFormItemTypes) As Column
-            Dim c As New Column(matrix, uid, type)
-            list.Add(c)
-            Return c
+            Using UiGate.Hold()
+                If list.Any(Function(x) x.UniqueID = uid) Then Throw New ArgumentException("Matrix " & matrix.Item.UniqueID & ": column " & uid & " already exists")
+                Dim c As New Column(matrix, uid, type)
+                list.Add(c)
+                Return c
+            End Using
         End Function
 
         Friend ReadOnly Property All As List(Of Column)
@@ -272,6 +319,13 @@ Namespace SAPbouiCOM
         Public Property Visible As Boolean = True
         Public Property Width As Integer
         Public Property Description As String = ""
+        ''' <summary>From the XML: check-box columns' values, the choose-from-list and link arrow's object, a
+        ''' combo column's values.</summary>
+        Friend Property ValOn As String = "Y"
+        Friend Property ValOff As String = "N"
+        Friend Property ChooseFromListUID As String = ""
+        Friend Property LinkedObjectType As String = ""
+        Friend ReadOnly Property ValidValues As New ValidValues()
     End Class
 
     Public Class Cells
@@ -289,37 +343,62 @@ Namespace SAPbouiCOM
 
         ''' <summary>The cell of the row (1-based); throws for a row the matrix does not have.</summary>
         Public Function Item(row As Object) As Cell
-            Dim r = CInt(row)
-            If r < 1 OrElse r > column.Matrix.RowValues.Count Then Throw New ArgumentOutOfRangeException("row", "Matrix " & column.Matrix.Item.UniqueID & ": no row " & r)
-            Return New Cell(column, r)
+            Using UiGate.Hold()
+                Dim r = CInt(row)
+                If r < 1 OrElse r > column.Matrix.RowValues.Count Then Throw New ArgumentOutOfRangeException("row", "Matrix " & column.Matrix.Item.UniqueID & ": no row " & r)
+                Return New Cell(column, r)
+            End Using
         End Function
     End Class
 
     Public Class Cell
-        Private ReadOnly column As Column
+        Private ReadOnly _column As Column
 
         Friend Sub New(column As Column, row As Integer)
-            Me.column = column
+            _column = column
             Me.Row = row
         End Sub
 
         Public ReadOnly Property Row As Integer
 
-        ''' <summary>An edit text showing the cell's value (its Value and String read and write the cell).</summary>
+        ''' <summary>The cell's object by the column type (a check box, a combo box with the column's values, else
+        ''' an edit text); its value reads and writes the cell.</summary>
         Public ReadOnly Property Specific As Object
             Get
-                Return New EditText(column.Matrix.Item) With {.CellOf = Me}
+                Dim item = _column.Matrix.Item
+                Select Case _column.Type
+                    Case BoFormItemTypes.it_CHECK_BOX
+                        Return New CheckBox(item) With {.CellOf = Me, .ValOn = _column.ValOn, .ValOff = _column.ValOff}
+                    Case BoFormItemTypes.it_COMBO_BOX
+                        Dim c As New ComboBox(item) With {.CellOf = Me}
+                        For Each v In _column.ValidValues.All
+                            c.ValidValues.Add(v.Value, v.Description)
+                        Next
+                        Return c
+                    Case Else
+                        Return New EditText(item) With {.CellOf = Me}
+                End Select
+            End Get
+        End Property
+
+        Friend ReadOnly Property Column As Column
+            Get
+                Return _column
             End Get
         End Property
 
         Friend Property Value As String
             Get
-                Dim v As String = Nothing
-                column.Matrix.RowValues(Row - 1).TryGetValue(column.UniqueID, v)
-                Return If(v, "")
+                Using UiGate.Hold()
+                    Dim v As String = Nothing
+                    _column.Matrix.RowValues(Row - 1).TryGetValue(_column.UniqueID, v)
+                    Return If(v, "")
+                End Using
             End Get
             Set(v As String)
-                column.Matrix.RowValues(Row - 1)(column.UniqueID) = v
+                Using UiGate.Hold()
+                    _column.Matrix.RowValues(Row - 1)(_column.UniqueID) = v
+                End Using
             End Set
         End Property
     End Class

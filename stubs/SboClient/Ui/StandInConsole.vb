@@ -34,10 +34,21 @@ Namespace SAPbouiCOM
             Add("answer", "answer <n>", "queues the button (1-3) the next message box answers", AddressOf CmdAnswer)
             Add("language", "language", "changes the UI language (raises aet_LanguageChanged)", AddressOf CmdLanguage)
             Add("sql", "sql <statement>", "runs the statement on the company database and prints the rows", AddressOf CmdSql)
+            Add("open", "open <formType> [key]", "opens a client form of client-forms.xml (with a key: its record)", AddressOf CmdOpen)
+            Add("show", "show <form>", "prints the form: title, mode, pane, the shown items with their values", AddressOf CmdShow)
+            Add("set", "set <form> <item> <value>", "types a value into an edit text (et_VALIDATE)", AddressOf CmdSet)
+            Add("cell", "cell <form> <item> <column> <row> <value>", "sets a matrix (row from 1) or grid (row from 0) cell", AddressOf CmdCell)
+            Add("press", "press <form> <item>", "presses an item (et_ITEM_PRESSED; ""1"" saves or closes)", AddressOf CmdPress)
+            Add("select", "select <form> <item> <value>", "selects a combo value (et_COMBO_SELECT), or grid rows r[,r…]", AddressOf CmdSelect)
+            Add("check", "check <form> <item>", "ticks/unticks a check box or chooses an option button", AddressOf CmdCheck)
+            Add("cfl", "cfl <form> <item> [<column> <row>] <key>[,<key>…]", "chooses rows from a choose-from-list (et_CHOOSE_FROM_LIST)", AddressOf CmdCfl)
+            Add("link", "link <form> <item> <column> <row>", "presses a cell's link arrow (et_MATRIX_LINK_PRESSED)", AddressOf CmdLink)
+            Add("enter", "enter <form> <item>", "presses Enter in an item (et_KEY_DOWN, CharPressed 13)", AddressOf CmdEnter)
+            Add("close", "close <form>", "closes a form (et_FORM_CLOSE, et_FORM_UNLOAD)", AddressOf CmdClose)
+            Add("wait", "wait [seconds]", "waits until the add-on's background work has ended (at most 60 s or the seconds)", AddressOf CmdWait)
         End Sub
 
-        ''' <summary>Registers a command (later commands: set, cell, press, choose, combo, link, enter, open,
-        ''' show, wait, close ...).</summary>
+        ''' <summary>Registers a command.</summary>
         Private Shared Sub Add(name As String, syntax As String, help As String, run As Action(Of List(Of String), String))
             Commands.Add(New Command With {.Name = name, .Syntax = syntax, .Help = help, .Run = run})
         End Sub
@@ -105,6 +116,15 @@ Namespace SAPbouiCOM
             If f Is Nothing Then f = App.Forms.All.LastOrDefault(Function(x) x.TypeEx = uidOrType)
             If f Is Nothing Then Throw New ArgumentException("no open form " & uidOrType)
             Return f
+        End Function
+
+        ''' <summary>The form's item, for the user's commands.</summary>
+        Private Shared Function FindItem(args As List(Of String), syntax As String) As Item
+            Return FindForm(Arg(args, 0, syntax)).Items.Item(Arg(args, 1, syntax))
+        End Function
+
+        Private Shared Function Num(text As String) As Integer
+            Return Integer.Parse(text, CultureInfo.InvariantCulture)
         End Function
 
         ''' <summary>The Application of the last Connect.</summary>
@@ -180,6 +200,168 @@ Namespace SAPbouiCOM
                 Next
             End If
             Console.WriteLine("({0} rows)", t.Rows.Count)
+        End Sub
+
+        Private Shared Sub CmdOpen(args As List(Of String), rest As String)
+            Dim type = Arg(args, 0, "open <formType> [key]")
+            Dim f = ClientForms.Open(App, type, If(args.Count > 1, args(1), ""))
+            If f Is Nothing Then
+                Console.WriteLine("open {0}: cancelled by the add-on (BubbleEvent = False)", type)
+            Else
+                Console.WriteLine("opened {0} (type {1}, mode {2})", f.UniqueID, f.TypeEx, f.Mode)
+            End If
+        End Sub
+
+        Private Shared Sub CmdSet(args As List(Of String), rest As String)
+            Const syntax = "set <form> <item> <value>"
+            Dim it = FindItem(args, syntax)
+            UserActions.SetValue(it, Arg(args, 2, syntax))
+            Console.WriteLine("{0} = {1}  (mode {2})", it.UniqueID, CType(it.Specific, EditText).Value, it.Form.Mode)
+        End Sub
+
+        Private Shared Sub CmdCell(args As List(Of String), rest As String)
+            Const syntax = "cell <form> <item> <column> <row> <value>"
+            Dim it = FindItem(args, syntax)
+            UserActions.SetCell(it, Arg(args, 2, syntax), Num(Arg(args, 3, syntax)), Arg(args, 4, syntax))
+            Console.WriteLine("{0} {1} row {2} set  (mode {3})", it.UniqueID, args(2), args(3), it.Form.Mode)
+        End Sub
+
+        Private Shared Sub CmdPress(args As List(Of String), rest As String)
+            Dim it = FindItem(args, "press <form> <item>")
+            Dim f = it.Form
+            UserActions.Press(it)
+            Console.WriteLine("pressed {0}{1}", it.UniqueID, If(f.IsOpen, "  (mode " & f.Mode.ToString() & ")", "  (form closed)"))
+        End Sub
+
+        Private Shared Sub CmdSelect(args As List(Of String), rest As String)
+            Const syntax = "select <form> <item> <value>"
+            Dim it = FindItem(args, syntax)
+            UserActions.SelectValue(it, Arg(args, 2, syntax))
+            If TypeOf it.Specific Is ComboBox Then
+                Console.WriteLine("{0} = {1}  (mode {2})", it.UniqueID, CType(it.Specific, ComboBox).Value, it.Form.Mode)
+            Else
+                Console.WriteLine("{0}: {1} row(s) selected", it.UniqueID, CType(it.Specific, Grid).Rows.SelectedRows.Count)
+            End If
+        End Sub
+
+        Private Shared Sub CmdCheck(args As List(Of String), rest As String)
+            Dim it = FindItem(args, "check <form> <item>")
+            UserActions.Check(it)
+            Console.WriteLine("{0}: {1}  (mode {2})", it.UniqueID, ItemText(it), it.Form.Mode)
+        End Sub
+
+        Private Shared Sub CmdCfl(args As List(Of String), rest As String)
+            Const syntax = "cfl <form> <item> [<column> <row>] <key>[,<key>…]"
+            Dim it = FindItem(args, syntax)
+            If args.Count >= 5 Then
+                UserActions.Choose(it, args(2), Num(args(3)), args(4))
+            Else
+                UserActions.Choose(it, "", -1, Arg(args, 2, syntax))
+            End If
+        End Sub
+
+        Private Shared Sub CmdLink(args As List(Of String), rest As String)
+            Const syntax = "link <form> <item> <column> <row>"
+            UserActions.Link(FindItem(args, syntax), Arg(args, 2, syntax), Num(Arg(args, 3, syntax)))
+        End Sub
+
+        Private Shared Sub CmdEnter(args As List(Of String), rest As String)
+            Dim it = FindItem(args, "enter <form> <item>")
+            UserActions.Enter(it)
+            Console.WriteLine("enter in {0}", it.UniqueID)
+        End Sub
+
+        Private Shared Sub CmdClose(args As List(Of String), rest As String)
+            Dim f = FindForm(Arg(args, 0, "close <form>"))
+            If App.Forms.Close(f) Then
+                Console.WriteLine("closed {0}", f.UniqueID)
+            Else
+                Console.WriteLine("close {0}: cancelled by the add-on (BubbleEvent = False)", f.UniqueID)
+            End If
+        End Sub
+
+        ''' <summary>Pumps the message loop until no background work of the add-on has been seen for a moment.</summary>
+        Private Shared Sub CmdWait(args As List(Of String), rest As String)
+            Dim limit = If(args.Count > 0, Double.Parse(args(0), CultureInfo.InvariantCulture), 60.0)
+            Dim clock = Diagnostics.Stopwatch.StartNew()
+            Dim quiet = 0
+            While clock.Elapsed.TotalSeconds < limit
+                Try
+                    If System.Windows.Forms.Application.MessageLoop Then System.Windows.Forms.Application.DoEvents()
+                Catch ex As Exception
+                End Try
+                Thread.Sleep(50)
+                quiet = If(UiGate.Busy(), 0, quiet + 1)
+                If quiet >= 4 AndAlso clock.ElapsedMilliseconds >= 300 Then
+                    Console.WriteLine("background work ended ({0} ms)", clock.ElapsedMilliseconds)
+                    Return
+                End If
+            End While
+            Console.WriteLine("background work still running after {0} s", limit)
+        End Sub
+
+        Private Shared Sub CmdShow(args As List(Of String), rest As String)
+            Dim f = FindForm(Arg(args, 0, "show <form>"))
+            Using UiGate.Hold()
+                Console.WriteLine("form {0}  type={1}  title=""{2}""  mode={3}  pane={4}", f.UniqueID, f.TypeEx, f.Title, f.Mode, f.PaneLevel)
+                For Each it In f.Items.All.Where(Function(x) x.Shown)
+                    Dim kind = it.Type.ToString().Substring(3).ToLowerInvariant()
+                    Console.WriteLine("  {0,-12} {1,-14} {2}{3}", it.UniqueID, kind, ItemText(it), If(it.Enabled, "", "  (disabled)"))
+                    If TypeOf it.Specific Is Grid Then ShowGrid(CType(it.Specific, Grid))
+                    If TypeOf it.Specific Is Matrix Then ShowMatrix(CType(it.Specific, Matrix))
+                Next
+            End Using
+        End Sub
+
+        ''' <summary>An item's value as shown (captions in quotes, values after "=").</summary>
+        Private Shared Function ItemText(it As Item) As String
+            Dim sp = it.Specific
+            Dim desc = If(it.Description = "", "", "  """ & it.Description & """")
+            Select Case True
+                Case TypeOf sp Is EditText : Return "= " & CType(sp, EditText).Value & desc
+                Case TypeOf sp Is ComboBox
+                    Dim c = CType(sp, ComboBox)
+                    Dim sel = c.Selected
+                    Return "= " & c.Value & If(sel Is Nothing, "", " """ & sel.Description & """") & "  [" &
+                           String.Join(", ", c.ValidValues.All.Select(Function(v) v.Value & " """ & v.Description & """")) & "]" & desc
+                Case TypeOf sp Is CheckBox
+                    Dim c = CType(sp, CheckBox)
+                    Return If(c.Checked, "[x] ", "[ ] ") & """" & c.Caption & """ = " & c.BoundValue
+                Case TypeOf sp Is OptionBtn
+                    Dim o = CType(sp, OptionBtn)
+                    Return If(o.Selected, "(o) ", "( ) ") & """" & o.Caption & """"
+                Case TypeOf sp Is Button : Return "[" & CType(sp, Button).Caption & "]"
+                Case TypeOf sp Is StaticText : Return """" & CType(sp, StaticText).Caption & """"
+                Case TypeOf sp Is Folder
+                    Dim fo = CType(sp, Folder)
+                    Return """" & fo.Caption & """" & If(fo.Selected, " (selected)", "")
+                Case TypeOf sp Is LinkedButton : Return "-> " & it.LinkTo & " (object " & CType(sp, LinkedButton).LinkedObjectType & ")"
+                Case TypeOf sp Is Grid
+                    Dim g = CType(sp, Grid)
+                    Return If(g.DataTable Is Nothing, "(no data table)", "data table " & g.DataTable.UniqueID & ", " & g.Rows.Count & " row(s)")
+                Case TypeOf sp Is Matrix : Return CType(sp, Matrix).RowCount & " row(s)"
+                Case Else : Return ""
+            End Select
+        End Function
+
+        Private Shared Sub ShowGrid(g As Grid)
+            If g.DataTable Is Nothing Then Return
+            Dim t = g.DataTable
+            Dim cols = Enumerable.Range(0, t.Columns.Count).Where(Function(i) g.Columns.Item(i).Visible).ToList()
+            Console.WriteLine("      row | " & String.Join(" | ", cols.Select(Function(i) t.Columns.Item(i).Name)))
+            For r = 0 To g.Rows.Count - 1
+                Dim dr = g.GetDataTableRowIndex(r)
+                Console.WriteLine("      {0,3}{1}| {2}", r, If(g.Rows.SelectedRows.Contains(r), "*", " "), String.Join(" | ", cols.Select(Function(i) DataTable.AsText(t.GetValue(i, dr)))))
+            Next
+        End Sub
+
+        Private Shared Sub ShowMatrix(m As Matrix)
+            Dim cols = m.Columns.All.Where(Function(c) c.Visible).ToList()
+            Console.WriteLine("      row | " & String.Join(" | ", cols.Select(Function(c) c.UniqueID)))
+            For r = 1 To m.RowCount
+                Dim row = r
+                Console.WriteLine("      {0,3} | {1}", r, String.Join(" | ", cols.Select(Function(c) c.Cells.Item(row).Value)))
+            Next
         End Sub
 
         Private Shared Function CellText(v As Object) As String
