@@ -416,7 +416,7 @@ Public Class frmAvataxBulkBpAddressValidator
         Catch ex As Exception
             Logger.Ex(ex, "", True)
             If oDT IsNot Nothing Then oDT.SetValue("flag", 0, 2)
-            oForm.Freeze(False)
+            oForm?.Freeze(False)
         Finally
             SetButtonsStatus(True)
         End Try

@@ -32,9 +32,8 @@ Partial Public Class frmAvataxDocGenWiz
             oDataTat = oForm.DataSources.DataTables.Item("dt")
 
             oDataTat.SetValue("consudf", 0, key.GetValue("ConsolidateUdf"))
-            ' A missing ConsolidateUdf value makes ToString throw here, so every option after this
-            ' line keeps its form value and the catch only logs it.
-            If key.GetValue("ConsolidateUdf").ToString.Trim.ToUpper = "Y" Then
+            ' A missing ConsolidateUdf value (the store may drop an empty one) reads as "".
+            If key.GetValue("ConsolidateUdf", "").ToString.Trim.ToUpper = "Y" Then
                 ' The base and target freight combos take input only while consolidation by this
                 ' UDF is on.
                 oForm.Items.Item("cmbBaseUdf").Enabled = True
@@ -47,7 +46,7 @@ Partial Public Class frmAvataxDocGenWiz
             oDataTat.SetValue("tarfreight", 0, key.GetValue("ConsolidateUdf_TargetFreight"))
 
             oDataTat.SetValue("consudf2", 0, key.GetValue("ConsolidateUdf2"))
-            If key.GetValue("ConsolidateUdf2").ToString.Trim.ToUpper = "Y" Then
+            If key.GetValue("ConsolidateUdf2", "").ToString.Trim.ToUpper = "Y" Then
                 ' Same rule as the first UDF, for the second base/target pair.
                 oForm.Items.Item("cmbBasUdf2").Enabled = True
                 oForm.Items.Item("cmbTarFre2").Enabled = True

@@ -145,15 +145,15 @@ Partial Public Class frmAvataxDocGenWiz
         Catch ex As Exception
             Logger.Ex(ex, "", True)
         Finally
-            fldnamecby1 = regKey.GetValue("ConsBy1")
-            fldnamecby2 = regKey.GetValue("ConsBy2")
-            fldnamecby3 = regKey.GetValue("ConsBy3")
-            fldnamecby4 = regKey.GetValue("ConsBy4")
+            fldnamecby1 = regKey.GetValue("ConsBy1", "")
+            fldnamecby2 = regKey.GetValue("ConsBy2", "")
+            fldnamecby3 = regKey.GetValue("ConsBy3", "")
+            fldnamecby4 = regKey.GetValue("ConsBy4", "")
 
-            fldnamecby1 = GetFieldName(regKey.GetValue("ConsBy1"), "consby1", oForm)
-            fldnamecby2 = GetFieldName(regKey.GetValue("ConsBy2"), "consby2", oForm)
-            fldnamecby3 = GetFieldName(regKey.GetValue("ConsBy3"), "consby3", oForm)
-            fldnamecby4 = GetFieldName(regKey.GetValue("ConsBy4"), "consby4", oForm)
+            fldnamecby1 = GetFieldName(regKey.GetValue("ConsBy1", ""), "consby1", oForm)
+            fldnamecby2 = GetFieldName(regKey.GetValue("ConsBy2", ""), "consby2", oForm)
+            fldnamecby3 = GetFieldName(regKey.GetValue("ConsBy3", ""), "consby3", oForm)
+            fldnamecby4 = GetFieldName(regKey.GetValue("ConsBy4", ""), "consby4", oForm)
         End Try
 
         ' Single quotes are doubled so that a field name such as O'Neil stays one literal inside

@@ -999,6 +999,7 @@ Public Class frmAvataxReconcilePostingDocuments
                     line.Index = i
                     line.SapDocTypeStr = odtdata.GetValue("SAP DocType", i).ToString.ToLower
                     line.TransactionCode = odtdata.GetValue("SAP DocNum", i).ToString
+                    docType = Nothing : cancel = False
                     Select Case line.SapDocTypeStr
                         Case "salesinvoice"
                             docType = SAPbobsCOM.BoObjectTypes.oInvoices
@@ -1171,6 +1172,7 @@ Public Class frmAvataxReconcilePostingDocuments
                     line.Index = i
                     line.SapDocTypeStr = odtdata.GetValue("SAP DocType", i).ToString.ToLower
                     line.TransactionCode = odtdata.GetValue("SAP DocNum", i).ToString
+                    docType = Nothing : cancel = False
                     Select Case line.SapDocTypeStr
                         Case "salesinvoice"
                             docType = SAPbobsCOM.BoObjectTypes.oInvoices

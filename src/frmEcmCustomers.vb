@@ -836,7 +836,7 @@ Public Class frmEcmCustomers
         ' Finds the Cell whose ColumnUid equals colId and returns its trimmed Value. colId must
         ' match a column UID exactly. An unknown column makes SelectSingleNode return Nothing and
         ' the ParentNode access throw.
-        Return node.SelectSingleNode("Cell/ColumnUid[text()='" + colId + "']").ParentNode.SelectSingleNode("Value").InnerText.Trim
+        Return node.SelectSingleNode("Cells/Cell/ColumnUid[text()='" + colId + "']").ParentNode.SelectSingleNode("Value").InnerText.Trim
     End Function
 
     ''' <summary>

@@ -14,7 +14,8 @@ INSERT INTO "OADM" ("CompnyName", "CompnyAddr", "Country", "LawsSet", "MainCurnc
 
 -- Users and their permissions (USR3."Permission": 'F' full, 'R' read only, 'N' none).
 CREATE TABLE IF NOT EXISTS "OUSR" ("USERID" integer PRIMARY KEY, "USER_CODE" varchar(25) UNIQUE, "U_NAME" varchar(155), "SUPERUSER" varchar(1) DEFAULT 'N');
-INSERT INTO "OUSR" VALUES (1, 'manager', 'Manager', 'Y') ON CONFLICT DO NOTHING;
+ALTER TABLE "OUSR" ADD COLUMN IF NOT EXISTS "PASSWORD" varchar(254); -- the service layer's login
+INSERT INTO "OUSR" ("USERID", "USER_CODE", "U_NAME", "SUPERUSER", "PASSWORD") VALUES (1, 'manager', 'Manager', 'Y', 'manager') ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS "OUPT" ("AbsId" varchar(50) PRIMARY KEY, "Name" varchar(254), "Father" varchar(50), "Options" varchar(10), "UserSign" integer);
 CREATE TABLE IF NOT EXISTS "USR3" ("UserLink" integer, "PermId" varchar(50), "Permission" varchar(1), PRIMARY KEY ("UserLink", "PermId"));
 
@@ -58,6 +59,7 @@ CREATE TABLE IF NOT EXISTS "OPLN" ("ListNum" integer PRIMARY KEY, "ListName" var
 CREATE TABLE IF NOT EXISTS "ITM1" ("ItemCode" varchar(50), "PriceList" integer, "Price" numeric(19,6), PRIMARY KEY ("ItemCode", "PriceList"));
 CREATE TABLE IF NOT EXISTS "OSLP" ("SlpCode" integer PRIMARY KEY, "SlpName" varchar(155));
 CREATE TABLE IF NOT EXISTS "OSTC" ("Code" varchar(8) PRIMARY KEY, "Name" varchar(100), "Rate" numeric(19,6));
+CREATE TABLE IF NOT EXISTS "OACT" ("AcctCode" varchar(15) PRIMARY KEY, "AcctName" varchar(100));
 -- Sales tax authority types, authorities (jurisdictions) and the authorities of each sales tax code.
 CREATE TABLE IF NOT EXISTS "OSTT" ("AbsId" integer PRIMARY KEY, "Name" varchar(50));
 CREATE TABLE IF NOT EXISTS "OSTA" ("Code" varchar(8), "Type" integer, "Name" varchar(100), "Rate" numeric(19,6), PRIMARY KEY ("Code", "Type"));
@@ -116,6 +118,9 @@ BEGIN
       '"ZipCodeB" varchar(20), "CountyB" varchar(100), "StateB" varchar(3), "CountryB" varchar(3))', k || '12');
   END LOOP;
 END $$;
+-- The A/R invoices' installments (the client's installments form 65021).
+CREATE TABLE IF NOT EXISTS "INV6" ("DocEntry" integer, "InstlmntID" integer, "InsPrcnt" numeric(19,6) DEFAULT 0, "InsTotal" numeric(19,6) DEFAULT 0,
+  PRIMARY KEY ("DocEntry", "InstlmntID"));
 
 -- Payment terms (OCRD."GroupNum"), consolidating business partners (OCRD."FatherCard", "FatherType": 'D' delivery,
 -- 'P' payment consolidation) and the A/R reserve invoice flag ("isIns") of the sales documents.
@@ -127,5 +132,21 @@ DECLARE k text;
 BEGIN
   FOREACH k IN ARRAY ARRAY['QUT', 'RDR', 'DLN', 'RDN', 'INV', 'RIN', 'DPI', 'RRR', 'DRF'] LOOP
     EXECUTE format('ALTER TABLE %I ADD COLUMN IF NOT EXISTS "isIns" varchar(1) DEFAULT ''N''', 'O' || k);
+  END LOOP;
+END $$;
+
+-- Incoming payments (ORCT) and the documents each pays (RCT2: "DocNum" the payment's DocEntry, "DocEntry" and
+-- "InvType" the paid document); employees (OHEM, the documents' "OwnerCode"); the documents' "DataSource"
+-- ('I' entered in the client, 'O' through the DI API, …).
+CREATE TABLE IF NOT EXISTS "ORCT" ("DocEntry" integer PRIMARY KEY, "DocNum" integer, "DocDate" date, "CardCode" varchar(15),
+  "DocTotal" numeric(19,6) DEFAULT 0, "Canceled" varchar(1) DEFAULT 'N');
+CREATE TABLE IF NOT EXISTS "RCT2" ("DocNum" integer, "InvoiceId" integer, "DocEntry" integer, "InvType" varchar(20),
+  "SumApplied" numeric(19,6) DEFAULT 0, PRIMARY KEY ("DocNum", "InvoiceId"));
+CREATE TABLE IF NOT EXISTS "OHEM" ("empID" integer PRIMARY KEY, "firstName" varchar(50), "lastName" varchar(50));
+DO $$
+DECLARE k text;
+BEGIN
+  FOREACH k IN ARRAY ARRAY['QUT', 'RDR', 'DLN', 'RDN', 'INV', 'RIN', 'DPI', 'RRR', 'DRF'] LOOP
+    EXECUTE format('ALTER TABLE %I ADD COLUMN IF NOT EXISTS "OwnerCode" integer, ADD COLUMN IF NOT EXISTS "DataSource" varchar(1) DEFAULT ''I''', 'O' || k);
   END LOOP;
 END $$;

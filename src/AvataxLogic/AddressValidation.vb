@@ -71,7 +71,7 @@ Namespace Global.Valrabex.AvataxLogic
                     Globals.ReleaseObject(Globals.RunQuery("AddressValidationBpEntityCodeUpdate", item.cardCode, item.addressCode, item.addressType, If(entityUseCode, "")))
                 End If
                 item.updateSucceed = True
-                item.updateMessage = If(mustUpdateTaxCode, "Tax code updated. ", "") & If(mustUpdateEntity, "Entity use code updated.", "")
+                item.updateMessage = (If(mustUpdateTaxCode, "Tax code updated. ", "") & If(mustUpdateEntity, "Entity use code updated.", "")).Trim()
             Catch ex As Exception
                 Global.Avatax.Logger.Ex(ex, "BpAddressTaxCodeEuCodeUpdate", False)
                 item.updateSucceed = False

@@ -10,6 +10,9 @@ Namespace Global.Valrabex.AvataxLogic
             CachedWarehouses.Clear()
         End Sub
 
+        ''' <summary>The freights (OEXD) by expense code: their name (Key) and tax code (Value, U_VALRABEX_TAXCODE); Data.FreightsCacheLoad fills it.</summary>
+        Public Shared ReadOnly CachedFreights As New Dictionary(Of String, KeyValuePair(Of String, String))
+
     End Class
 
 End Namespace

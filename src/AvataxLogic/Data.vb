@@ -107,8 +107,25 @@ Namespace Global.Valrabex.AvataxLogic
             End Try
         End Function
 
+        ''' <summary>Reads the freights (OEXD) into Cache.CachedFreights anew; a failed read is a failed result.</summary>
         Public Function FreightsCacheLoad() As Valrabex.Common.FunctionResult
-            Throw New NotImplementedException("Data.FreightsCacheLoad: the freight cache comes with the reconcile posting issue")
+            Dim result As New Valrabex.Common.FunctionResult
+            Dim rs As SAPbobsCOM.Recordset = Nothing
+            Try
+                rs = Globals.RunQuery("DataFreightsGet")
+                Cache.CachedFreights.Clear()
+                While Not rs.EoF
+                    Cache.CachedFreights(rs.Fields.Item("ExpnsCode").Value.ToString.Trim) = New KeyValuePair(Of String, String)(
+                        rs.Fields.Item("ExpnsName").Value.ToString.Trim, rs.Fields.Item("TaxCode").Value.ToString.Trim)
+                    rs.MoveNext()
+                End While
+                result.SetSucceed()
+            Catch ex As Exception
+                result.SetFailed("Loading the freights failed: " & ex.Message)
+            Finally
+                Globals.ReleaseObject(rs)
+            End Try
+            Return result
         End Function
 
     End Module

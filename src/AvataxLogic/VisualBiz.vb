@@ -39,7 +39,12 @@ Namespace Global.Valrabex.AvataxLogic
             Dim method = If(previewOnly, "Preview", If(isFormDataEvent, "Record", If(placeTax, "Calculate", "Document")))
             Try
                 doc = DocumentRead(form, isCancelInvoice)
-                If doc.Lines.Count = 0 Then Throw New InvalidOperationException("The document has no lines to calculate")
+                If doc.Lines.Count = 0 Then
+                    ' Nothing to calculate (no lines, or only the tax line): the document goes on as it is.
+                    Global.Avatax.AvataxCommonBiz.SetStatusBarMessage("AvaTax: the document has no lines to calculate", "warning", "VisualBiz")
+                    result.SetSucceed()
+                    Return result
+                End If
                 Dim client = AvataxCommon.AvataxClientGet()
                 If Not client.succeed Then Throw New InvalidOperationException(client.error)
                 request = TaxBiz.TransactionRequestBuild(doc, TaxBiz.TransactionTypeGet(doc, isFormDataEvent), isFormDataEvent AndAlso AvataxSettings.PostAsCommittedOrUncommitted = "C")
@@ -196,7 +201,11 @@ Namespace Global.Valrabex.AvataxLogic
             For Each l In doc.Lines.Where(Function(x) Not x.IsFreight)
                 Dim r = result(l)
                 LineTaxFieldsSet(matrix, l.Index + 1, r, s)
-                If external Then
+                If external AndAlso r.tax = 0 AndAlso AvataxSettings.ExemptTaxCode <> "" Then
+                    ' A line without tax (exempt, not taxable) takes the settings' exempt tax code, with no jurisdictions.
+                    Cell(matrix, "160", l.Index + 1, AvataxSettings.ExemptTaxCode)
+                    Cell(matrix, "VatSum", l.Index + 1, 0D)
+                ElseIf external Then
                     Cell(matrix, "160", l.Index + 1, AvataxSettings.ExternalTaxCode)
                     Cell(matrix, "VatSum", l.Index + 1, s * r.tax)
                     Dim lineNum = lines.GetValue("LineNum", l.Index).Trim

@@ -27,7 +27,7 @@ Namespace SAPbouiCOM
         End Function
     End Class
 
-    Public Class Application
+    Partial Public Class Application
         ''' <summary>The Application of the last Connect (the one the typed commands act on).</summary>
         Friend Shared Current As Application
 

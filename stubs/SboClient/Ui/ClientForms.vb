@@ -85,6 +85,7 @@ Namespace SAPbouiCOM
             End If
             counter += 1
             Dim f = FormXml.Build(app, def, "F_" & counter)
+            ClientDocuments.Built(f)
             If Not app.RaiseItemEvent(f.NewEvent(BoEventTypes.et_FORM_LOAD, True)) Then
                 app.Forms.Discard(f)
                 Return Nothing

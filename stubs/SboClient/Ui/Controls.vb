@@ -47,6 +47,7 @@ Namespace SAPbouiCOM
         Friend Sub Changed()
             Dim f = Item.Form
             If Item.AffectsFormMode AndAlso f.Mode = BoFormMode.fm_OK_MODE Then f.Mode = BoFormMode.fm_UPDATE_MODE
+            ClientDocuments.Changed(Me)
         End Sub
     End Class
 
@@ -198,11 +199,16 @@ Namespace SAPbouiCOM
         Friend Group As New List(Of OptionBtn)
 
         ''' <summary>Bound: the bound field holds this button's ValOn (the buttons of a group share one
-        ''' field, each with its own ValOn). Unbound: choosing one clears the others of its group.</summary>
+        ''' field, each with its own ValOn). Unbound: choosing one clears the others of its group. A group
+        ''' remembers its choice too, for a field that holds no value of the group (one user data source
+        ''' bound to the buttons of several groups holds the last choice of any of them).</summary>
         Public Property Selected As Boolean
             Get
                 Using UiGate.Hold()
-                    If DataBind.DataBound Then Return BoundValue = ValOn
+                    If DataBind.DataBound Then
+                        Dim v = BoundValue
+                        If v = ValOn OrElse Group.Any(Function(o) o.ValOn = v) Then Return v = ValOn
+                    End If
                     Return LocalValue = "Y"
                 End Using
             End Get
@@ -210,10 +216,11 @@ Namespace SAPbouiCOM
                 Using UiGate.Hold()
                     If v Then
                         For Each o In Group
-                            If o IsNot Me AndAlso Not o.DataBind.DataBound Then o.LocalValue = ""
+                            If o IsNot Me Then o.LocalValue = ""
                         Next
                     End If
                     If DataBind.DataBound Then
+                        LocalValue = If(v, "Y", "")
                         If v Then BoundValue = ValOn
                     ElseIf LocalValue <> If(v, "Y", "") Then
                         LocalValue = If(v, "Y", "")

@@ -139,7 +139,7 @@ Namespace SAPbouiCOM
         End Sub
 
         ''' <summary>&lt;DataTable Uid&gt;&lt;Columns&gt;&lt;Column Uid Type MaxLength/&gt;…&lt;/Columns&gt;&lt;Rows&gt;&lt;Row&gt;
-        ''' &lt;Cell&gt;&lt;ColumnUid/&gt;&lt;Value/&gt;&lt;/Cell&gt;…&lt;/Row&gt;…&lt;/Rows&gt;&lt;/DataTable&gt;; dates as yyyyMMdd.</summary>
+        ''' &lt;Cells&gt;&lt;Cell&gt;&lt;ColumnUid/&gt;&lt;Value/&gt;&lt;/Cell&gt;…&lt;/Cells&gt;&lt;/Row&gt;…&lt;/Rows&gt;&lt;/DataTable&gt;; dates as yyyyMMdd.</summary>
         Public Function GetAsXML() As String
             Using UiGate.Hold()
                 Return AsXml()
@@ -159,7 +159,7 @@ Namespace SAPbouiCOM
             Next
             Dim rs = root.AppendChild(doc.CreateElement("Rows"))
             For Each r In Data
-                Dim row = rs.AppendChild(doc.CreateElement("Row"))
+                Dim row = rs.AppendChild(doc.CreateElement("Row")).AppendChild(doc.CreateElement("Cells"))
                 For i = 0 To Cols.Count - 1
                     Dim cell = row.AppendChild(doc.CreateElement("Cell"))
                     cell.AppendChild(doc.CreateElement("ColumnUid")).InnerText = Cols(i).Name

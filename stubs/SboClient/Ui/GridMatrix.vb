@@ -55,11 +55,12 @@ Namespace SAPbouiCOM
             End Get
         End Property
 
-        ''' <summary>The grid column of a data table column (by name or index).</summary>
+        ''' <summary>The grid column of a data table column (by name or index), or the row headers ("RowsHeader",
+        ''' not counted in Count).</summary>
         Public Function Item(index As Object) As GridColumn
             Using UiGate.Hold()
                 If grid.DataTable Is Nothing Then Throw New InvalidOperationException("Grid " & grid.Item.UniqueID & ": no data table")
-                Dim name = grid.DataTable.Columns.Item(index).Name
+                Dim name = If(TypeOf index Is String AndAlso CStr(index) = "RowsHeader", "RowsHeader", grid.DataTable.Columns.Item(index).Name)
                 Dim c As GridColumn = Nothing
                 If Not cache.TryGetValue(name, c) Then
                     c = New EditTextColumn(name)

@@ -46,6 +46,7 @@ Namespace SAPbouiCOM
             Add("enter", "enter <form> <item>", "presses Enter in an item (et_KEY_DOWN, CharPressed 13)", AddressOf CmdEnter)
             Add("close", "close <form>", "closes a form (et_FORM_CLOSE, et_FORM_UNLOAD)", AddressOf CmdClose)
             Add("wait", "wait [seconds]", "waits until the add-on's background work has ended (at most 60 s or the seconds)", AddressOf CmdWait)
+            Add("servicelayer", "servicelayer [<uri>|stop]", "starts (at http://localhost:<port>/<path>/) or stops the service layer stand-in", Sub(args, rest) ServiceLayerStandIn.ServiceLayer.Command(args))
         End Sub
 
         ''' <summary>Registers a command.</summary>

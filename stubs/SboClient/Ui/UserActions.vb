@@ -54,6 +54,7 @@ Namespace SAPbouiCOM
                 Case BoFormItemTypes.it_CHECK_BOX : action = Sub() CType(it.Specific, CheckBox).Checked = Not CType(it.Specific, CheckBox).Checked
                 Case BoFormItemTypes.it_OPTION_BUTTON : action = Sub() CType(it.Specific, OptionBtn).Selected = True
             End Select
+            If action Is Nothing Then action = ClientDocuments.ItemAction(it)
             Around(f, BoEventTypes.et_ITEM_PRESSED, it.UniqueID, action)
         End Sub
 
@@ -124,7 +125,7 @@ Namespace SAPbouiCOM
         End Sub
 
         ''' <summary>Clicks the row headers of grid rows (0-based, comma separated): et_ITEM_PRESSED with ColUID
-        ''' "RowsHeader" around each (ms_Auto keeps one row selected, other modes add rows).</summary>
+        ''' "RowsHeader" around each (ms_Single keeps one row selected, ms_Auto adds rows).</summary>
         Private Shared Sub SelectRows(it As Item, rows As String)
             Dim g = CType(it.Specific, Grid)
             g.Rows.SelectedRows.Clear()
@@ -132,7 +133,7 @@ Namespace SAPbouiCOM
                 Dim r = Integer.Parse(part.Trim(), CultureInfo.InvariantCulture)
                 If r < 0 OrElse r >= g.Rows.Count Then Throw New ArgumentException("grid " & it.UniqueID & " has no row " & r)
                 Around(it.Form, BoEventTypes.et_ITEM_PRESSED, it.UniqueID, Sub()
-                                                                              If g.SelectionMode = BoMatrixSelect.ms_Auto Then g.Rows.SelectedRows.Clear()
+                                                                              If g.SelectionMode = BoMatrixSelect.ms_Single Then g.Rows.SelectedRows.Clear()
                                                                               g.Rows.SelectedRows.Add(r)
                                                                           End Sub, "RowsHeader", r)
             Next
@@ -239,20 +240,22 @@ Namespace SAPbouiCOM
         ''' opens the linked record when client-forms.xml holds a form of the column's object type.</summary>
         Friend Shared Sub Link(it As Item, column As String, row As Integer)
             CheckReachable(it)
+            If TypeOf it.Specific Is Grid AndAlso (row < 0 OrElse row >= CType(it.Specific, Grid).Rows.Count) Then Throw New ArgumentException("grid " & it.UniqueID & " has no row " & row)
+            If Not TypeOf it.Specific Is Matrix AndAlso Not TypeOf it.Specific Is Grid Then Throw New InvalidOperationException("item " & it.UniqueID & " is no matrix or grid")
+            ' The column's object type is read after the before event (the add-on may set it there).
             Dim objectType = "", key = ""
-            If TypeOf it.Specific Is Matrix Then
-                Dim col = CType(it.Specific, Matrix).Columns.Item(column)
-                objectType = col.LinkedObjectType
-                key = col.Cells.Item(row).Value
-            ElseIf TypeOf it.Specific Is Grid Then
-                Dim g = CType(it.Specific, Grid)
-                If row < 0 OrElse row >= g.Rows.Count Then Throw New ArgumentException("grid " & it.UniqueID & " has no row " & row)
-                objectType = CType(g.Columns.Item(column), EditTextColumn).LinkedObjectType
-                key = DataTable.AsText(g.DataTable.GetValue(column, g.GetDataTableRowIndex(row)))
-            Else
-                Throw New InvalidOperationException("item " & it.UniqueID & " is no matrix or grid")
-            End If
-            If Not Around(it.Form, BoEventTypes.et_MATRIX_LINK_PRESSED, it.UniqueID, Nothing, column, row) Then Return
+            Dim read As Action = Sub()
+                                     If TypeOf it.Specific Is Matrix Then
+                                         Dim col = CType(it.Specific, Matrix).Columns.Item(column)
+                                         objectType = col.LinkedObjectType
+                                         key = col.Cells.Item(row).Value
+                                     Else
+                                         Dim g = CType(it.Specific, Grid)
+                                         objectType = CType(g.Columns.Item(column), EditTextColumn).LinkedObjectType
+                                         key = DataTable.AsText(g.DataTable.GetValue(column, g.GetDataTableRowIndex(row)))
+                                     End If
+                                 End Sub
+            If Not Around(it.Form, BoEventTypes.et_MATRIX_LINK_PRESSED, it.UniqueID, read, column, row) Then Return
             Dim def = ClientForms.Definitions().Values.FirstOrDefault(Function(d) objectType <> "" AndAlso d.GetAttribute("ObjectType") = objectType)
             If def Is Nothing Then
                 Console.WriteLine("link arrow {0} {1} row {2}: object {3} key {4} (no client form of that object to open)", it.UniqueID, column, row, objectType, key)
