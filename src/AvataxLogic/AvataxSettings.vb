@@ -115,10 +115,11 @@ Namespace Global.Valrabex.AvataxLogic
                     ShipEasyFreight = F(rs, "U_shEasyFreight")
                     VATEuropeEnabled = F(rs, "U_vateuroen") = "Y"
                     ExternalTaxAuthorities.Clear()
-                    For Each j In {"ctr", "sta", "cou", "cty", "spc"}
-                        Dim type = {Avalara.AvaTax.RestClient.JurisdictionType.Country, Avalara.AvaTax.RestClient.JurisdictionType.State, Avalara.AvaTax.RestClient.JurisdictionType.County,
-                                    Avalara.AvaTax.RestClient.JurisdictionType.City, Avalara.AvaTax.RestClient.JurisdictionType.Special}(Array.IndexOf({"ctr", "sta", "cou", "cty", "spc"}, j))
-                        ExternalTaxAuthorities(type) = New KeyValuePair(Of String, Integer)(F(rs, "U_extax" & j).Split({" -- "}, StringSplitOptions.None)(0), CInt(Val(F(rs, "U_extax" & j & "t"))))
+                    Dim jurisdictions = {Avalara.AvaTax.RestClient.JurisdictionType.Country, Avalara.AvaTax.RestClient.JurisdictionType.State,
+                        Avalara.AvaTax.RestClient.JurisdictionType.County, Avalara.AvaTax.RestClient.JurisdictionType.City, Avalara.AvaTax.RestClient.JurisdictionType.Special}
+                    Dim fields = {"ctr", "sta", "cou", "cty", "spc"}
+                    For i = 0 To fields.Length - 1
+                        ExternalTaxAuthorities(jurisdictions(i)) = New KeyValuePair(Of String, Integer)(F(rs, "U_extax" & fields(i)).Split({" -- "}, StringSplitOptions.None)(0), CInt(Val(F(rs, "U_extax" & fields(i) & "t"))))
                     Next
                     CalcButtonTopItem = F(rs, "U_cbtopof")
                     CalcButtonTopDistance = CInt(Val(F(rs, "U_cbtopdi")))

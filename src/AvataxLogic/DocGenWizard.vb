@@ -13,6 +13,15 @@ Namespace Global.Valrabex.AvataxLogic
         ''' (its "flag" set to 1) leaves the documents not yet added.
         ''' </summary>
         Public Sub Process(target As DocGenTargetModel, data As DocGenProcessModel)
+            Create(target, data, AddressOf AddDocument)
+        End Sub
+
+        ''' <summary>Adds one planned document: True with its DocEntry and DocNum, else False with the reason.</summary>
+        Friend Delegate Function DocumentAdder(d As DocGenTargetDocument, ByRef docEntry As Integer, ByRef docNum As Integer, ByRef message As String) As Boolean
+
+        ''' <summary>The run, adding each planned document with <paramref name="add"/> (the DI API here, the service
+        ''' layer in DocGenWizardServiceLayer); what follows the add goes through the DI API either way.</summary>
+        Friend Shared Sub Create(target As DocGenTargetModel, data As DocGenProcessModel, add As DocumentAdder)
             Status(data, "Reading the base documents...")
             Dim docs = DocGenDocumentBuilder.Build(target, data, data.BaseDocs)
             For i = 0 To docs.Count - 1
@@ -25,7 +34,7 @@ Namespace Global.Valrabex.AvataxLogic
                 End If
                 Status(data, "Creating document " & (i + 1) & " of " & docs.Count & "...")
                 Dim docEntry As Integer, docNum As Integer, message As String = ""
-                If AddDocument(d, docEntry, docNum, message) Then
+                If add(d, docEntry, docNum, message) Then
                     For Each s In d.Sources
                         s.ProcessSucceed = True
                         s.TargetDocEntry = docEntry
@@ -134,7 +143,7 @@ Namespace Global.Valrabex.AvataxLogic
             End Try
         End Function
 
-        Private Shared Sub Status(data As DocGenProcessModel, text As String)
+        Friend Shared Sub Status(data As DocGenProcessModel, text As String)
             Try
                 If data.LabelStatus IsNot Nothing Then data.LabelStatus.Caption = text
             Catch
