@@ -1,39 +1,16 @@
-' The document wizard's options for one service-layer run and the base documents it copies.
+' The document wizard's options for one service-layer run (the standard run's options) and the base documents it copies.
 Imports Valrabex.AvataxLogic.Models
 
 Namespace Global.Valrabex.AvataxLogic
 
     Public Class DocGenProcessModelServiceLayer
-        Public Property AddCaption As Boolean
-        Public Property PreventLinesQtyZero As Boolean
-        Public Property UpdateUDFsFromBaseDocs As Boolean
-        Public Property CloseBaseDocs As Boolean
-        Public Property DeleteDraft As Boolean
-        Public Property CopyAvataxFreights As Boolean
+        Inherits DocGenProcessModel
 
-        ''' <summary>Optional consolidation: the four fields to group the base documents by.</summary>
-        Public Property ConsolidateOptional As Boolean
-        Public Property Consby1 As String
-        Public Property Consby2 As String
-        Public Property Consby3 As String
-        Public Property Consby4 As String
-        Public Property ConsolidateDefault As Boolean
-        Public Property ConsolidateShipTo As Boolean
-        Public Property ConsolidateBP As Boolean
-        Public Property NoConsBlank As Boolean
-        Public Property ConsolidateNumAtCard As Boolean
-        Public Property ConsolidateUdfToFreight As Boolean
-        Public Property ConsolidateUdfToFreight_UDF As String
-        Public Property ConsolidateUdfToFreight_FreightCode As String
-        Public Property ConsolidateUdfToFreight2 As Boolean
-        Public Property ConsolidateUdfToFreight_UDF2 As String
-        Public Property ConsolidateUdfToFreight_FreightCode2 As String
-
-        ''' <summary>The wizard form, its selection grid's table and its progress label.</summary>
+        ''' <summary>The wizard form and its selection grid's table.</summary>
         Public Property form As SAPbouiCOM.Form
         Public Property dt As SAPbouiCOM.DataTable
-        Public Property LabelStatus As SAPbouiCOM.StaticText
-        Public Property BaseDocs As New List(Of DocGenBaseDocModelServiceLayer)
+        ''' <summary>The base documents by their object name; the standard run's models go in MyBase.BaseDocs.</summary>
+        Public Shadows Property BaseDocs As New List(Of DocGenBaseDocModelServiceLayer)
     End Class
 
 End Namespace

@@ -27,11 +27,7 @@ Namespace Global.Valrabex.AvataxLogic
 
         Private Sub Run(target As DocGenTargetModel, data As DocGenProcessModelServiceLayer)
             Me.data = data
-            Dim options As New DocGenProcessModel
-            For Each p In GetType(DocGenProcessModel).GetProperties()
-                Dim q = GetType(DocGenProcessModelServiceLayer).GetProperty(p.Name)
-                If q IsNot Nothing AndAlso p.Name <> "BaseDocs" Then p.SetValue(options, q.GetValue(data))
-            Next
+            Dim options As DocGenProcessModel = data
             For Each b In data.BaseDocs
                 Dim kind As SAPbobsCOM.BoObjectTypes
                 If Not [Enum].TryParse(If(b.DocType, ""), kind) Then
