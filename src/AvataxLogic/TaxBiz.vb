@@ -110,22 +110,111 @@ Namespace Global.Valrabex.AvataxLogic
             Return result
         End Function
 
-        ''' <summary>returnObject: the AuditTransactionModel of the document.</summary>
+        ''' <summary>returnObject: the AuditTransactionModel of the document's transaction; a failed result when the service has none.</summary>
         Public Shared Function AuditDocument(companyCode As String, documentCode As String, docType As DocumentType, client As AvaTaxClient) As FunctionResult
-            Throw New NotImplementedException("TaxBiz.AuditDocument: comes with the reconcile issue")
+            Dim result As New FunctionResult
+            Try
+                result.SetSucceed(CObj(client.AuditTransaction(companyCode, documentCode, docType)))
+            Catch ex As Exception
+                result.SetFailed(ex)
+            End Try
+            Return result
         End Function
 
+        ''' <summary>
+        ''' Recalculates the ERP document (read by DocEntry and object type) and replaces its transaction in the service,
+        ''' keeping the code; committed when commit is "C"; the document's tax UDF as AddTaxToUdfReconcile says. The service
+        ''' always recalculates (recalculate is True at the only caller).
+        ''' </summary>
         Public Shared Function AdjustTransaction(docEntry As Integer, sapDocType As SAPbobsCOM.BoObjectTypes, documentCode As String, recalculate As Boolean, commit As String, cancelInvoice As Boolean, usePaymentDate As Boolean, client As AvaTaxClient) As FunctionResult
-            Throw New NotImplementedException("TaxBiz.AdjustTransaction: comes with the reconcile issue")
+            Return DocumentSend(docEntry, sapDocType, documentCode, cancelInvoice, AvataxSettings.AddTaxToUdfReconcile, commit, usePaymentDate, client, True)
         End Function
 
-        ''' <summary>returnObject: a text telling what was done.</summary>
+        ''' <summary>
+        ''' Records the ERP document (read by DocEntry and object type) with the service as the document-tax job records it
+        ''' after an add: committed when commit is "C", dated its last payment when usePaymentDate and it has one; writes the
+        ''' tax into the document's U_VALRABEX_TAXSATAX when addTaxToUdf. returnObject: a text telling what was done.
+        ''' </summary>
         Public Shared Function ReconcileDocument(docEntry As Integer, sapDocType As SAPbobsCOM.BoObjectTypes, documentCode As String, cancelInvoice As Boolean, addTaxToUdf As Boolean, commit As String, usePaymentDate As Boolean, client As AvaTaxClient) As FunctionResult
-            Throw New NotImplementedException("TaxBiz.ReconcileDocument: comes with the reconcile issue")
+            Return DocumentSend(docEntry, sapDocType, documentCode, cancelInvoice, addTaxToUdf, commit, usePaymentDate, client, False)
         End Function
 
+        ''' <summary>Commits the document's transaction; the service refuses an unknown one. returnObject: the TransactionModel.</summary>
         Public Shared Function CommitTransaction(docEntry As Integer, sapDocType As SAPbobsCOM.BoObjectTypes, documentCode As String, cancelInvoice As Boolean, client As AvaTaxClient) As FunctionResult
-            Throw New NotImplementedException("TaxBiz.CommitTransaction: comes with the reconcile issue")
+            Dim result As New FunctionResult
+            Try
+                Dim key = DocumentKeyGet(sapDocType, documentCode, cancelInvoice)
+                result.SetSucceed(CObj(client.CommitTransaction(AvataxSettings.CompanyCode, TransactionCodeGet(key), TransactionTypeGet(key, True))))
+            Catch ex As Exception
+                result.SetFailed(ex)
+            End Try
+            Return result
+        End Function
+
+        ' Reconcile (adjust False) or adjust (True) one ERP document; one log record either way.
+        Private Shared Function DocumentSend(docEntry As Integer, sapDocType As SAPbobsCOM.BoObjectTypes, documentCode As String, cancelInvoice As Boolean, addTaxToUdf As Boolean, commit As String, usePaymentDate As Boolean, client As AvaTaxClient, adjust As Boolean) As FunctionResult
+            Dim result As New FunctionResult
+            Dim doc As TaxDocumentModel = Nothing
+            Dim request As CreateTransactionModel = Nothing
+            Dim t As TransactionModel = Nothing
+            Try
+                doc = DocumentFromDatabase(docEntry, sapDocType, documentCode, cancelInvoice, usePaymentDate)
+                If doc.Lines.Count = 0 Then Throw New InvalidOperationException("The document has no lines to calculate")
+                request = TransactionRequestBuild(doc, TransactionTypeGet(doc, True), If(commit, "").Trim.ToUpper = "C")
+                t = If(adjust, client.AdjustTransaction(request.companyCode, request.code, request.type, request), client.CreateTransaction(request))
+                Dim tax = doc.Sign * t.totalTax
+                If addTaxToUdf Then
+                    Globals.ReleaseObject(Globals.RunQuery("TaxBizTaxUdfUpdate", Data.SapFormGetMainDatatable(doc.FormType), tax.ToString(Globalization.CultureInfo.InvariantCulture), docEntry))
+                End If
+                result.SetSucceed(CObj(String.Format(Globalization.CultureInfo.InvariantCulture, "Document {0} as {1} ({2}), tax {3:0.00}{4}.",
+                    If(adjust, "adjusted", "posted"), request.code, t.status, tax, If(addTaxToUdf, ", written to the document", ""))))
+            Catch ex As Exception
+                Global.Avatax.Logger.Ex(ex, "TaxBiz." & If(adjust, "AdjustTransaction", "ReconcileDocument"), False)
+                result.SetFailed(ex)
+            End Try
+            CalculationLog(doc, request, t, result.error, If(adjust, "Adjust", "Reconcile"))
+            Return result
+        End Function
+
+        ''' <summary>The document's key (form type of its object type, DocNum, return, cancellation), enough for its code and type in the service.</summary>
+        Private Shared Function DocumentKeyGet(sapDocType As SAPbobsCOM.BoObjectTypes, documentCode As String, cancelInvoice As Boolean) As TaxDocumentModel
+            Dim formType As String
+            Select Case sapDocType
+                Case SAPbobsCOM.BoObjectTypes.oInvoices : formType = "133"
+                Case SAPbobsCOM.BoObjectTypes.oCreditNotes : formType = "179"
+                Case SAPbobsCOM.BoObjectTypes.oDownPayments : formType = "65300"
+                Case Else : Throw New ArgumentException("Documents of object type " & CInt(sapDocType) & " are not reconciled")
+            End Select
+            Return New TaxDocumentModel With {.FormType = formType, .DocNum = documentCode, .IsCancel = cancelInvoice, .IsReturn = formType = "179"}
+        End Function
+
+        ''' <summary>
+        ''' The ERP document by DocEntry and object type, read from its tables (header, lines, freight rows, addresses) and
+        ''' built as VisualBiz builds a form's document, with warehouses and freights from Cache; its code is documentCode
+        ''' and, with usePaymentDate, its date that of its last payment (when it has one).
+        ''' </summary>
+        Private Shared Function DocumentFromDatabase(docEntry As Integer, sapDocType As SAPbobsCOM.BoObjectTypes, documentCode As String, cancelInvoice As Boolean, usePaymentDate As Boolean) As TaxDocumentModel
+            Dim key = DocumentKeyGet(sapDocType, documentCode, cancelInvoice)
+            Dim table = Data.SapFormGetMainDatatable(key.FormType)
+            Dim stem = table.Substring(1)
+            Dim sets As New List(Of SAPbobsCOM.Recordset)
+            Try
+                For Each t In {table, stem & "1", stem & "3", stem & "12"}
+                    sets.Add(Globals.RunQuery("TaxBizDocumentRecordsGet", t, docEntry, If(t = table OrElse t = stem & "12", "DocEntry", "LineNum")))
+                Next
+                If sets(0).RecordCount = 0 Then Throw New InvalidOperationException(table & " holds no document " & docEntry)
+                Dim doc = VisualBiz.DocumentBuild(key.FormType, cancelInvoice, New TaxDocumentRecords(sets(0)), New TaxDocumentRecords(sets(1)),
+                                                  New TaxDocumentRecords(sets(2)), New TaxDocumentRecords(sets(3)), True)
+                doc.DocNum = documentCode
+                If usePaymentDate Then
+                    sets.Add(Globals.RunQuery("TaxBizPaymentDateGet", docEntry, CStr(CInt(sapDocType))))
+                    Dim paid = CDate(sets(4).Fields.Item("PaymentDate").Value)
+                    If paid.Year > 2000 Then doc.DocDate = paid
+                End If
+                Return doc
+            Finally
+                sets.ForEach(AddressOf Globals.ReleaseObject)
+            End Try
         End Function
 
     End Class

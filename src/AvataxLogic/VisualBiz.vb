@@ -82,8 +82,17 @@ Namespace Global.Valrabex.AvataxLogic
             Dim freight = Global.Avatax.AvataxCommonBiz.GetDataSource(form, "freight")
             Dim address = Global.Avatax.AvataxCommonBiz.GetDataSource(form, "address")
             If head Is Nothing OrElse lines Is Nothing Then Throw New InvalidOperationException("Form " & form.TypeEx & " holds no sales document")
+            Return DocumentBuild(form.TypeEx, isCancel, head, lines, freight, address, False)
+        End Function
+
+        ''' <summary>
+        ''' The document from its records (header, lines, freight rows, ship-to address), each offering GetValue(field, record)
+        ''' as text and Size: a form's DB data sources, or TaxDocumentRecords read from the database (TaxBiz's reconcile,
+        ''' which sets useCache: warehouses and freights then come from Cache).
+        ''' </summary>
+        Friend Shared Function DocumentBuild(formType As String, isCancel As Boolean, head As Object, lines As Object, freight As Object, address As Object, useCache As Boolean) As TaxDocumentModel
             Dim doc As New TaxDocumentModel With {
-                .FormType = form.TypeEx, .IsCancel = isCancel, .IsReturn = {"179", "180", "234234567"}.Contains(form.TypeEx),
+                .FormType = formType, .IsCancel = isCancel, .IsReturn = {"179", "180", "234234567"}.Contains(formType),
                 .DocEntry = CInt(Num(head.GetValue("DocEntry", 0))), .DocNum = head.GetValue("DocNum", 0).Trim, .CardCode = head.GetValue("CardCode", 0).Trim,
                 .ShipToCode = head.GetValue("ShipToCode", 0).Trim, .Currency = head.GetValue("DocCur", 0).Trim, .DocDate = Date.Today}
             Dim docDate = head.GetValue("DocDate", 0).Trim
@@ -143,12 +152,17 @@ Namespace Global.Valrabex.AvataxLogic
                     Dim l As New TaxDocumentLineModel With {
                         .Number = "F" & (doc.Lines.Where(Function(x) x.IsFreight).Count() + 1), .IsFreight = True, .Index = i, .ItemCode = code,
                         .ServiceItemCode = "FREIGHT", .Quantity = 1, .Amount = amount, .TaxCode = freight.GetValue("U_VALRABEX_TAXCODE", i).Trim}
-                    rs = Globals.RunQuery("TaxBizFreightTaxCodeGet", CInt(Num(code)))
-                    If rs.RecordCount > 0 Then
-                        If l.TaxCode = "" Then l.TaxCode = Text(rs, "TaxCode")
-                        l.Description = Text(rs, "ExpnsName")
+                    If useCache AndAlso Cache.CachedFreights.ContainsKey(code) Then
+                        If l.TaxCode = "" Then l.TaxCode = Cache.CachedFreights(code).Value
+                        l.Description = Cache.CachedFreights(code).Key
+                    Else
+                        rs = Globals.RunQuery("TaxBizFreightTaxCodeGet", CInt(Num(code)))
+                        If rs.RecordCount > 0 Then
+                            If l.TaxCode = "" Then l.TaxCode = Text(rs, "TaxCode")
+                            l.Description = Text(rs, "ExpnsName")
+                        End If
+                        Globals.ReleaseObject(rs)
                     End If
-                    Globals.ReleaseObject(rs)
                     doc.Lines.Add(l)
                 Next
             End If
@@ -156,13 +170,16 @@ Namespace Global.Valrabex.AvataxLogic
             ' Ship-from: the warehouse of the first line, when it has an address.
             Dim first = doc.Lines.FirstOrDefault(Function(x) Not x.IsFreight)
             Dim whs = If(first Is Nothing OrElse service, "", lines.GetValue("WhsCode", first.Index).Trim)
-            If whs <> "" Then
+            If useCache AndAlso Cache.CachedWarehouses.ContainsKey(whs) Then
+                doc.ShipFrom = Cache.CachedWarehouses(whs)
+            ElseIf whs <> "" Then
                 rs = Globals.RunQuery("TaxBizWarehouseAddressGet", whs)
                 If rs.RecordCount > 0 AndAlso Text(rs, "ZipCode") <> "" Then
                     doc.ShipFrom = New AvataxAddressRequestModel With {
                         .Line1 = Text(rs, "Street"), .City = Text(rs, "City"), .Region = Text(rs, "State"), .PostalCode = Text(rs, "ZipCode"), .Country = Text(rs, "Country")}
                 End If
                 Globals.ReleaseObject(rs)
+                If useCache Then Cache.CachedWarehouses(whs) = doc.ShipFrom
             End If
             Return doc
         End Function
