@@ -61,10 +61,11 @@ Namespace Avalara.AvaTax.RestClient
             Return String.Join(" ", words)
         End Function
 
-        ''' <summary>The rows of tax-rates.csv (upper case), without its header.</summary>
-        Private Shared Function AddressPlaces() As List(Of String())
+        ''' <summary>The rows of tax-rates.csv (upper case), without its comment and header lines: country, region, postal
+        ''' code, county, city, state/county/city/special rates, special name, latitude, longitude.</summary>
+        Friend Shared Function AddressPlaces() As List(Of String())
             Dim file = Path.Combine(Path.GetDirectoryName(GetType(AvaTaxClient).Assembly.Location), "tax-rates.csv")
-            Return IO.File.ReadAllLines(file).Skip(1).Where(Function(l) l.Trim() <> "").
+            Return IO.File.ReadAllLines(file).Where(Function(l) l.Trim() <> "" AndAlso Not l.StartsWith("#")).Skip(1).
                 Select(Function(l) l.Split(","c).Select(Function(v) v.Trim().ToUpperInvariant()).ToArray()).ToList()
         End Function
 

@@ -142,30 +142,17 @@ Namespace Avalara.AvaTax.RestClient
             Dim region = If(address.region, "").Trim().ToUpperInvariant()
             Dim zip = If(address.postalCode, "").Trim()
             If zip.Length > 5 Then zip = zip.Substring(0, 5)
-            Dim file = Path.Combine(Path.GetDirectoryName(GetType(AvaTaxClient).Assembly.Location), "tax-rates.csv")
-            Dim lines = IO.File.ReadAllLines(file)
-            Dim head = lines(0).Split(","c).Select(Function(h) h.Trim()).ToList()
-            Dim row As String() = Nothing
-            For Each l In lines.Skip(1)
-                Dim v = l.Split(","c).Select(Function(x) x.Trim()).ToArray()
-                If v.Length < head.Count Then Continue For
-                If v(head.IndexOf("country")).ToUpperInvariant() = country AndAlso v(head.IndexOf("region")).ToUpperInvariant() = region AndAlso
-                   v(head.IndexOf("postalCode")) = zip Then
-                    row = v
-                    Exit For
-                End If
-            Next
+            Dim row = AddressPlaces().FirstOrDefault(Function(p) p(0) = country AndAlso p(1) = region AndAlso p(2) = zip)
             If row Is Nothing Then
                 Throw New AvaTaxError("JurisdictionNotFoundError: Unable to determine the taxing jurisdictions for the address " &
                                       If(address.line1, "") & ", " & If(address.city, "") & ", " & region & " " & If(address.postalCode, "") & ", " & country)
             End If
-            Dim col = Function(name As String) row(head.IndexOf(name))
-            Dim rate = Function(name As String) Decimal.Parse(col(name), CultureInfo.InvariantCulture)
+            Dim rate = Function(i As Integer) Decimal.Parse(row(i), CultureInfo.InvariantCulture)
             Dim result As New List(Of TransactionJurisdiction) From {
-                New TransactionJurisdiction With {.Type = JurisdictionType.State, .Code = region, .Name = region, .Rate = rate("stateRate")}}
-            If rate("countyRate") <> 0 Then result.Add(New TransactionJurisdiction With {.Type = JurisdictionType.County, .Code = col("county"), .Name = col("county"), .Rate = rate("countyRate")})
-            If rate("cityRate") <> 0 Then result.Add(New TransactionJurisdiction With {.Type = JurisdictionType.City, .Code = col("city"), .Name = col("city"), .Rate = rate("cityRate")})
-            If rate("specialRate") <> 0 Then result.Add(New TransactionJurisdiction With {.Type = JurisdictionType.Special, .Code = col("specialName"), .Name = col("specialName"), .Rate = rate("specialRate")})
+                New TransactionJurisdiction With {.Type = JurisdictionType.State, .Code = region, .Name = region, .Rate = rate(5)}}
+            If rate(6) <> 0 Then result.Add(New TransactionJurisdiction With {.Type = JurisdictionType.County, .Code = row(3), .Name = row(3), .Rate = rate(6)})
+            If rate(7) <> 0 Then result.Add(New TransactionJurisdiction With {.Type = JurisdictionType.City, .Code = row(4), .Name = row(4), .Rate = rate(7)})
+            If rate(8) <> 0 Then result.Add(New TransactionJurisdiction With {.Type = JurisdictionType.Special, .Code = row(9), .Name = row(9), .Rate = rate(8)})
             For Each j In result
                 j.Country = country
                 j.Region = region
