@@ -126,6 +126,7 @@ Partial Public Class frmAvataxDocGenWiz
                             Case "Quotation" : setDoc.DocType = BoObjectTypes.oQuotations
                             Case "Delivery" : setDoc.DocType = BoObjectTypes.oDeliveryNotes
                             Case "Return" : setDoc.DocType = BoObjectTypes.oReturns
+                            Case "A/R Invoice" : setDoc.DocType = BoObjectTypes.oInvoices
                         End Select
 
                         ' This check must stay after the Select Case so that any "Draft…" label
