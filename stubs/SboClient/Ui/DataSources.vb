@@ -18,38 +18,18 @@ Namespace SAPbouiCOM
     End Class
 
     Public Class DataTables
-        Private ReadOnly list As New List(Of DataTable)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return list.Count
-            End Get
-        End Property
+        Inherits KeyedList(Of DataTable)
 
         Public Function Add(uid As String) As DataTable
-            Using UiGate.Hold()
-                If list.Any(Function(x) x.UniqueID = uid) Then Throw New ArgumentException("DataTables.Add: data table " & uid & " already exists")
-                Dim t As New DataTable(uid)
-                list.Add(t)
-                Return t
-            End Using
+            Return AddUnique(uid, "DataTables.Add: data table " & uid & " already exists", Function() New DataTable(uid))
         End Function
 
-        Public Function Item(index As Object) As DataTable
-            Using UiGate.Hold()
-                If TypeOf index Is String Then
-                    Dim t = list.FirstOrDefault(Function(x) x.UniqueID = CStr(index))
-                    If t Is Nothing Then Throw New ArgumentException("DataTables.Item: no data table " & CStr(index))
-                    Return t
-                End If
-                Return list(CInt(index))
-            End Using
+        Protected Overrides Function KeyOf(x As DataTable) As String
+            Return x.UniqueID
         End Function
 
-        Friend Function Has(uid As String) As Boolean
-            Using UiGate.Hold()
-                Return list.Any(Function(x) x.UniqueID = uid)
-            End Using
+        Protected Overrides Function NotFound(key As String) As String
+            Return "DataTables.Item: no data table " & key
         End Function
     End Class
 
@@ -315,39 +295,19 @@ Namespace SAPbouiCOM
     End Class
 
     Public Class DBDataSources
-        Private ReadOnly list As New List(Of DBDataSource)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return list.Count
-            End Get
-        End Property
+        Inherits KeyedList(Of DBDataSource)
 
         Public Function Add(tableName As String) As DBDataSource
-            Using UiGate.Hold()
-                If list.Any(Function(x) x.TableName = tableName) Then Throw New ArgumentException("DBDataSources.Add: " & tableName & " already exists")
-                Dim d As New DBDataSource(tableName)
-                list.Add(d)
-                Return d
-            End Using
+            Return AddUnique(tableName, "DBDataSources.Add: " & tableName & " already exists", Function() New DBDataSource(tableName))
         End Function
 
-        Public Function Item(index As Object) As DBDataSource
-            Using UiGate.Hold()
-                If TypeOf index Is String Then
-                    Dim d = list.FirstOrDefault(Function(x) x.TableName = CStr(index))
-                    If d Is Nothing Then Throw New ArgumentException("DBDataSources.Item: no DB data source " & CStr(index))
-                    Return d
-                End If
-                Return list(CInt(index))
-            End Using
+        Protected Overrides Function KeyOf(x As DBDataSource) As String
+            Return x.TableName
         End Function
 
-        Friend ReadOnly Property All As List(Of DBDataSource)
-            Get
-                Return list
-            End Get
-        End Property
+        Protected Overrides Function NotFound(key As String) As String
+            Return "DBDataSources.Item: no DB data source " & key
+        End Function
     End Class
 
     ''' <summary>Records of one company table (values as text: numbers invariant, dates yyyyMMdd); Query reads
@@ -467,32 +427,18 @@ Namespace SAPbouiCOM
     End Class
 
     Public Class UserDataSources
-        Private ReadOnly list As New List(Of UserDataSource)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return list.Count
-            End Get
-        End Property
+        Inherits KeyedList(Of UserDataSource)
 
         Public Function Add(uid As String, dataType As BoDataType, Optional length As Integer = 0) As UserDataSource
-            Using UiGate.Hold()
-                If list.Any(Function(x) x.UID = uid) Then Throw New ArgumentException("UserDataSources.Add: " & uid & " already exists")
-                Dim u As New UserDataSource(uid, dataType, length)
-                list.Add(u)
-                Return u
-            End Using
+            Return AddUnique(uid, "UserDataSources.Add: " & uid & " already exists", Function() New UserDataSource(uid, dataType, length))
         End Function
 
-        Public Function Item(index As Object) As UserDataSource
-            Using UiGate.Hold()
-                If TypeOf index Is String Then
-                    Dim u = list.FirstOrDefault(Function(x) x.UID = CStr(index))
-                    If u Is Nothing Then Throw New ArgumentException("UserDataSources.Item: no user data source " & CStr(index))
-                    Return u
-                End If
-                Return list(CInt(index))
-            End Using
+        Protected Overrides Function KeyOf(x As UserDataSource) As String
+            Return x.UID
+        End Function
+
+        Protected Overrides Function NotFound(key As String) As String
+            Return "UserDataSources.Item: no user data source " & key
         End Function
     End Class
 

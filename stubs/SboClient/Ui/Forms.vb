@@ -1,33 +1,23 @@
 ' Client stand-in (UI API): open forms and their items, choose-from-lists and query conditions (in memory).
 Namespace SAPbouiCOM
 
+    ''' <summary>The open forms by UniqueID (or by index); Item throws when the form is not open.</summary>
     Public Class Forms
-        Private ReadOnly list As New List(Of Form)
+        Inherits KeyedList(Of Form)
         Private active As Form
         Friend ReadOnly App As Application
 
         Friend Sub New(app As Application)
+            MyBase.New(lockCount:=True)
             Me.App = app
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Using UiGate.Hold()
-                    Return list.Count
-                End Using
-            End Get
-        End Property
+        Protected Overrides Function KeyOf(x As Form) As String
+            Return x.UniqueID
+        End Function
 
-        ''' <summary>An open form by UniqueID (or by index); throws when it is not open.</summary>
-        Public Function Item(index As Object) As Form
-            Using UiGate.Hold()
-                If TypeOf index Is String Then
-                    Dim f = Find(CStr(index))
-                    If f Is Nothing Then Throw New ArgumentException("Forms.Item: form " & CStr(index) & " is not open")
-                    Return f
-                End If
-                Return list(CInt(index))
-            End Using
+        Protected Overrides Function NotFound(key As String) As String
+            Return "Forms.Item: form " & key & " is not open"
         End Function
 
         Public ReadOnly Property ActiveForm As Form
@@ -53,18 +43,6 @@ Namespace SAPbouiCOM
                 Return active
             End Get
         End Property
-
-        Friend ReadOnly Property All As List(Of Form)
-            Get
-                Return list
-            End Get
-        End Property
-
-        Friend Function Find(uid As String) As Form
-            Using UiGate.Hold()
-                Return list.FirstOrDefault(Function(x) x.UniqueID = uid)
-            End Using
-        End Function
 
         ''' <summary>Opens a new (empty) form and makes it the active one; the stand-in's side of opening forms.
         ''' A form whose UniqueID is open already is refused, as in the client.</summary>
@@ -178,48 +156,27 @@ Namespace SAPbouiCOM
         End Function
     End Class
 
+    ''' <summary>A form's items by UniqueID (or index); Item throws when the form has no such item.</summary>
     Public Class Items
-        Private ReadOnly list As New List(Of Item)
+        Inherits KeyedList(Of Item)
         Friend ReadOnly Form As Form
 
         Friend Sub New(form As Form)
+            MyBase.New(lockCount:=True)
             Me.Form = form
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Using UiGate.Hold()
-                    Return list.Count
-                End Using
-            End Get
-        End Property
-
-        ''' <summary>An item by UniqueID (or index); throws when the form has no such item.</summary>
-        Public Function Item(index As Object) As Item
-            Using UiGate.Hold()
-                If TypeOf index Is String Then
-                    Dim it = list.FirstOrDefault(Function(x) x.UniqueID = CStr(index))
-                    If it Is Nothing Then Throw New ArgumentException("Items.Item: form " & Form.UniqueID & " has no item " & CStr(index))
-                    Return it
-                End If
-                Return list(CInt(index))
-            End Using
-        End Function
-
         Public Function Add(uid As String, type As BoFormItemTypes) As Item
-            Using UiGate.Hold()
-                If list.Any(Function(x) x.UniqueID = uid) Then Throw New ArgumentException("Items.Add: item " & uid & " already exists on form " & Form.UniqueID)
-                Dim it As New Item(Me, uid, type)
-                list.Add(it)
-                Return it
-            End Using
+            Return AddUnique(uid, "Items.Add: item " & uid & " already exists on form " & Form.UniqueID, Function() New Item(Me, uid, type))
         End Function
 
-        Friend ReadOnly Property All As List(Of Item)
-            Get
-                Return list
-            End Get
-        End Property
+        Protected Overrides Function KeyOf(x As Item) As String
+            Return x.UniqueID
+        End Function
+
+        Protected Overrides Function NotFound(key As String) As String
+            Return "Items.Item: form " & Form.UniqueID & " has no item " & key
+        End Function
     End Class
 
     Public Class Item
@@ -319,32 +276,18 @@ Namespace SAPbouiCOM
     End Class
 
     Public Class ChooseFromLists
-        Private ReadOnly list As New List(Of ChooseFromList)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return list.Count
-            End Get
-        End Property
-
-        Public Function Item(index As Object) As ChooseFromList
-            Using UiGate.Hold()
-                If TypeOf index Is String Then
-                    Dim c = list.FirstOrDefault(Function(x) x.UniqueID = CStr(index))
-                    If c Is Nothing Then Throw New ArgumentException("ChooseFromLists.Item: no choose-from-list " & CStr(index))
-                    Return c
-                End If
-                Return list(CInt(index))
-            End Using
-        End Function
+        Inherits KeyedList(Of ChooseFromList)
 
         Friend Function Add(uid As String, objectType As String) As ChooseFromList
-            Using UiGate.Hold()
-                If list.Any(Function(x) x.UniqueID = uid) Then Throw New ArgumentException("ChooseFromLists: " & uid & " already exists")
-                Dim c As New ChooseFromList(uid, objectType)
-                list.Add(c)
-                Return c
-            End Using
+            Return AddUnique(uid, "ChooseFromLists: " & uid & " already exists", Function() New ChooseFromList(uid, objectType))
+        End Function
+
+        Protected Overrides Function KeyOf(x As ChooseFromList) As String
+            Return x.UniqueID
+        End Function
+
+        Protected Overrides Function NotFound(key As String) As String
+            Return "ChooseFromLists.Item: no choose-from-list " & key
         End Function
     End Class
 

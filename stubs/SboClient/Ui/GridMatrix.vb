@@ -258,44 +258,24 @@ Namespace SAPbouiCOM
     End Class
 
     Public Class MatrixColumns
+        Inherits KeyedList(Of Column)
         Private ReadOnly matrix As Matrix
-        Private ReadOnly list As New List(Of Column)
 
         Friend Sub New(matrix As Matrix)
             Me.matrix = matrix
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return list.Count
-            End Get
-        End Property
-
-        Public Function Item(index As Object) As Column
-            Using UiGate.Hold()
-                If TypeOf index Is String Then
-                    Dim c = list.FirstOrDefault(Function(x) x.UniqueID = CStr(index))
-                    If c Is Nothing Then Throw New ArgumentException("Matrix " & matrix.Item.UniqueID & ": no column " & CStr(index))
-                    Return c
-                End If
-                Return list(CInt(index))
-            End Using
-        End Function
-
         Public Function Add(uid As String, type As BoFormItemTypes) As Column
-            Using UiGate.Hold()
-                If list.Any(Function(x) x.UniqueID = uid) Then Throw New ArgumentException("Matrix " & matrix.Item.UniqueID & ": column " & uid & " already exists")
-                Dim c As New Column(matrix, uid, type)
-                list.Add(c)
-                Return c
-            End Using
+            Return AddUnique(uid, "Matrix " & matrix.Item.UniqueID & ": column " & uid & " already exists", Function() New Column(matrix, uid, type))
         End Function
 
-        Friend ReadOnly Property All As List(Of Column)
-            Get
-                Return list
-            End Get
-        End Property
+        Protected Overrides Function KeyOf(x As Column) As String
+            Return x.UniqueID
+        End Function
+
+        Protected Overrides Function NotFound(key As String) As String
+            Return "Matrix " & matrix.Item.UniqueID & ": no column " & key
+        End Function
     End Class
 
     Public Class Column
