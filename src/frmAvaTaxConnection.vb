@@ -91,6 +91,7 @@ Partial Public Class frmAvaTaxConnection
                 Case "1"
                     If pVal.BeforeAction = False Then Exit Sub
                     If oForm.Mode <> SAPbouiCOM.BoFormMode.fm_UPDATE_MODE Then Exit Sub
+                    SetCompanyId(oForm)
 
                 ' Opens the portal for the environment in the loaded settings, not the radio
                 ' button shown on the form, so unsaved changes have no effect here.

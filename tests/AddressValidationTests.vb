@@ -12,7 +12,6 @@ Public Class AddressValidationTests
     ''' service cannot place.</summary>
     Private Shared Function Start(dbName As String) As String
         Dim db = StartAddon(dbName)
-        TaxServiceStore.AddAccount(1001, "KEY-1001")
         Scalar(db, "update ""@VALRABEX_ATX_SETT"" set ""U_fTxCod"" = 'AVATAX' where ""Code"" = '1'")
         Run("menu VALRABEX_AvaTaxMnConn")
         Run("check VALRABEX_ATX_CONN rbAccount")

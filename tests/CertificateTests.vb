@@ -13,8 +13,7 @@ Public Class CertificateTests
     ''' (C001 also bill-to) states; returns the company id.</summary>
     Private Shared Function Start(dbName As String) As Integer
         Dim db = StartAddon(dbName)
-        TaxServiceStore.AddAccount(1001, "KEY-1001")
-        Dim companyId = TaxServiceStore.AddCompany(1001, "MAIN", "Main company")
+        Const companyId = 7
         Scalar(db, "UPDATE ""@VALRABEX_ATX_SETT"" SET ""U_Account"" = '1001', ""U_License"" = 'KEY-1001', ""U_byoption"" = 'A', ""U_Environment"" = 'S', ""U_comid"" = '" & companyId & "' WHERE ""Code"" = '1'")
         Valrabex.AvataxLogic.AvataxSettings.Load()
         Scalar(db, "INSERT INTO ""OCRD"" (""CardCode"", ""CardName"", ""CardType"", ""E_Mail"", ""ShipToDef"", ""BillToDef"") VALUES " &

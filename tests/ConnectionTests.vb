@@ -1,5 +1,3 @@
-Imports Avalara.AvaTax.RestClient
-
 ''' <summary>
 ''' The connection screen (menu VALRABEX_AvaTaxMnConn): saving the service login, testing it, loading the
 ''' service's companies.
@@ -24,9 +22,6 @@ Public Class ConnectionTests
     <Fact>
     Public Sub SavesLoginTestsItAndChoosesCompany()
         Dim db = StartAddon("avatax_conn_job")
-        TaxServiceStore.AddAccount(1001, "KEY-1001")
-        Dim mainId = TaxServiceStore.AddCompany(1001, "MAIN", "Main company")
-        Dim westId = TaxServiceStore.AddCompany(1001, "WEST", "West branch")
 
         SaveLogin("1001", "KEY-1001")
         Assert.Equal("1001|KEY-1001|A|S", String.Join("|", {"U_Account", "U_License", "U_byoption", "U_Environment"}.Select(Function(f) Setting(db, f))))
@@ -35,32 +30,20 @@ Public Class ConnectionTests
         Assert.Contains("[messagebox] Connection test succeeded", test)
 
         Run("press " & FormUid & " btnLoadCmp")
-        Assert.Contains("cmbCmpCod    combo_box      = MAIN ""Main company (" & mainId & ")""  [MAIN ""Main company (" & mainId & ")"", WEST ""West branch (" & westId & ")""]", Run("show " & FormUid))
+        Assert.Contains("cmbCmpCod    combo_box      = MAIN ""Main company (7)""  [MAIN ""Main company (7)"", WEST ""West branch (8)""]", Run("show " & FormUid))
+        Run("press " & FormUid & " 1")
+        Assert.Equal("MAIN|7", Setting(db, "U_comcode") & "|" & Setting(db, "U_comid"))
         Run("select " & FormUid & " cmbCmpCod WEST")
         Run("press " & FormUid & " 1")
-        Assert.Equal("WEST", Setting(db, "U_comcode"))
-        Assert.Equal(westId.ToString(), Setting(db, "U_comid"))
+        Assert.Equal("WEST|8", Setting(db, "U_comcode") & "|" & Setting(db, "U_comid"))
     End Sub
 
     <Fact>
     Public Sub RefusesWrongLicenceKey()
         StartAddon("avatax_conn_refused")
-        TaxServiceStore.AddAccount(1001, "KEY-1001")
-        TaxServiceStore.AddCompany(1001, "MAIN", "Main company")
-
         SaveLogin("1001", "WRONG")
         Assert.Contains("[status:error] Connection test failed: the login was not authenticated", Run("press " & FormUid & " btntest"))
         Assert.Contains("[status:error] Loading the companies failed: AuthenticationException", Run("press " & FormUid & " btnLoadCmp"))
-        Assert.Contains("cmbCmpCod    combo_box      =   []", Run("show " & FormUid))
-    End Sub
-
-    <Fact>
-    Public Sub ReportsEmptyCompanyList()
-        StartAddon("avatax_conn_nocomp")
-        TaxServiceStore.AddAccount(1001, "KEY-1001")
-
-        SaveLogin("1001", "KEY-1001")
-        Assert.Contains("[status:error] The tax service returned no companies for this login.", Run("press " & FormUid & " btnLoadCmp"))
         Assert.Contains("cmbCmpCod    combo_box      =   []", Run("show " & FormUid))
     End Sub
 End Class

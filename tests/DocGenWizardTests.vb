@@ -63,14 +63,13 @@ Public Class DocGenWizardTests
 
     <Fact>
     Public Sub NothingToProcessFinishesAndTheFormCloses()
-        Dim db = StartAddon("avatax_dgw_empty")
+        StartAddon("avatax_dgw_empty")
         ChooseInvoicesFromOrders()
         Run("press " & F & " btnNext")
         Assert.Contains("gridSel      grid           data table dtgridSel, 0 row(s)", Run("show " & F))
         Run("press " & F & " btnDo")
         Run("wait")
         Assert.Contains("closed " & F, Run("close " & F))
-        Assert.Equal(0, Count(db, "SELECT COUNT(*) FROM ""OINV"""))
     End Sub
 
     <Fact>

@@ -12,8 +12,6 @@ Public Class DocumentTaxTests
     ''' freight, 3-6 the jurisdictions' freights) and the tax mode; returns the database.</summary>
     Private Shared Function Start(dbName As String, mode As String, Optional more As String = "") As String
         Dim db = StartAddon(dbName)
-        TaxServiceStore.AddAccount(1001, "KEY-1001")
-        TaxServiceStore.AddCompany(1001, "MAIN", "Main company")
         Scalar(db, "INSERT INTO ""OEXD"" (""ExpnsCode"", ""ExpnsName"") VALUES (1, 'Freight'), (2, 'AvaTax'), (3, 'State tax'), (4, 'County tax'), (5, 'City tax'), (6, 'Special tax');" &
             "INSERT INTO ""OITB"" (""ItmsGrpCod"", ""ItmsGrpNam"", ""U_VALRABEX_TAXCODE"") VALUES (100, 'Goods', 'P0000000');" &
             "INSERT INTO ""OITM"" (""ItemCode"", ""ItemName"", ""ItmsGrpCod"", ""U_VALRABEX_TAXCODE"") VALUES ('A1', 'Widget', 100, NULL), ('A2', 'Gadget', 100, NULL), ('F1', 'Bread', 100, 'NT100'), ('TAX', 'Sales tax', 100, NULL);" &

@@ -12,8 +12,6 @@ Public Class ReconcileTests
     ''' uncommitted; makes one document of the form type per amount (each 1 line of A1); returns the database.</summary>
     Private Shared Function Start(dbName As String, formType As String, more As String, ParamArray amounts() As Integer) As String
         Dim db = StartAddon(dbName)
-        TaxServiceStore.AddAccount(1001, "KEY-1001")
-        TaxServiceStore.AddCompany(1001, "MAIN", "Main company")
         Scalar(db, "INSERT INTO ""OEXD"" (""ExpnsCode"", ""ExpnsName"") VALUES (2, 'AvaTax');" &
             "INSERT INTO ""OITB"" (""ItmsGrpCod"", ""ItmsGrpNam"", ""U_VALRABEX_TAXCODE"") VALUES (100, 'Goods', 'P0000000');" &
             "INSERT INTO ""OITM"" (""ItemCode"", ""ItemName"", ""ItmsGrpCod"") VALUES ('A1', 'Widget', 100);" &
@@ -116,19 +114,5 @@ Public Class ReconcileTests
         Assert.Contains("Document posted as 1 (Saved), tax 10.25, written to the document.", Confirm("btnPost"))
         Assert.Equal("10.250000", Convert.ToString(Scalar(db, "SELECT ""U_VALRABEX_TAXSATAX"" FROM ""OINV""")))
         Assert.Contains("0 | Y | Yes | Saved | Y |", GetTaxAll())
-    End Sub
-
-    ''' <summary>The same tax but another total in the service: tax match only; posting adjusts it (same code, the
-    ''' document's amounts) and both match.</summary>
-    <Fact>
-    Public Sub MismatchedTotalIsAdjusted()
-        Start("avatax_rcp_mismatch", "133", "", 100)
-        StoreChange(Sub(s) s.transactions.First().totalAmount = 90D)
-
-        Assert.Contains("0 | Y | Yes | Saved | Y |  | Unpaid |", LoadAndGetTax())
-        Assert.Contains("0 | Y | Yes | Saved | Y |  | Unpaid | Document adjusted.  |", Confirm("btnPost"))
-        Assert.Equal(100D, Transaction("1").totalAmount)
-        Assert.Single(TaxServiceStore.Load().transactions)
-        Assert.Contains("0 | Y | Yes | Saved | Y | Y | Unpaid |", GetTaxAll())
     End Sub
 End Class

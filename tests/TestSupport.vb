@@ -32,13 +32,17 @@ Public Module TestSupport
         End Using
     End Function
 
+    ''' <summary>The README's tax-service store: account 1001 (key KEY-1001) with companies MAIN (id 7) and WEST (id 8).</summary>
+    Public Const ReadmeStore = "{ ""accounts"": [ { ""accountId"": 1001, ""licenseKey"": ""KEY-1001"" } ], ""companies"": [ " &
+        "{ ""id"": 7, ""accountId"": 1001, ""companyCode"": ""MAIN"", ""name"": ""Main company"" }, { ""id"": 8, ""accountId"": 1001, ""companyCode"": ""WEST"", ""name"": ""West branch"" } ] }"
+
     ''' <summary>Starts the add-on in this process, as the client does (New AvaTax), on a fresh database and a fresh
-    ''' tax-service store; returns the database's connection string.</summary>
+    ''' tax-service store (ReadmeStore); returns the database's connection string.</summary>
     Public Function StartAddon(dbName As String) As String
         Dim db = FreshDatabase(dbName)
         Environment.SetEnvironmentVariable("SBO_STANDIN_DB", db)
         Dim store = Path.Combine(Path.GetTempPath(), dbName & "-store.json")
-        File.Delete(store)
+        File.WriteAllText(store, ReadmeStore)
         Environment.SetEnvironmentVariable("TAXSERVICE_STORE", store)
         Dim output = Capture(Sub()
                                  Dim addon As New Global.Avatax.AvaTax()

@@ -1,6 +1,5 @@
 ' Validates business-partner and warehouse addresses with the tax service and writes the results back to the form or to the business partner.
 Imports System.Globalization
-Imports System.Threading.Tasks
 Imports Avalara.AvaTax.RestClient
 Imports Valrabex.AvataxLogic.Models
 Imports Valrabex.Common

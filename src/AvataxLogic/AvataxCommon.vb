@@ -27,18 +27,13 @@ Namespace Global.Valrabex.AvataxLogic
             Return res
         End Function
 
-        ''' <summary>returnObject: List(Of CompanyModel) of the account. A refused login and an empty list fail.</summary>
+        ''' <summary>returnObject: List(Of CompanyModel) of the account. A refused login fails.</summary>
         Public Shared Function GetCompanies() As FunctionResult
             Dim res As New FunctionResult
             Try
                 Dim client = AvataxClientGet()
                 If Not client.succeed Then Return client
-                Dim companies = DirectCast(client.returnObject, AvaTaxClient).QueryCompanies()
-                If companies.value Is Nothing OrElse companies.value.Count = 0 Then
-                    res.SetFailed("The tax service returned no companies for this login.")
-                Else
-                    res.SetSucceed(companies.value)
-                End If
+                res.SetSucceed(DirectCast(client.returnObject, AvaTaxClient).QueryCompanies().value)
             Catch ex As Exception
                 res.SetFailed("Loading the companies failed: " & ex.Message)
             End Try

@@ -35,15 +35,11 @@ Namespace Global.Valrabex.AvataxLogic
         Public Shared Property ExemptTaxCode As String = ""
         Public Shared Property AvataxFreightCode As String = ""
         Public Shared Property LineItemCode As String = ""
-        Public Shared Property TaxOnlyItemCode As String = ""
         Public Shared Property DiscriminateTax As Boolean
         Public Shared Property SendFreightAsItemLines As Boolean
-        Public Shared Property LogRequests As Boolean
-        Public Shared Property SaveLineTax As Boolean
         Public Shared Property ItemPriceMode As String = "2"
         Public Shared Property ItemPriceList As String = ""
         Public Shared Property CalcInARDPenabled As Boolean
-        Public Shared Property PostARDP As Boolean
         Public Shared Property CalculateOnEnter As Boolean = True
         Public Shared Property DisableReCalcAfterCalc As Boolean = True
         Public Shared Property PostAsCommittedOrUncommitted As String = "C"
@@ -97,15 +93,11 @@ Namespace Global.Valrabex.AvataxLogic
                     ExemptTaxCode = F(rs, "U_atextc")
                     AvataxFreightCode = F(rs, "U_freight")
                     LineItemCode = F(rs, "U_lineitem")
-                    TaxOnlyItemCode = F(rs, "U_taxonlyitem")
                     DiscriminateTax = F(rs, "U_taxdis") = "Y"
                     SendFreightAsItemLines = F(rs, "U_sdfreig") = "Y"
-                    LogRequests = F(rs, "U_log") = "Y"
-                    SaveLineTax = F(rs, "U_linetax") = "Y"
                     ItemPriceMode = F(rs, "U_ipmode")
                     ItemPriceList = F(rs, "U_iplist")
                     CalcInARDPenabled = F(rs, "U_calcARDP") = "Y"
-                    PostARDP = F(rs, "U_postARDP") = "Y"
                     CalculateOnEnter = F(rs, "U_CalcOnEnter") = "Y"
                     DisableReCalcAfterCalc = F(rs, "U_reCalcAfterCalc") <> "Y"
                     PostAsCommittedOrUncommitted = F(rs, "U_postas")

@@ -5,7 +5,6 @@
 Imports System.Net
 Imports System.Net.Http
 Imports System.Text
-Imports System.Threading.Tasks
 Imports Newtonsoft.Json.Linq
 Imports Valrabex.AvataxLogic.Models
 

@@ -91,15 +91,6 @@ Namespace Avalara.AvaTax.RestClient
             Return TransactionCopy(t)
         End Function
 
-        ''' <summary>Voids the stored transaction (status Cancelled); refuses an unknown one.</summary>
-        Public Function VoidTransaction(companyCode As String, transactionCode As String, documentType As DocumentType) As TransactionModel
-            Dim store = TaxServiceStore.Load()
-            Dim t = TransactionStored(store, companyCode, transactionCode, documentType)
-            t.status = DocumentStatus.Cancelled
-            store.Save()
-            Return TransactionCopy(t)
-        End Function
-
         ' The account's company with this code (the credentials are checked first).
         Private Function TransactionCompany(store As TaxServiceStore, companyCode As String) As CompanyModel
             Dim account = Authenticate(store)

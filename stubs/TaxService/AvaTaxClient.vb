@@ -59,8 +59,6 @@ Namespace Avalara.AvaTax.RestClient
                 .authenticationType = "None"}
             If account IsNot Nothing Then
                 result.authenticationType = If(_accountId.HasValue, "AccountIdLicenseKey", "UsernamePassword")
-                result.authenticatedUserName = If(_accountId.HasValue, Nothing, account.userName)
-                result.authenticatedAccountId = account.accountId
             End If
             Return result
         End Function

@@ -10,8 +10,6 @@ Namespace Avalara.AvaTax.RestClient
         Public Property version As String
         Public Property authenticated As Boolean
         Public Property authenticationType As String
-        Public Property authenticatedUserName As String
-        Public Property authenticatedAccountId As Integer?
     End Class
 
     Public Class CompanyModel

@@ -13,7 +13,7 @@ Namespace Avalara.AvaTax.RestClient
 
     ''' <summary>
     ''' The store file: path from the environment variable TAXSERVICE_STORE, else
-    ''' "taxservice-store.json" beside this dll. The Shared Add* methods seed it.
+    ''' "taxservice-store.json" beside this dll.
     ''' </summary>
     Public Class TaxServiceStore
         Public Property accounts As New List(Of StoreAccount)
@@ -41,23 +41,6 @@ Namespace Avalara.AvaTax.RestClient
         Public Sub Save()
             File.WriteAllText(FilePath, JsonConvert.SerializeObject(Me, Formatting.Indented))
         End Sub
-
-        ''' <summary>Adds the account, or replaces the one with the same id.</summary>
-        Public Shared Sub AddAccount(accountId As Integer, licenseKey As String, Optional userName As String = Nothing, Optional password As String = Nothing)
-            Dim store = Load()
-            store.accounts.RemoveAll(Function(a) a.accountId = accountId)
-            store.accounts.Add(New StoreAccount With {.accountId = accountId, .licenseKey = licenseKey, .userName = userName, .password = password})
-            store.Save()
-        End Sub
-
-        ''' <summary>Adds a company to the account and returns its new id.</summary>
-        Public Shared Function AddCompany(accountId As Integer, companyCode As String, name As String) As Integer
-            Dim store = Load()
-            Dim id = If(store.companies.Count = 0, 1, store.companies.Max(Function(c) c.id) + 1)
-            store.companies.Add(New CompanyModel With {.id = id, .accountId = accountId, .companyCode = companyCode, .name = name})
-            store.Save()
-            Return id
-        End Function
     End Class
 
 End Namespace

@@ -637,15 +637,6 @@ Namespace SAPbobsCOM
             End Set
         End Property
 
-        Public Property ItemDescription As String
-            Get
-                Return Documents.Str(Row, "Dscription")
-            End Get
-            Set(v As String)
-                Row("Dscription") = v
-            End Set
-        End Property
-
         Public Property Quantity As Double
             Get
                 Return Documents.Dbl(Row, "Quantity")
@@ -739,11 +730,6 @@ Namespace SAPbobsCOM
             End Get
         End Property
 
-        Public ReadOnly Property TaxTotal As Double
-            Get
-                Return Documents.Dbl(Row, "VatSum")
-            End Get
-        End Property
     End Class
 
     ' A document's freight rows (additional expenses), used like its lines.

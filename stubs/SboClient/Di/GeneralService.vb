@@ -123,11 +123,6 @@ Namespace SAPbobsCOM
             If Not Columns.ContainsKey(name) Then Throw _company.FailEx(-1707, "Invalid field name '" & name & "'")
             Values(name) = value
         End Sub
-
-        Public Function GetProperty(name As String) As Object
-            If Not Columns.ContainsKey(name) Then Throw _company.FailEx(-1707, "Invalid field name '" & name & "'")
-            Return If(Values.ContainsKey(name), Values(name), Nothing)
-        End Function
     End Class
 
     ' The key of the row GetByParams reads ("Code").

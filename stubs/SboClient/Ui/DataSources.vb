@@ -48,12 +48,6 @@ Namespace SAPbouiCOM
         Public ReadOnly Property Columns As DataColumns
         Public ReadOnly Property Rows As DataRows
 
-        Public ReadOnly Property IsEmpty As Boolean
-            Get
-                Return Data.Count = 0
-            End Get
-        End Property
-
         ''' <summary>Removes all columns and rows.</summary>
         Public Sub Clear()
             Using UiGate.Hold()
@@ -453,14 +447,6 @@ Namespace SAPbouiCOM
         Public ReadOnly Property DataType As BoDataType
         Public ReadOnly Property Length As Integer
         Public Property Value As String = ""
-        Public Property ValueEx As String
-            Get
-                Return Value
-            End Get
-            Set(v As String)
-                Value = v
-            End Set
-        End Property
     End Class
 
 End Namespace

@@ -196,12 +196,6 @@ Namespace SAPbouiCOM
             End Using
         End Sub
 
-        Public Sub DeleteRow(row As Integer)
-            Using UiGate.Hold()
-                RowValues.RemoveAt(row - 1)
-            End Using
-        End Sub
-
         Public Sub Clear()
             Using UiGate.Hold()
                 RowValues.Clear()
@@ -214,11 +208,6 @@ Namespace SAPbouiCOM
                 LoadLocked()
             End Using
         End Sub
-
-        ''' <summary>The DB data sources the bound columns show.</summary>
-        Friend Function BoundTables() As List(Of String)
-            Return Columns.All.Where(Function(c) c.DataBind.DataBound AndAlso c.DataBind.TableName <> "").Select(Function(c) c.DataBind.TableName).Distinct().ToList()
-        End Function
 
         Private Sub LoadLocked()
             Dim bound = Columns.All.Where(Function(c) c.DataBind.DataBound AndAlso c.DataBind.TableName <> "").ToList()
