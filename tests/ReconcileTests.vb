@@ -101,6 +101,16 @@ Public Class ReconcileTests
         Assert.True({"1", "2", "3"}.All(Function(c) Transaction(c).status = DocumentStatus.Committed))
     End Sub
 
+    ''' <summary>A credit memo (negative in the service, positive on the document) matches as recorded; another tax in
+    ''' the service does not.</summary>
+    <Fact>
+    Public Sub CreditMemoMatches()
+        Start("avatax_rcp_credit", "179", "", 40)
+        Assert.Contains("0 | Y | Yes | Saved | Y | Y | Unpaid |  | ReturnInvoice |", LoadAndGetTax())
+        StoreChange(Sub(s) s.transactions.First().totalTax = -1D)
+        Assert.Contains("0 | Y | Yes | Saved |  |  | Unpaid |  | ReturnInvoice |", GetTaxAll())
+    End Sub
+
     ''' <summary>A document the service does not hold: "Not found", its commit refused; posting it records it and, as
     ''' the settings say, writes the tax into the document.</summary>
     <Fact>
