@@ -127,7 +127,6 @@ Partial Public Class frmAvataxDocGenWiz
         Dim fldnamecby4 As String = ""
         Dim msg As String = "Error On Aditional Consolidation Field Value: "
         Dim hasErr As Boolean = False
-        Dim regKey As Microsoft.Win32.RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Rentevio\Avatax", True)
         Dim oForm As SAPbouiCOM.Form = HandleSAPB1.SBO_Application.Forms.Item("VALRABEX_ATX_DGW")
         Dim oDTfHeader As SAPbouiCOM.DataTable = oForm.DataSources.DataTables.Item("dt")
         Dim dict As New Dictionary(Of String, Object)
@@ -145,6 +144,7 @@ Partial Public Class frmAvataxDocGenWiz
         Catch ex As Exception
             Logger.Ex(ex, "", True)
         Finally
+            Dim regKey As Microsoft.Win32.RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Rentevio\Avatax", True)
             fldnamecby1 = regKey.GetValue("ConsBy1", "")
             fldnamecby2 = regKey.GetValue("ConsBy2", "")
             fldnamecby3 = regKey.GetValue("ConsBy3", "")

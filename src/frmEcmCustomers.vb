@@ -56,8 +56,8 @@ Public Class frmEcmCustomers
 
                     ' C restricts the list to customer groups.
                     ComboData.LoadBPGroups(oForm.Items.Item("cmbbpgrp").Specific, "C")
-                    ComboData.LoadVatStatus(oForm.Items.Item("cmbtax").Specific)
-                    ComboData.LoadCustomerActiveStatus(oForm.Items.Item("cmbactive").Specific)
+                    ComboData.LoadVatStatus(oForm.Items.Item("cmbtax").Specific, True)
+                    ComboData.LoadCustomerActiveStatus(oForm.Items.Item("cmbactive").Specific, True)
                     ComboData.LoadBPProperty(oForm.Items.Item("cmbbpp01").Specific)
                     ComboData.LoadBPProperty(oForm.Items.Item("cmbbpp02").Specific)
                     ComboData.LoadBPProperty(oForm.Items.Item("cmbbpp03").Specific)
@@ -887,13 +887,13 @@ Public Class frmEcmCustomers
 
         Dim oForm As SAPbouiCOM.Form = Nothing
 
-        Try
-            ' Only the first button, Yes, continues. The controls are not disabled until after
-            ' this, so cancelling leaves the form untouched.
-            If HandleSAPB1.SBO_Application.MessageBox("Confirm to delete selected customers at ECM", 4, "Yes", "No") <> 1 Then
-                Exit Sub
-            End If
+        ' Only the first button, Yes, continues. The controls are not disabled until after
+        ' this, so cancelling leaves the form untouched.
+        If HandleSAPB1.SBO_Application.MessageBox("Confirm to delete selected customers at ECM", 4, "Yes", "No") <> 1 Then
+            Exit Sub
+        End If
 
+        Try
             SetControlsStatus(False)
             oForm = HandleSAPB1.SBO_Application.Forms.Item(formId)
             oForm.Freeze(True)

@@ -203,4 +203,29 @@ Public Class CertificateTests
         Assert.Contains("[status:error] Select a business partner", Run("press " & NewReq & " btnpost"))
         Assert.Empty(TaxServiceStore.Load().requests)
     End Sub
+
+    <Fact>
+    Public Sub CustomersTaxFilterClearsToAll()
+        Start("avatax_ecm_filter")
+        Run("sql UPDATE ""OCRD"" SET ""VatStatus"" = 'N' WHERE ""CardCode"" = 'C002'")
+        Assert.DoesNotContain("[status:error]", Run("menu VALRABEX_EcmCust"))
+        Run("select " & Cust & " cmbtax N")
+        Run("press " & Cust & " btnLoad")
+        Assert.DoesNotContain("C001", Run("show " & Cust & " gridsap"))
+        Run("select " & Cust & " cmbtax """"")
+        Run("press " & Cust & " btnLoad")
+        Assert.Contains("| C001 | Alpha Stores |", Run("show " & Cust & " gridsap"))
+    End Sub
+
+    <Fact>
+    Public Sub CustomersDeleteAnsweredNoKeepsThem()
+        SeedServiceCustomer(Start("avatax_ecm_delno"))
+        Run("menu VALRABEX_EcmCust")
+        Run("press " & Cust & " foEcm")
+        Run("press " & Cust & " btnLoad")
+        Run("cell " & Cust & " gridcc Sel 0 Y")
+        Run("answer 2")
+        Assert.DoesNotContain("[status:error]", Run("press " & Cust & " btnDelete"))
+        Assert.NotNull(ServiceCustomer("C900"))
+    End Sub
 End Class

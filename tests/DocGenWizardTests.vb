@@ -119,4 +119,17 @@ Public Class DocGenWizardTests
         Assert.Equal(0, Count(db, "SELECT COUNT(*) FROM ""@VALRABEX_DGWPARAM"""))
         Assert.Contains("gridParam    grid           data table dtParaSet, 0 row(s)", Run("show " & F))
     End Sub
+
+    <Fact>
+    Public Sub ConsolidateByUnknownFieldIsNamed()
+        SeedOrders(StartAddon("avatax_dgw_consfld"))
+        ChooseInvoicesFromOrders()
+        Run("set " & F & " consby001 Bogus")
+        Dim shown = Run("press " & F & " btnNext")
+        ' The wizard keeps its choices in the registry: clear the field for the other tests.
+        Run("press " & F & " btnBack")
+        Run("set " & F & " consby001 """"")
+        Run("press " & F & " btnNext")
+        Assert.Contains("[status:error] Cannot find field: Bogus", shown)
+    End Sub
 End Class
