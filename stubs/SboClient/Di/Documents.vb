@@ -333,6 +333,7 @@ Namespace SAPbobsCOM
             Header("DocEntry") = entry
             Header("DocNum") = docNum
             Header("ObjType") = CStr(kindCode)
+            Header("DataSource") = "O"
             Header("CardName") = b(0)
             Header("DocStatus") = "O"
             Header("UserSign") = StandInDb.CurrentUserId()

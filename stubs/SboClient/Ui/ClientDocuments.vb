@@ -76,13 +76,13 @@ Namespace SAPbouiCOM
         End Function
 
         ''' <summary>An empty document: type items, open, today, the next number of its series, an address record and
-        ''' one empty line to type into; status "1" (open).</summary>
+        ''' one empty line to type into; status "1" (open); entered in the client (DataSource "I").</summary>
         Private Shared Sub NewDocument(f As Form)
             Dim k = Kinds(f.TypeEx)
             Dim h = Header(f)
             h.InsertRecord(0)
             SetAll(h, 0, "DocType", "I", "DocStatus", "O", "Canceled", "N", "ObjType", k(2), "VATFirst", "N", "Installmnt", "1",
-                   "DocDate", Date.Today.ToString("yyyyMMdd"), "DocTotal", "0")
+                   "DocDate", Date.Today.ToString("yyyyMMdd"), "DocTotal", "0", "DataSource", "I")
             Dim series = SAPbobsCOM.StandInDb.Query("SELECT ""Series"", ""NextNumber"" FROM ""NNM1"" WHERE ""ObjectCode"" = @p0 ORDER BY ""Series"" LIMIT 1", k(2))
             If series.Rows.Count > 0 Then SetAll(h, 0, "Series", CStr(series.Rows(0)(0)), "DocNum", CStr(series.Rows(0)(1)))
             Table(f, "12").InsertRecord(0)

@@ -70,10 +70,17 @@ Namespace SAPbouiCOM
             _Alias = If([alias], "")
         End Sub
 
+        ''' <summary>The item's form's data sources; a "-" side form's are its document form's (same type count).</summary>
+        Private Function Sources() As DataSources
+            Dim f = owner.Item.Form
+            If f.TypeEx.StartsWith("-") Then f = f.App.Forms.GetFormByTypeAndCount(f.TypeEx.Substring(1), f.TypeCount)
+            Return f.DataSources
+        End Function
+
         ''' <summary>The bound value: a user data source's, row 0 of a data table's column, or the DB data
         ''' source's field at its Offset ("" while it holds no record).</summary>
         Friend Function Read() As String
-            Dim ds = owner.Item.Form.DataSources
+            Dim ds = Sources()
             If TableName = "" Then Return ds.UserDataSources.Item([Alias]).Value
             If ds.DataTables.Has(TableName) Then
                 Dim t = ds.DataTables.Item(TableName)
@@ -87,7 +94,7 @@ Namespace SAPbouiCOM
 
         ''' <summary>Writes the bound value (a data table or DB data source without a record gets one).</summary>
         Friend Sub Write(value As String)
-            Dim ds = owner.Item.Form.DataSources
+            Dim ds = Sources()
             If TableName = "" Then
                 ds.UserDataSources.Item([Alias]).Value = value
             ElseIf ds.DataTables.Has(TableName) Then

@@ -32,13 +32,13 @@ Namespace SAPbouiCOM
             Add("menu", "menu <menuUID>", "clicks a menu: menu event before, the client's action, menu event after", AddressOf CmdMenu)
             Add("forms", "forms", "lists the open forms", AddressOf CmdForms)
             Add("answer", "answer <n>", "queues the button (1-3) the next message box answers", AddressOf CmdAnswer)
-            Add("language", "language", "changes the UI language (raises aet_LanguageChanged)", AddressOf CmdLanguage)
+            Add("language", "language", "changes the UI language: drops the add-ons' menus, raises aet_LanguageChanged", AddressOf CmdLanguage)
             Add("sql", "sql <statement>", "runs the statement on the company database and prints the rows", AddressOf CmdSql)
             Add("open", "open <formType> [key]", "opens a client form of client-forms.xml (with a key: its record)", AddressOf CmdOpen)
             Add("show", "show <form>", "prints the form: title, mode, pane, the shown items with their values", AddressOf CmdShow)
             Add("set", "set <form> <item> <value>", "types a value into an edit text (et_VALIDATE)", AddressOf CmdSet)
             Add("cell", "cell <form> <item> <column> <row> <value>", "sets a matrix (row from 1) or grid (row from 0) cell", AddressOf CmdCell)
-            Add("press", "press <form> <item>", "presses an item (et_ITEM_PRESSED; ""1"" saves or closes)", AddressOf CmdPress)
+            Add("press", "press <form> <item>", "presses an item (et_ITEM_PRESSED; ""1"" saves or closes, ""2"" closes)", AddressOf CmdPress)
             Add("select", "select <form> <item> <value>", "selects a combo value (et_COMBO_SELECT), or grid rows r[,r…]", AddressOf CmdSelect)
             Add("check", "check <form> <item>", "ticks/unticks a check box or chooses an option button", AddressOf CmdCheck)
             Add("cfl", "cfl <form> <item> [<column> <row>] <key>[,<key>…]", "chooses rows from a choose-from-list (et_CHOOSE_FROM_LIST)", AddressOf CmdCfl)
@@ -186,7 +186,15 @@ Namespace SAPbouiCOM
             Console.WriteLine("the next message box answers {0}", n)
         End Sub
 
+        ''' <summary>The client rebuilds its menus: the add-ons' menus are gone when aet_LanguageChanged is raised.</summary>
         Private Shared Sub CmdLanguage(args As List(Of String), rest As String)
+            For Each uid In App.AddOnMenus
+                Dim m = App.Menus.Find(uid)
+                If m Is Nothing Then Continue For ' gone with its father
+                Dim level = If(m.Father Is Nothing, App.Menus, m.Father.SubMenus)
+                level.All.Remove(m)
+            Next
+            App.AddOnMenus.Clear()
             App.RaiseAppEvent(BoAppEventTypes.aet_LanguageChanged)
             Console.WriteLine("language changed")
         End Sub

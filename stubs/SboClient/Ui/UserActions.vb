@@ -39,13 +39,17 @@ Namespace SAPbouiCOM
             it.Form.Select()
         End Sub
 
-        ''' <summary>A press (et_ITEM_PRESSED around the item's action): "1" saves / closes (PressOk), a folder is
+        ''' <summary>A press (et_ITEM_PRESSED around the item's action): "1" saves / closes (PressOk), "2" closes, a folder is
         ''' selected, a check box toggles, an option button is chosen; other items only raise the events.</summary>
         Friend Shared Sub Press(it As Item)
             CheckReachable(it)
             Dim f = it.Form
             If it.UniqueID = "1" AndAlso it.Type = BoFormItemTypes.it_BUTTON Then
                 PressOk(f)
+                Return
+            End If
+            If it.UniqueID = "2" AndAlso it.Type = BoFormItemTypes.it_BUTTON Then
+                If Around(f, BoEventTypes.et_ITEM_PRESSED, "2", Nothing) AndAlso f.IsOpen Then f.Close()
                 Return
             End If
             Dim action As Action = Nothing
