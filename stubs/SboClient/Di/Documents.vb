@@ -587,40 +587,51 @@ Namespace SAPbobsCOM
 
     End Class
 
-    ' A document's lines: SetCurrentLine picks one, the properties read and set it, Add appends a new one and makes
-    ' it current (a new document starts with one empty line).
-    Public Class Document_Lines
-        Private ReadOnly _doc As Documents
+    ' A document's rows (its lines or its freight rows): SetCurrentLine picks one, the properties read and set it, Add
+    ' appends a new one and makes it current.
+    Public MustInherit Class DocumentRows
+        Private ReadOnly _rows As List(Of Dictionary(Of String, Object))
+        Private ReadOnly _what As String
         Private _current As Integer
 
-        Friend Sub New(doc As Documents)
-            _doc = doc
-            UserFields = New UserFields(Function() Row, doc.LineTable)
+        Friend Sub New(rows As List(Of Dictionary(Of String, Object)), table As String, what As String)
+            _rows = rows
+            _what = what
+            UserFields = New UserFields(Function() Row, table)
         End Sub
 
         Public ReadOnly Property UserFields As UserFields
 
-        Private ReadOnly Property Row As Dictionary(Of String, Object)
+        Protected ReadOnly Property Row As Dictionary(Of String, Object)
             Get
-                Return _doc.LineRows(_current)
+                Return _rows(_current)
             End Get
         End Property
 
         Public ReadOnly Property Count As Integer
             Get
-                Return _doc.LineRows.Count
+                Return _rows.Count
             End Get
         End Property
 
         Public Sub SetCurrentLine(lineNum As Integer)
-            If _doc.LineRows.Count = 0 Then Return
-            If lineNum < 0 OrElse lineNum >= _doc.LineRows.Count Then Throw New ArgumentOutOfRangeException("lineNum", "The document has no line " & lineNum)
+            If _rows.Count = 0 Then Return
+            If lineNum < 0 OrElse lineNum >= _rows.Count Then Throw New ArgumentOutOfRangeException("lineNum", "The document has no " & _what & " " & lineNum)
             _current = lineNum
         End Sub
 
         Public Sub Add()
-            _doc.LineRows.Add(New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase))
-            _current = _doc.LineRows.Count - 1
+            _rows.Add(New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase))
+            _current = _rows.Count - 1
+        End Sub
+    End Class
+
+    ' A document's lines (a new document starts with one empty line).
+    Public Class Document_Lines
+        Inherits DocumentRows
+
+        Friend Sub New(doc As Documents)
+            MyBase.New(doc.LineRows, doc.LineTable, "line")
         End Sub
 
         Public ReadOnly Property LineNum As Integer
@@ -735,38 +746,10 @@ Namespace SAPbobsCOM
 
     ' A document's freight rows (additional expenses), used like its lines.
     Public Class DocumentsAdditionalExpenses
-        Private ReadOnly _doc As Documents
-        Private _current As Integer
+        Inherits DocumentRows
 
         Friend Sub New(doc As Documents)
-            _doc = doc
-            UserFields = New UserFields(Function() Row, doc.ExpenseTable)
-        End Sub
-
-        Public ReadOnly Property UserFields As UserFields
-
-        Private ReadOnly Property Row As Dictionary(Of String, Object)
-            Get
-                Return _doc.ExpenseRows(_current)
-            End Get
-        End Property
-
-        ' The number of freight rows (0 for a stored document without freight).
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _doc.ExpenseRows.Count
-            End Get
-        End Property
-
-        Public Sub SetCurrentLine(lineNum As Integer)
-            If _doc.ExpenseRows.Count = 0 Then Return
-            If lineNum < 0 OrElse lineNum >= _doc.ExpenseRows.Count Then Throw New ArgumentOutOfRangeException("lineNum", "The document has no freight row " & lineNum)
-            _current = lineNum
-        End Sub
-
-        Public Sub Add()
-            _doc.ExpenseRows.Add(New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase))
-            _current = _doc.ExpenseRows.Count - 1
+            MyBase.New(doc.ExpenseRows, doc.ExpenseTable, "freight row")
         End Sub
 
         Public Property ExpenseCode As Integer
