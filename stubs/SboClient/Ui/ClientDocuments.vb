@@ -161,8 +161,9 @@ Namespace SAPbouiCOM
 
         ''' <summary>
         ''' "1" on a document: the empty lines are dropped, a document without lines is refused, the totals, the number
-        ''' of its series (adding) and the records (header, lines, freight, address, jurisdictions, installments) saved;
-        ''' a cancellation marks the document it cancels.
+        ''' of its series and the lines' open quantity, status "O" and base type -1 where none (adding) and the records
+        ''' (header, lines, freight, address, jurisdictions, installments) saved; a cancellation marks the document it
+        ''' cancels.
         ''' </summary>
         Private Shared Function SaveDocument(f As Form, adding As Boolean) As String
             Dim k = Kinds(f.TypeEx)
@@ -180,6 +181,10 @@ Namespace SAPbouiCOM
                     SetAll(h, 0, "Series", CStr(series.Rows(0)(0)), "DocNum", CStr(series.Rows(0)(1)))
                     SAPbobsCOM.StandInDb.Execute("UPDATE ""NNM1"" SET ""NextNumber"" = ""NextNumber"" + 1 WHERE ""Series"" = @p0", series.Rows(0)(0))
                 End If
+                For i = 0 To lines.Size - 1
+                    SetAll(lines, i, "OpenQty", lines.GetValue("Quantity", i), "LineStatus", "O")
+                    If lines.GetValue("BaseType", i).Trim() = "" Then lines.SetValue("BaseType", i, "-1")
+                Next
             End If
             Dim tables = f.DataSources.DBDataSources.All.Select(Function(d) d.TableName).ToList()
             Dim key = ClientForms.SaveRecords(f, tables(0), "DocEntry", tables.Skip(1).ToList(), adding, "")

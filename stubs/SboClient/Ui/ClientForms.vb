@@ -94,6 +94,7 @@ Namespace SAPbouiCOM
                 Dim header = f.DataSources.DBDataSources.All.FirstOrDefault()
                 If header IsNot Nothing AndAlso header.Size = 0 Then header.InsertRecord(0)
                 If Not def.HasAttribute("mode") Then f.Mode = BoFormMode.fm_ADD_MODE
+                If formType.StartsWith("-") Then f.Mode = f.DocumentForm().Mode
                 LoadMatrices(f)
                 app.RaiseItemEvent(f.NewEvent(BoEventTypes.et_FORM_LOAD, False))
                 Return f

@@ -43,10 +43,12 @@ Namespace SAPbouiCOM
         End Property
 
         ''' <summary>A changed value of an item that affects the form mode turns OK mode into Update mode (as
-        ''' the client does for the user's edits and for values the add-on sets through the item).</summary>
+        ''' the client does for the user's edits and for values the add-on sets through the item), on a "-" side
+        ''' form its document form's as well.</summary>
         Friend Sub Changed()
             Dim f = Item.Form
             If Item.AffectsFormMode AndAlso f.Mode = BoFormMode.fm_OK_MODE Then f.Mode = BoFormMode.fm_UPDATE_MODE
+            If Item.AffectsFormMode AndAlso f.DocumentForm().Mode = BoFormMode.fm_OK_MODE Then f.DocumentForm().Mode = BoFormMode.fm_UPDATE_MODE
             ClientDocuments.Changed(Me)
         End Sub
     End Class
@@ -72,9 +74,7 @@ Namespace SAPbouiCOM
 
         ''' <summary>The item's form's data sources; a "-" side form's are its document form's (same type count).</summary>
         Private Function Sources() As DataSources
-            Dim f = owner.Item.Form
-            If f.TypeEx.StartsWith("-") Then f = f.App.Forms.GetFormByTypeAndCount(f.TypeEx.Substring(1), f.TypeCount)
-            Return f.DataSources
+            Return owner.Item.Form.DocumentForm().DataSources
         End Function
 
         ''' <summary>The bound value: a user data source's, row 0 of a data table's column, or the DB data

@@ -150,6 +150,12 @@ Namespace SAPbouiCOM
             End Get
         End Property
 
+        ''' <summary>The document form of a "-" side form (same type count); the form itself otherwise.</summary>
+        Friend Function DocumentForm() As Form
+            If Not TypeEx.StartsWith("-") Then Return Me
+            Return App.Forms.GetFormByTypeAndCount(TypeEx.Substring(1), TypeCount)
+        End Function
+
         Friend Function NewEvent(t As BoEventTypes, before As Boolean, Optional itemUid As String = "") As ItemEvent
             Return New ItemEvent With {.EventType = t, .FormUID = UniqueID, .FormTypeEx = TypeEx, .FormMode = Mode,
                                        .ItemUID = itemUid, .BeforeAction = before, .ActionSuccess = Not before}
