@@ -614,6 +614,15 @@ Namespace SAPbobsCOM
             End Get
         End Property
 
+        Public Property TaxCode As String
+            Get
+                Return Documents.Str(Row, "TaxCode")
+            End Get
+            Set(v As String)
+                Row("TaxCode") = v
+            End Set
+        End Property
+
         Public Sub SetCurrentLine(lineNum As Integer)
             If _rows.Count = 0 Then Return
             If lineNum < 0 OrElse lineNum >= _rows.Count Then Throw New ArgumentOutOfRangeException("lineNum", "The document has no " & _what & " " & lineNum)
@@ -665,15 +674,6 @@ Namespace SAPbobsCOM
             End Get
             Set(v As Double)
                 Row("Price") = v
-            End Set
-        End Property
-
-        Public Property TaxCode As String
-            Get
-                Return Documents.Str(Row, "TaxCode")
-            End Get
-            Set(v As String)
-                Row("TaxCode") = v
             End Set
         End Property
 
@@ -767,15 +767,6 @@ Namespace SAPbobsCOM
             End Get
             Set(v As Double)
                 Row("LineTotal") = v
-            End Set
-        End Property
-
-        Public Property TaxCode As String
-            Get
-                Return Documents.Str(Row, "TaxCode")
-            End Get
-            Set(v As String)
-                Row("TaxCode") = v
             End Set
         End Property
 
