@@ -48,6 +48,9 @@ Public Module TestSupport
                                  Dim addon As New Global.Avatax.AvaTax()
                              End Sub)
         Assert.Contains("AvaTax add-on successfully started", output)
+        ' The add-on reads its settings before it creates their tables, so on a fresh database the values of the
+        ' previous test in this process would stay: read this database's, as the add-on's next start would.
+        Valrabex.AvataxLogic.AvataxSettings.Load()
         Return db
     End Function
 
