@@ -47,8 +47,11 @@ Namespace SAPbouiCOM
         ''' form its document form's as well.</summary>
         Friend Sub Changed()
             Dim f = Item.Form
-            If Item.AffectsFormMode AndAlso f.Mode = BoFormMode.fm_OK_MODE Then f.Mode = BoFormMode.fm_UPDATE_MODE
-            If Item.AffectsFormMode AndAlso f.DocumentForm().Mode = BoFormMode.fm_OK_MODE Then f.DocumentForm().Mode = BoFormMode.fm_UPDATE_MODE
+            If Item.AffectsFormMode Then
+                For Each target In {f, f.DocumentForm()}
+                    If target.Mode = BoFormMode.fm_OK_MODE Then target.Mode = BoFormMode.fm_UPDATE_MODE
+                Next
+            End If
             ClientDocuments.Changed(Me)
         End Sub
     End Class
