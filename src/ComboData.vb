@@ -217,6 +217,7 @@ Public Class ComboData
         Dim recSet As Recordset = Nothing
 
         Try
+            ClearValidValues(pCombo.ValidValues)
             pCombo.ValidValues.Add("CardCode", "Customer Code")
             pCombo.ValidValues.Add("CardName", "Customer Name")
             pCombo.ValidValues.Add("E_Mail", "Customer E-Mail")
@@ -244,6 +245,7 @@ Public Class ComboData
         Dim recSet As Recordset = Nothing
 
         Try
+            ClearValidValues(pCombo.ValidValues)
             pCombo.ValidValues.Add("ItemCode", "Item Code")
             pCombo.ValidValues.Add("SWW", "Aditional Identifier")
 

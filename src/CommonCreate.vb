@@ -16,6 +16,7 @@ Public Class CommonCreate
         Catch ex As Exception
             Logger.ErrorMsg(pModule & ". UDF Field: " & pUserField.Name & " - " & oCompany.GetLastErrorCode & " - " & oCompany.GetLastErrorDescription)
             Logger.Ex(ex)
+            Util_ReleaseObject(pUserField)
         End Try
     End Sub
 
@@ -58,6 +59,7 @@ Public Class CommonCreate
             Util_ReleaseObject(pUserField)
         Catch ex As Exception
             Logger.Ex(ex)
+            Util_ReleaseObject(pUserField)
         End Try
     End Sub
 End Class

@@ -106,7 +106,7 @@ Public Class CreateUDF
             oUserFields.TableName = "OCRD"
             oUserFields.Name = "VALRABEX_CERT_ID"
             oUserFields.Description = "CertCapture Customer Id"
-            oUserFields.Size = 4
+            oUserFields.Size = 50
             oUserFields.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oCommon.AddUDF(oUserFields, TableName)
 

@@ -104,7 +104,7 @@ Partial Public Class CreateUserTables
                         ' and the name then goes into it.
                         oUDO.ChildTables.Add()
                         oUDO.ChildTables.TableName = "VALRABEX_ATX_SET4"
-                        oUDO.Update()
+                        If oUDO.Update() <> 0 Then Logger.ErrorMsg("CheckUpdateAvaTaxSettingsUDO - " & GlobalObjects.oCompany.GetLastErrorCode() & " - " & GlobalObjects.oCompany.GetLastErrorDescription())
                     End If
                 End If
             Catch ex As System.Exception

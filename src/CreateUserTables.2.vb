@@ -802,7 +802,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD.TableName = "@VALRABEX_ATX_SETT"
             oUserFieldsMD.Name = "shEasyShipCost"
             oUserFieldsMD.Description = "ShipEasy Ship Cost"
-            oUserFieldsMD.Type = BoFieldTypes.db_Numeric
+            oUserFieldsMD.Type = BoFieldTypes.db_Float
             ' A sum-subtype float field holding an amount. It defaults to "0", so the ship cost
             ' starts at zero rather than empty.
             oUserFieldsMD.SubType = BoFldSubTypes.st_Sum

@@ -483,7 +483,7 @@ Partial Public Class CreateUserTables
                     oUserTable.Name = pData(iRow).Name
                     ' The row is added with the Code and Name just set. The same UserTable object
                     ' is reused for every entry.
-                    oUserTable.Add()
+                    If oUserTable.Add() <> 0 Then Logger.ErrorMsg("AddBasicUDTData " & pUserTable & " " & pData(iRow).Code & " - " & GlobalObjects.oCompany.GetLastErrorCode() & " - " & GlobalObjects.oCompany.GetLastErrorDescription())
                 End If
             Next
 

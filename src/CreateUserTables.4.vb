@@ -395,7 +395,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "VATID"
-            oUserFieldsMD.Description = "Default Company"
+            oUserFieldsMD.Description = "VAT ID"
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 25
             oCommon.AddUDF(oUserFieldsMD, sMod)
@@ -404,7 +404,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG"
             oUserFieldsMD.Name = "VALRABEX_DFLTCMPNY"
-            oUserFieldsMD.Description = "VAT ID"
+            oUserFieldsMD.Description = "Default Company"
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 25
             oCommon.AddUDF(oUserFieldsMD, sMod)

@@ -27,7 +27,7 @@ Partial Public Class CreateUserTables
 
                     doc.ChildTables.Add()
                     doc.ChildTables.TableName = "VALRABEX_ATX_SET2"
-                    doc.Update()
+                    If doc.Update() <> 0 Then Logger.ErrorMsg("UpdateSettingsUDOChild2 - " & GlobalObjects.oCompany.GetLastErrorCode() & " - " & GlobalObjects.oCompany.GetLastErrorDescription())
                 End If
             Catch ex As Exception
                 Logger.Ex(ex, "", True)
@@ -50,7 +50,7 @@ Partial Public Class CreateUserTables
 
                     doc.ChildTables.Add()
                     doc.ChildTables.TableName = "VALRABEX_ATX_SET3"
-                    doc.Update()
+                    If doc.Update() <> 0 Then Logger.ErrorMsg("UpdateSettingsUDOChild3 - " & GlobalObjects.oCompany.GetLastErrorCode() & " - " & GlobalObjects.oCompany.GetLastErrorDescription())
                 End If
             Catch ex As Exception
                 Logger.Ex(ex, "", True)

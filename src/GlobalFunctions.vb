@@ -41,7 +41,7 @@ Module GlobalFunctions
                 Return New DateTime(Left(pVal, 4), pVal.Substring(4, 2), Right(pVal, 2))
             End If
         Else
-            pVal = Now()
+            ToSystemDate = Now()
         End If
     End Function
 
@@ -84,6 +84,7 @@ Module GlobalFunctions
             sboBob = oCompany.GetBusinessObject(BoObjectTypes.BoBridge)
             Dim oRs As SAPbobsCOM.Recordset
             oRs = oCompany.GetBusinessObject(BoObjectTypes.BoRecordset)
+            Util_ReleaseObject(oRs)
             oRs = sboBob.Format_MoneyToString(pVal, SAPbobsCOM.BoMoneyPrecisionTypes.mpPrice)
             ToSAPPrice = oRs.Fields.Item(0).Value
             Util_ReleaseObject(oRs)
@@ -104,6 +105,7 @@ Module GlobalFunctions
             sboBob = oCompany.GetBusinessObject(BoObjectTypes.BoBridge)
             Dim oRs As SAPbobsCOM.Recordset
             oRs = oCompany.GetBusinessObject(BoObjectTypes.BoRecordset)
+            Util_ReleaseObject(oRs)
             oRs = sboBob.Format_MoneyToString(pVal, SAPbobsCOM.BoMoneyPrecisionTypes.mpMeasure)
             ToSAPMeasure = oRs.Fields.Item(0).Value
             Util_ReleaseObject(oRs)
@@ -124,6 +126,7 @@ Module GlobalFunctions
             sboBob = oCompany.GetBusinessObject(BoObjectTypes.BoBridge)
             Dim oRs As SAPbobsCOM.Recordset
             oRs = oCompany.GetBusinessObject(BoObjectTypes.BoRecordset)
+            Util_ReleaseObject(oRs)
             oRs = sboBob.Format_MoneyToString(pVal, SAPbobsCOM.BoMoneyPrecisionTypes.mpRate)
             ToSAPRate = oRs.Fields.Item(0).Value
             Util_ReleaseObject(oRs)
@@ -136,8 +139,8 @@ Module GlobalFunctions
     Public Sub SetGridColumnEditable(ByVal pGrid As Grid, ByVal pCol As String, ByVal pEditable As Boolean)
         Try
             pGrid.Columns.Item(pCol).Editable = pEditable
-        Catch
-            SetGridColumnEditable(pGrid, pCol, pEditable)
+        Catch ex As Exception
+            Logger.Ex(ex)
         End Try
     End Sub
     ''' <summary>

@@ -288,10 +288,11 @@ Public Class Initialize
             rs = aCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
             If pVal <> "" Then
+                GlobalFunctions.Util_ReleaseObject(rs)
                 rs = obj.Format_StringToDate(pVal)
                 Util_ToSystemDateNew = CDate(rs.Fields.Item(0).Value)
             Else
-                pVal = CStr(Now())
+                Util_ToSystemDateNew = Now()
             End If
 
             GlobalFunctions.Util_ReleaseObject(rs)

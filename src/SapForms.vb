@@ -591,13 +591,19 @@ Public Class SapForms
                             vCurrentForm.Items.Item("171").Click()
                             vCurrentForm = HandleSAPB1.SBO_Application.Forms.ActiveForm
                             ' The active form is expected to be type 65021 after the two clicks.
-                            ' Item "1" is pressed on whichever form is active until the active
-                            ' form is no longer 65021, and this has no limit on the number of
-                            ' tries.
+                            ' Item "1" is pressed until the active form is no longer 65021: once to
+                            ' keep its changes, once to close it. A form still open after that (a
+                            ' message kept it) stops the add.
+                            Dim clicks As Integer = 0
                             Do
                                 vCurrentForm.Items.Item("1").Click()
+                                clicks += 1
                                 'Untill the form receives cancel button
-                            Loop While HandleSAPB1.SBO_Application.Forms.ActiveForm.TypeEx = "65021"
+                            Loop While HandleSAPB1.SBO_Application.Forms.ActiveForm.TypeEx = "65021" AndAlso clicks < 2
+                            If HandleSAPB1.SBO_Application.Forms.ActiveForm.TypeEx = "65021" Then
+                                BubbleEvent = False
+                                Exit Sub
+                            End If
                             vCurrentForm = HandleSAPB1.SBO_Application.Forms.ActiveForm
                             ' A TypeEx that is not an integer throws here. The outer handler logs
                             ' it, and item "112" is then not clicked.

@@ -31,6 +31,12 @@ Public Class StartTests
         Assert.Contains("AvaTax add-on successfully started", out)
         Assert.DoesNotContain("[status:error]", out)
         Assert.Equal(first, counts())
+
+        ' An unsupported localization ends the start after its message.
+        Scalar(db, "update ""OADM"" set ""LawsSet"" = 'US_ARGN'")
+        out = RunAddon(db, "", rc)
+        Assert.Contains("localization US_ARGN is not supported", out)
+        Assert.DoesNotContain("AvaTax add-on successfully started", out)
     End Sub
 
     Private Shared Function CountOf(text As String, part As String) As Integer
