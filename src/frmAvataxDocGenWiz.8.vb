@@ -189,19 +189,21 @@ Partial Public Class frmAvataxDocGenWiz
                 ' Adding a data source that already exists on the form throws. The empty catch
                 ' lets this run again on a form that was already set up.
                 oForm.DataSources.UserDataSources.Add("BD_resDS", SAPbouiCOM.BoDataType.dt_SHORT_TEXT, 1)
+                oForm.DataSources.UserDataSources.Add("BD_runDS", SAPbouiCOM.BoDataType.dt_SHORT_TEXT, 1)
             Catch ex As Exception
 
             End Try
             rdbNewPara = oForm.Items.Item("rdbNewPara").Specific
-            ' All five option buttons share the same one-character data source.
+            ' Each group of option buttons has its own one-character data source, so a choice in
+            ' one group does not clear the other's.
             rdbNewPara.DataBind.SetBound(True, "", "BD_resDS")
             oForm.Items.Item("rdbExisPar").Specific.DataBind.SetBound(True, "", "BD_resDS")
             rdbExecute = oForm.Items.Item("rdbExecute").Specific
-            rdbExecute.DataBind.SetBound(True, "", "BD_resDS")
+            rdbExecute.DataBind.SetBound(True, "", "BD_runDS")
             rdbSaveRun = oForm.Items.Item("rdbSaveRun").Specific
-            rdbSaveRun.DataBind.SetBound(True, "", "BD_resDS")
+            rdbSaveRun.DataBind.SetBound(True, "", "BD_runDS")
             rdbSaveEx = oForm.Items.Item("rdbSaveEx").Specific
-            rdbSaveEx.DataBind.SetBound(True, "", "BD_resDS")
+            rdbSaveEx.DataBind.SetBound(True, "", "BD_runDS")
             ' Switching these options must not move the form into Update mode, since they only
             ' steer the wizard and hold no document data.
             oForm.Items.Item("rdbNewPara").AffectsFormMode = False

@@ -208,17 +208,14 @@ Namespace SAPbouiCOM
         Public Property Caption As String = ""
         Friend Group As New List(Of OptionBtn)
 
-        ''' <summary>Bound: the bound field holds this button's ValOn (the buttons of a group share one
-        ''' field, each with its own ValOn). Unbound: choosing one clears the others of its group. A group
-        ''' remembers its choice too, for a field that holds no value of the group (one user data source
-        ''' bound to the buttons of several groups holds the last choice of any of them).</summary>
+        ''' <summary>Bound: selected exactly when the bound field holds this button's ValOn (the buttons of a
+        ''' group share one field, each with its own ValOn; one data source bound to the buttons of several
+        ''' groups holds only the last choice of any of them). Unbound: choosing one clears the others of
+        ''' its group.</summary>
         Public Property Selected As Boolean
             Get
                 Using UiGate.Hold()
-                    If DataBind.DataBound Then
-                        Dim v = BoundValue
-                        If v = ValOn OrElse Group.Any(Function(o) o.ValOn = v) Then Return v = ValOn
-                    End If
+                    If DataBind.DataBound Then Return BoundValue = ValOn
                     Return LocalValue = "Y"
                 End Using
             End Get
