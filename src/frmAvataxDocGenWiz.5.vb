@@ -117,7 +117,7 @@ Partial Public Class frmAvataxDocGenWiz
 
     ''' <summary>
     ''' Saves the four consolidation choices from the header, then checks that each named field
-    ''' exists. Returns False only when a lookup finds no row.
+    ''' exists. Returns False when a lookup finds no row or fails.
     ''' </summary>
     Private Function ValidateConsolidationFields() As Boolean
 
@@ -163,7 +163,7 @@ Partial Public Class frmAvataxDocGenWiz
         Dim sqlValExistBy3 As String = String.Format(GlobalObjects.DbRes.GetString("ValidateMarketingFieldExists"), Replace(fldnamecby3, "'", "''"))
         Dim sqlValExistBy4 As String = String.Format(GlobalObjects.DbRes.GetString("ValidateMarketingFieldExists"), Replace(fldnamecby4, "'", "''"))
 
-        ' An empty field name skips its check. Only a query that returns no rows sets hasErr.
+        ' An empty field name skips its check. A query that returns no rows or fails sets hasErr.
         If fldnamecby1 <> "" Then
             Try
                 Dim cmp As SAPbobsCOM.Recordset = DirectCast(GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
@@ -178,6 +178,7 @@ Partial Public Class frmAvataxDocGenWiz
                 End If
 
             Catch ex As Exception
+                hasErr = True
                 msg += fldnamecby1
             End Try
         End If
@@ -194,6 +195,7 @@ Partial Public Class frmAvataxDocGenWiz
                 End If
 
             Catch ex As Exception
+                hasErr = True
                 msg += fldnamecby2
             End Try
         End If
@@ -210,6 +212,7 @@ Partial Public Class frmAvataxDocGenWiz
                 End If
 
             Catch ex As Exception
+                hasErr = True
                 msg += fldnamecby3
             End Try
         End If
@@ -228,6 +231,7 @@ Partial Public Class frmAvataxDocGenWiz
 
             Catch ex As Exception
                 Logger.Ex(ex, "", True)
+                hasErr = True
                 msg += fldnamecby4
             End Try
         End If
@@ -283,6 +287,7 @@ Partial Public Class frmAvataxDocGenWiz
                     objForm.Items.Item("chkRET").Enabled = False
                     objForm.Items.Item("chkARI").Enabled = False
                     oDTfHeader.SetValue("chkRET", 0, "N")
+                    oDTfHeader.SetValue("chkARI", 0, "N")
                 Case "A/R Credit Memo"
                     objForm.Items.Item("chkSQ").Enabled = False
                     oDTfHeader.SetValue("chkSQ", 0, "N")

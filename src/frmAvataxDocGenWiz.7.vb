@@ -32,11 +32,11 @@ Partial Public Class frmAvataxDocGenWiz
                                     IIf(.DeliveryTo = Nothing, "", " " & String.Format(DbRes.GetString("frmAvataxDocGenWiz07"), Format(.DeliveryTo, "MM/dd/yy"))) & _
                                     IIf(.PostingDoM > 0, " " & String.Format(DbRes.GetString("frmAvataxDocGenWizFilterDayOfMonth"), "DocDate", .PostingDoM), "") & _
                                     IIf(.DeliveryDoM > 0, " " & String.Format(DbRes.GetString("frmAvataxDocGenWizFilterDayOfMonth"), "DocDueDate", .DeliveryDoM), "") & _
-                                    IIf(.Field1 = "", "", " " & String.Format(DbRes.GetString("frmAvataxDocGenWiz16"), .Field1, .From1, .To1, .Not1)) & _
-                                    IIf(.Field2 = "", "", " " & String.Format(DbRes.GetString("frmAvataxDocGenWiz16"), .Field2, .From2, .To2, .Not2)) & _
-                                    IIf(.Field3 = "", "", " " & String.Format(DbRes.GetString("frmAvataxDocGenWiz16"), .Field3, .From3, .To3, .Not3)) & _
-                                    IIf(.Field4 = "", "", " " & String.Format(DbRes.GetString("frmAvataxDocGenWiz16"), .Field4, .From4, .To4, .Not4)) & _
-                                    IIf(.Field5 = "", "", " " & String.Format(DbRes.GetString("frmAvataxDocGenWiz16"), .Field5, .From5, .To5, .Not5)) & _
+                                    IIf(.Field1 = "", "", " " & String.Format(DbRes.GetString("frmAvataxDocGenWiz16"), .Field1, Replace(.From1, "'", "''"), Replace(.To1, "'", "''"), .Not1)) & _
+                                    IIf(.Field2 = "", "", " " & String.Format(DbRes.GetString("frmAvataxDocGenWiz16"), .Field2, Replace(.From2, "'", "''"), Replace(.To2, "'", "''"), .Not2)) & _
+                                    IIf(.Field3 = "", "", " " & String.Format(DbRes.GetString("frmAvataxDocGenWiz16"), .Field3, Replace(.From3, "'", "''"), Replace(.To3, "'", "''"), .Not3)) & _
+                                    IIf(.Field4 = "", "", " " & String.Format(DbRes.GetString("frmAvataxDocGenWiz16"), .Field4, Replace(.From4, "'", "''"), Replace(.To4, "'", "''"), .Not4)) & _
+                                    IIf(.Field5 = "", "", " " & String.Format(DbRes.GetString("frmAvataxDocGenWiz16"), .Field5, Replace(.From5, "'", "''"), Replace(.To5, "'", "''"), .Not5)) & _
                                     IIf(.IncludePrinted, " " & DbRes.GetString("frmAvataxDocGenWiz15"), "")
 
                     If Trim(dynamicWhere).Substring(Trim(dynamicWhere).Length - 4).Trim = "AND" Then

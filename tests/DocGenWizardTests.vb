@@ -131,4 +131,56 @@ Public Class DocGenWizardTests
         Run("press " & F & " btnNext")
         Assert.Contains("[status:error] Cannot find field: Bogus", shown)
     End Sub
+
+    <Fact>
+    Public Sub StartsWithNewParametersAndSaveAndRun()
+        SeedOrders(StartAddon("avatax_dgw_options"))
+        Run("menu VALRABEX_AvaTaxDGW")
+        Run("press " & F & " btnNext")
+        Dim parameters = Run("show " & F)
+        Run("press " & F & " btnNext")
+        Run("select " & F & " cmbTarDoc ""A/R Invoice""")
+        Run("check " & F & " chkSO")
+        FindAndSelectAll()
+        Assert.Contains("(o) ""New parameters""", parameters)
+        Assert.Contains("(o) ""Save the parameter set and run""", Run("show " & F))
+    End Sub
+
+    <Fact>
+    Public Sub FilterRangeWithAQuoteFindsItsDocuments()
+        SeedOrders(StartAddon("avatax_dgw_filter"))
+        ChooseInvoicesFromOrders()
+        Run("set " & F & " txtField1 CardName")
+        Run("set " & F & " txtFrom1 ""Customer One""")
+        Run("set " & F & " txtTo1 ""Customer One's""")
+        Run("press " & F & " btnNext")
+        Dim shown = Run("show " & F)
+        ' The wizard keeps its choices in the registry: clear the filter for the other tests.
+        Run("press " & F & " btnBack")
+        Run("set " & F & " txtField1 """"")
+        Run("set " & F & " txtFrom1 """"")
+        Run("set " & F & " txtTo1 """"")
+        Run("press " & F & " btnNext")
+        Assert.Contains("gridSel      grid           data table dtgridSel, 2 row(s)", shown)
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceTargetLeavesOutInvoicesTickedForAnotherTarget()
+        Dim db = StartAddon("avatax_dgw_target")
+        SeedOrders(db)
+        Scalar(db, "INSERT INTO ""OINV"" (""DocEntry"", ""DocNum"", ""ObjType"", ""CardCode"", ""CardName"", ""DocDate"", ""DocDueDate"", ""TaxDate"", ""DocTotal"") VALUES " &
+                   "(1, 1, '13', 'C1', 'Customer One', '2025-01-10', '2025-01-20', '2025-01-10', 20);" &
+                   "INSERT INTO ""INV1"" (""DocEntry"", ""LineNum"", ""ObjType"", ""ItemCode"", ""Quantity"", ""Price"", ""LineTotal"", ""OpenQty"") VALUES (1, 0, '13', 'A1', 2, 10, 20, 2)")
+        Run("menu VALRABEX_AvaTaxDGW")
+        Run("press " & F & " btnNext")
+        Run("press " & F & " btnNext")
+        Run("select " & F & " cmbTarDoc Return")
+        Run("check " & F & " chkARI")
+        Run("select " & F & " cmbTarDoc ""A/R Invoice""")
+        Run("check " & F & " chkSO")
+        Run("press " & F & " btnNext")
+        Dim shown = Run("show " & F)
+        Assert.Contains("gridSel      grid           data table dtgridSel, 3 row(s)", shown)
+        Assert.DoesNotContain("| A/R Invoice |", shown)
+    End Sub
 End Class
