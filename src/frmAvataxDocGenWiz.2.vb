@@ -14,12 +14,12 @@ Partial Public Class frmAvataxDocGenWiz
     ''' then refreshes the series and due date mode from them.
     ''' </summary>
     Private Sub WinRegLoadStep1()
+        Dim key As Microsoft.Win32.RegistryKey = Nothing
         Try
             Dim oForm As SAPbouiCOM.Form
             Dim oParaSetMatrix As SAPbouiCOM.Matrix
             Dim oDataTat As SAPbouiCOM.DataTable
 
-            Dim key As Microsoft.Win32.RegistryKey
             'Search: Software\Rentevio\Avatax
             key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Rentevio\Avatax", True)
             ' Without the key no options were ever saved, and the form keeps its defaults.
@@ -118,7 +118,7 @@ Partial Public Class frmAvataxDocGenWiz
             oDataTat.SetValue("to4", 0, key.GetValue("To4"))
             oDataTat.SetValue("to5", 0, key.GetValue("To5"))
 
-            ' Closing is reached only when every read above succeeded.
+            ' A failed read closes the key in the catch below.
             key.Close()
 
             ' These run only after every saved option is in the table, and are skipped when any
@@ -129,6 +129,7 @@ Partial Public Class frmAvataxDocGenWiz
 
         Catch ex As Exception
             Logger.Ex(ex, "", True)
+            If key IsNot Nothing Then key.Close()
         End Try
     End Sub
 

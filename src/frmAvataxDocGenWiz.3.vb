@@ -184,6 +184,7 @@ Partial Public Class frmAvataxDocGenWiz
                     rsDtls = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                     Dim QueryString1 As String = String.Format(DbRes.GetString("frmAvataxDocGenWiz20").ToString(), Convert.ToString(oDtPara.GetValue("Code", intCount)).Replace("'", "''"))
                     rsDtls.DoQuery(QueryString1)
+                    Globals.ReleaseObject(rsDtls)
                 End If
             Next
             ' This message is shown whenever the loop finishes, including when no row was
@@ -200,6 +201,7 @@ Partial Public Class frmAvataxDocGenWiz
 
         Catch ex As Exception
             Call Logger.Ex(ex)
+            oForm.Freeze(False)
 
         End Try
 

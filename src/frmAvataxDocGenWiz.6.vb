@@ -158,9 +158,10 @@ Partial Public Class frmAvataxDocGenWiz
 		If Not Regex.IsMatch([field], "^\w+$") Then
 			Return False
 		End If
+		Dim rs As Recordset = Nothing
 		Try
 			Dim select1 As String = String.Format(GlobalObjects.DbRes.GetString("ValidateMarketingFieldExists"), [field])
-			Dim rs As Recordset = DirectCast(GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.BoRecordset), Recordset)
+			rs = DirectCast(GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.BoRecordset), Recordset)
 			rs.DoQuery(select1)
 			If rs.RecordCount = 0 Then
 				Return False
@@ -169,6 +170,8 @@ Partial Public Class frmAvataxDocGenWiz
 			Return True
 		Catch
 			Return False
+		Finally
+			Globals.ReleaseObject(rs)
 		End Try
 	End Function
 
