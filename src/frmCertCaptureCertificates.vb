@@ -87,8 +87,8 @@ Public Class frmCertCaptureCertificates
                     ' the link arrow is still shown.
                     If pVal.BeforeAction Then
                         cll.LinkedObjectType = "-1"
-                        ' pVal.Row is used directly as the row index into dtgrid.
-                        Dim certId As String = CType(oForm.DataSources.DataTables.Item("dtgrid").GetValue("Id", pVal.Row), String)
+                        ' pVal.Row is the grid row; the grid gives the dtgrid row shown there, which differs once the grid is sorted.
+                        Dim certId As String = CType(oForm.DataSources.DataTables.Item("dtgrid").GetValue("Id", CType(oForm.Items.Item(pVal.ItemUID).Specific, SAPbouiCOM.Grid).GetDataTableRowIndex(pVal.Row)), String)
                         PreviewCertificate(certId)
                     Else
                         cll.LinkedObjectType = "2"

@@ -85,7 +85,7 @@ Public Class frmEcmCertificates
 
                 If pVal.BeforeAction Then
                     link.LinkedObjectType = "-1" 'to disable redirect to another form
-                    PreviewCertificate(CStr(objForm.DataSources.DataTables.Item("dtgrid").GetValue("Id", pVal.Row)))
+                    PreviewCertificate(CStr(objForm.DataSources.DataTables.Item("dtgrid").GetValue("Id", grid.GetDataTableRowIndex(pVal.Row))))
                 Else
                     link.LinkedObjectType = "2" 'to come back to the original form
                 End If

@@ -107,6 +107,33 @@ Public Class CertificateTests
     End Sub
 
     <Fact>
+    Public Sub CertificatePreviewFollowsSortedGrid()
+        Dim companyId = Start("avatax_ecm_certsort")
+        SeedServiceCustomer(companyId)
+        Dim store = TaxServiceStore.Load()
+        store.certificates.Add(New CertificateModel With {.id = 8, .companyId = companyId, .signedDate = #2/1/2024#, .expirationDate = #2/1/2027#,
+            .filename = "c100-wa.pdf", .valid = True, .exemptPercentage = 100, .status = "COMPLETE", .exposureZone = store.certificates(0).exposureZone,
+            .exemptionReason = store.certificates(0).exemptionReason, .customers = New List(Of CustomerModel) From {New CustomerModel With {.customerCode = "C100", .name = "Other Customer"}}})
+        store.Save()
+        Run("menu VALRABEX_EcmCert")
+        Run("press " & Cert & " btnLoad")
+        Run("sort " & Cert & " grid ""Customer Code""")
+        Assert.Contains("  0 |  | 8 | View | C100 |", Run("show " & Cert & " grid"))
+
+        Dim dir = Path.Combine(Path.GetTempPath(), "avatax_ecm_certsort_pdf")
+        If Directory.Exists(dir) Then Directory.Delete(dir, True)
+        Directory.CreateDirectory(dir)
+        Dim previous = Environment.CurrentDirectory
+        Environment.CurrentDirectory = dir
+        Try
+            Run("link " & Cert & " grid View 0")
+        Finally
+            Environment.CurrentDirectory = previous
+        End Try
+        Assert.Contains("(Exemption certificate 8)", File.ReadAllText(Directory.GetFiles(dir, "*.pdf").Single()))
+    End Sub
+
+    <Fact>
     Public Sub ViewDataListsEachCatalogue()
         Start("avatax_ecm_view")
         Run("menu VALRABEX_EcmViewData")

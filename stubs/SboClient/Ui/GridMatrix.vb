@@ -6,6 +6,7 @@ Namespace SAPbouiCOM
         Inherits ItemSpecific
 
         Private table As DataTable
+        Private sortColumn As String
 
         Friend Sub New(item As Item)
             MyBase.New(item)
@@ -25,16 +26,30 @@ Namespace SAPbouiCOM
             Set(value As DataTable)
                 Using UiGate.Hold()
                     table = value
+                    sortColumn = Nothing
                     Columns.Reset()
                     Rows.SelectedRows.Clear()
                 End Using
             End Set
         End Property
 
-        ''' <summary>The data table row shown on the grid row (the stand-in neither sorts nor groups: the same).</summary>
+        ''' <summary>The data table row shown on the grid row: the same unless the user sorted the grid (the stand-in
+        ''' does not group).</summary>
         Public Function GetDataTableRowIndex(rowIndex As Object) As Integer
-            Return CInt(rowIndex)
+            Using UiGate.Hold()
+                If sortColumn Is Nothing OrElse Not table.Cols.Any(Function(x) x.Name = sortColumn) Then Return CInt(rowIndex)
+                Dim c = table.ColumnIndex(sortColumn)
+                Return Enumerable.Range(0, table.Data.Count).OrderBy(Function(r) table.Data(r)(c), Comparer(Of Object).Default).ElementAt(CInt(rowIndex))
+            End Using
         End Function
+
+        ''' <summary>The user sorts the grid by a sortable column (ascending); the data table keeps its order.</summary>
+        Friend Sub Sort(column As String)
+            Using UiGate.Hold()
+                If Not Columns.Item(column).TitleObject.Sortable Then Throw New InvalidOperationException("column " & column & " is not sortable")
+                sortColumn = table.Columns.Item(column).Name
+            End Using
+        End Sub
     End Class
 
     Public Class GridColumns

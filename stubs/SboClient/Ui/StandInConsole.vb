@@ -43,6 +43,7 @@ Namespace SAPbouiCOM
             Add("check", "check <form> <item>", "ticks/unticks a check box or chooses an option button", AddressOf CmdCheck)
             Add("cfl", "cfl <form> <item> [<column> <row>] <key>[,<key>…]", "chooses rows from a choose-from-list (et_CHOOSE_FROM_LIST)", AddressOf CmdCfl)
             Add("link", "link <form> <item> <column> <row>", "presses a cell's link arrow (et_MATRIX_LINK_PRESSED)", AddressOf CmdLink)
+            Add("sort", "sort <form> <item> <column>", "sorts a grid by a sortable column (the user's click on its title)", AddressOf CmdSort)
             Add("enter", "enter <form> <item>", "presses Enter in an item (et_KEY_DOWN, CharPressed 13)", AddressOf CmdEnter)
             Add("close", "close <form>", "closes a form (et_FORM_CLOSE, et_FORM_UNLOAD)", AddressOf CmdClose)
             Add("wait", "wait [seconds]", "waits until the add-on's background work has ended (at most 60 s or the seconds)", AddressOf CmdWait)
@@ -272,6 +273,14 @@ Namespace SAPbouiCOM
         Private Shared Sub CmdLink(args As List(Of String), rest As String)
             Const syntax = "link <form> <item> <column> <row>"
             UserActions.Link(FindItem(args, syntax), Arg(args, 2, syntax), Num(Arg(args, 3, syntax)))
+        End Sub
+
+        Private Shared Sub CmdSort(args As List(Of String), rest As String)
+            Const syntax = "sort <form> <item> <column>"
+            Dim it = FindItem(args, syntax)
+            UserActions.CheckReachable(it)
+            If Not TypeOf it.Specific Is Grid Then Throw New InvalidOperationException("item " & it.UniqueID & " is no grid")
+            CType(it.Specific, Grid).Sort(Arg(args, 2, syntax))
         End Sub
 
         Private Shared Sub CmdEnter(args As List(Of String), rest As String)
