@@ -234,7 +234,9 @@ Public Class frmCertCaptureCustomers
                 Case "btnUpsert"
                     If pVal.BeforeAction = False Then
                         ' The upsert runs on a BackgroundWorker so the UI can still receive the
-                        ' btnStop press. A new worker and new handlers are created on each press.
+                        ' btnStop press. A new worker and new handlers are created on each press;
+                        ' the controls are disabled first, so a second press cannot start another.
+                        SetControlsStatus(False)
                         Dim bw As System.ComponentModel.BackgroundWorker = New System.ComponentModel.BackgroundWorker
                         AddHandler bw.DoWork, New System.ComponentModel.DoWorkEventHandler(AddressOf Bw_DoWork)
                         AddHandler bw.RunWorkerCompleted, New System.ComponentModel.RunWorkerCompletedEventHandler(AddressOf Bw_RunWorkerCompleted)
@@ -521,9 +523,8 @@ Public Class frmCertCaptureCustomers
     End Sub
 
     ''' <summary>
-    ''' Lists local customers matching the filters and flags which ones exist in CertCapture. Only
-    ''' one page of up to 1000 remote customers is fetched. A customer whose number appears only on
-    ''' a later page is shown as "No".
+    ''' Lists local customers matching the filters and flags which ones exist in CertCapture. The
+    ''' remote customers are fetched 1000 a page until a page is not full.
     ''' </summary>
     Private Shared Sub LoadFromSAP()
         Dim result As Valrabex.Common.FunctionResult
@@ -550,6 +551,19 @@ Public Class frmCertCaptureCustomers
                 Exit Sub
             End If
             Dim data As JArray = TryCast(TryCast(result.returnObject, JObject)("data"), JArray)
+            ' A full page may be followed by more: read the next pages until one is not full.
+            Dim page As Integer = 1
+            Dim pageData As JArray = data
+            While pageData.Count = 1000
+                page += 1
+                result = CertCaptureClient.CustomersFind(1000, page).Result
+                If result.succeed = False Then
+                    AvataxCommonBiz.SetStatusBarMessage("Error getting customers: " & result.[error], "error", "", False, False)
+                    Exit Sub
+                End If
+                pageData = TryCast(TryCast(result.returnObject, JObject)("data"), JArray)
+                data.Merge(pageData)
+            End While
 
             sql = String.Format(DbRes.GetString("BpCertCaptureFind"))
 
@@ -820,8 +834,11 @@ Public Class frmCertCaptureCustomers
                         End If
 
                         Dim statesJArr As JArray = TryCast(result.returnObject, JArray)
-                        ' The Result cell keeps the add outcome; the ship-to outcome is not shown.
+                        ' A failure to add the ship-to states overwrites the add outcome in the Result cell too.
                         result = CertCaptureClient.CustomerShipTosAdd(jobj("customer_number"), statesJArr).Result
+                        If result.succeed = False Then
+                            dt.SetValue("Result", i, result.error)
+                        End If
 
                     End If
 

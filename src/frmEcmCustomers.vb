@@ -223,9 +223,11 @@ Public Class frmEcmCustomers
                 Case "btnUpsert"
                     If pVal.BeforeAction = True Then
                     Else
-                        ' The upload runs on a worker thread so the Stop button stays usable. Both
-                        ' the Finally in UpsertInEcm and Bw_RunWorkerCompleted re-enable the
-                        ' controls.
+                        ' The upload runs on a worker thread so the Stop button stays usable. The
+                        ' controls are disabled here, before it starts, so a second press cannot
+                        ' start another. Both the Finally in UpsertInEcm and Bw_RunWorkerCompleted
+                        ' re-enable the controls.
+                        SetControlsStatus(False)
                         Dim bw As New System.ComponentModel.BackgroundWorker
                         AddHandler bw.DoWork, AddressOf Bw_DoWork
                         AddHandler bw.RunWorkerCompleted, AddressOf Bw_RunWorkerCompleted
@@ -427,7 +429,7 @@ Public Class frmEcmCustomers
                 ' One count query runs per remote customer, with single quotes doubled so the code
                 ' fits in an SQL string literal. Yes and No fit the 3-character ExistsInSAP
                 ' column.
-                rs.DoQuery(String.Format(GlobalObjects.DbRes.GetString("BPCount"), customer.customerCode.ToString.Replace("'", "''")))
+                rs.DoQuery(String.Format(GlobalObjects.DbRes.GetString("BPCount"), If(customer.customerCode, "").Replace("'", "''")))
                 If Convert.ToInt32(rs.Fields.Item(0).Value) > 0 Then
                     oDtGrid.SetValue("ExistsInSAP", rown, "Yes")
                 Else
@@ -545,6 +547,17 @@ Public Class frmEcmCustomers
 
             'Choose query
             Dim customers As List(Of CustomerModel) = TryCast(res.returnObject, List(Of CustomerModel))
+            ' A full page may be followed by more: read the next pages until one is not full.
+            Dim page As Integer = 1
+            While TryCast(res.returnObject, List(Of CustomerModel)).Count = 1000
+                page += 1
+                res = Valrabex.AvataxLogic.Ecm.EcmClient.CustomersFind(1000, page)
+                If Not res.succeed Then
+                    AvataxCommonBiz.SetStatusBarMessage("Error getting customers: " & res.error, "error")
+                    Return
+                End If
+                customers.AddRange(TryCast(res.returnObject, List(Of CustomerModel)))
+            End While
 
             sqlString = String.Format(GlobalObjects.DbRes.GetString("BpEcmFind"))
 

@@ -82,6 +82,20 @@ Public Class CertificateTests
     End Sub
 
     <Fact>
+    Public Sub CustomersExistBeyondTheServiceFirstPage()
+        Dim companyId = Start("avatax_ecm_cust1000")
+        Dim store = TaxServiceStore.Load()
+        For i = 1 To 1000
+            store.customers.Add(New CustomerModel With {.id = i, .companyId = companyId, .customerCode = "A" & i.ToString("0000"), .name = "Customer " & i})
+        Next
+        store.customers.Add(New CustomerModel With {.id = 1001, .companyId = companyId, .customerCode = "C001", .name = "Alpha Stores"})
+        store.Save()
+        Run("menu VALRABEX_EcmCust")
+        Run("press " & Cust & " btnLoad")
+        Assert.Contains("| C001 | Alpha Stores | Yes |", Run("show " & Cust & " gridsap"))
+    End Sub
+
+    <Fact>
     Public Sub CertificatesListAndPreview()
         SeedServiceCustomer(Start("avatax_ecm_cert"))
         Run("menu VALRABEX_EcmCert")
