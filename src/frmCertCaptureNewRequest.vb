@@ -364,8 +364,8 @@ Public Class frmCertCaptureNewRequest
 			Dim Names As String = ""
 			Dim objIds As New JArray
 
-			' Each selected entry becomes {"id": ...} in a JSON array stored in "reqzones", while
-			' the names are shown comma-separated.
+			' Each selected entry becomes {"id": ...} in a JSON array stored in "reqzones" ("" when
+			' nothing is selected, so the post check asks for zones), while the names are shown comma-separated.
 			For Each Config As CflData In cflData
 				Names = Names & Config.Name & ", "
 
@@ -382,7 +382,7 @@ Public Class frmCertCaptureNewRequest
 			End If
 
 			objDataTable.SetValue("zone", 0, Names)
-			objDataTable.SetValue("reqzones", 0, objIds.ToString)
+			objDataTable.SetValue("reqzones", 0, If(objIds.Count > 0, objIds.ToString, ""))
 		Catch ex As System.Exception
 			Logger.Ex(ex, "", True)
 		End Try
@@ -457,7 +457,7 @@ Public Class frmCertCaptureNewRequest
 			End If
 
 			objDataTable.SetValue("reason", 0, Names)
-			objDataTable.SetValue("reqreasons", 0, objIds.ToString)
+			objDataTable.SetValue("reqreasons", 0, If(objIds.Count > 0, objIds.ToString, ""))
 		Catch ex As System.Exception
 			Logger.Ex(ex, "", True)
 		End Try

@@ -182,7 +182,7 @@ Public Class frmCertCaptureViewData
                         dt.SetValue("Subject", i, lt("subject").ToString())
                         dt.SetValue("Description", i, lt("description").ToString())
                         dt.SetValue("Page Count", i, lt("page_count").ToString())
-                        dt.SetValue("Active", i, lt("description").ToString())
+                        dt.SetValue("Active", i, lt("active").ToString())
                         dt.SetValue("Version", i, lt("version").ToString())
                         i += 1
                     Next
