@@ -868,6 +868,8 @@ Public Class frmAvataxReconcilePostingDocuments
                     End Select
 
                     oForm.Freeze(True)
+                    odtdata.SetValue("Tax match", i, "")
+                    odtdata.SetValue("Total match", i, "")
 
                     result = TaxBiz.AuditDocument(cmpnycode, docCode, docType, avaClient)
 
@@ -892,8 +894,8 @@ Public Class frmAvataxReconcilePostingDocuments
                         Dim sapTax As Decimal = CDec(odtdata.GetValue("SAP Tax", i))
 
                         ' The comparison is exact, with no rounding tolerance, so a difference of
-                        ' 0.01 leaves the box unchecked. The match columns are only ever set to
-                        ' "Y".
+                        ' 0.01 leaves the box unchecked. The match columns are cleared before the
+                        ' query and set only to "Y" here.
                         If odtdata.GetValue("Total Tax", i) = sapTax Then
                             odtdata.SetValue("Tax match", i, "Y")
                         End If
@@ -916,7 +918,7 @@ Public Class frmAvataxReconcilePostingDocuments
         Catch ex As Exception
             Logger.Ex(ex, "", True)
         Finally
-            oForm.Freeze(False)
+            oForm?.Freeze(False)
             ThreadStopButtons()
         End Try
     End Sub
@@ -949,7 +951,7 @@ Public Class frmAvataxReconcilePostingDocuments
         Catch ex As Exception
             Logger.Ex(ex, "", True)
         Finally
-            oForm.Freeze(False)
+            oForm?.Freeze(False)
         End Try
     End Sub
 
@@ -1042,9 +1044,9 @@ Public Class frmAvataxReconcilePostingDocuments
                         oForm.Freeze(True)
                         odtdata.SetValue("Post Result", i, "Document exists in avatax, check the Force Reposting checkbox if required.")
                         oForm.Freeze(False)
+                    Else
+                        docsToPost.Add(line)
                     End If
-
-                    docsToPost.Add(line)
 
                 End If
 
@@ -1102,11 +1104,11 @@ Public Class frmAvataxReconcilePostingDocuments
                     Else
                         line.Result += "Post failed: " & result.error
                     End If
+                End If
 
-                    ' The "Post Result" column holds 254 characters, so longer text is cut to 250.
-                    If line.Result.Length > 254 Then
-                        line.Result = line.Result.Substring(0, 250)
-                    End If
+                ' The "Post Result" column holds 254 characters, so longer text is cut to 250.
+                If line.Result.Length > 254 Then
+                    line.Result = line.Result.Substring(0, 250)
                 End If
 
                 'UPDATED THE GRID'S STATUS/RESULT

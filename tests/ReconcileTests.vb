@@ -88,6 +88,9 @@ Public Class ReconcileTests
 
         Run("press " & FormUid & " btnCleAll")
         Run("cell " & FormUid & " grid Sel 2 Y")
+        Assert.Contains("2 | Y | Yes | Saved |  |  | Unpaid | Document exists in avatax, check the Force Reposting checkbox if required. |", Confirm("btnPost"))
+        Assert.Equal(1D, Transaction("3").totalTax)
+        Run("check " & FormUid & " chkRePost")
         Assert.Contains("2 | Y | Yes | Saved |  |  | Unpaid | Document adjusted.  |", Confirm("btnPost"))
         Assert.Equal(30.75D, Transaction("3").totalTax)
 
@@ -97,6 +100,17 @@ Public Class ReconcileTests
         Next
         Assert.Contains("2 | Y | Yes | Saved | Y | Y | Unpaid | Document committed.  |", Confirm("btnCommit"))
         Assert.True({"1", "2", "3"}.All(Function(c) Transaction(c).status = DocumentStatus.Committed))
+    End Sub
+
+    ''' <summary>Closing the screen while Get tax runs: the run ends and the add-on goes on (as the client runs it).</summary>
+    <Fact>
+    Public Sub ClosingDuringGetTaxKeepsTheAddonRunning()
+        Dim db = Start("avatax_rcp_closed", "133", "", 100, 200, 300)
+        Dim rc As Integer
+        Dim out = RunAddon(db, String.Join(vbLf, "menu VALRABEX_AvaTaxRCP", "check " & FormUid & " withAvataxCode", "check " & FormUid & " withAvataxState",
+            "press " & FormUid & " btnLoadSap", "press " & FormUid & " btnChkAll", "press " & FormUid & " btnGetTax", "close " & FormUid, "wait", ""), rc)
+        Assert.Equal(0, rc)
+        Assert.Contains("closed " & FormUid, out)
     End Sub
 
     ''' <summary>A credit memo (negative in the service, positive on the document) matches as recorded; another tax in
