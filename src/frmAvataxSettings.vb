@@ -162,6 +162,14 @@ Partial Public Class frmAvataxSettings
                     oItem.AffectsFormMode = False
                     oItem = oForm.Items.Item("foaddress")
                     oItem.AffectsFormMode = False
+                    oItem = oForm.Items.Item("foCal2")
+                    oItem.AffectsFormMode = False
+                    oItem = oForm.Items.Item("foSeries")
+                    oItem.AffectsFormMode = False
+                    oItem = oForm.Items.Item("fointeg")
+                    oItem.AffectsFormMode = False
+                    oItem = oForm.Items.Item("fobranch")
+                    oItem.AffectsFormMode = False
 
                     ' OK mode is reasserted after the loads, and ModeSelect runs only now because
                     ' it reads U_taxMode from the loaded header.
