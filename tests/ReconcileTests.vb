@@ -67,8 +67,8 @@ Public Class ReconcileTests
     End Function
 
     ''' <summary>The job: three invoices, one as recorded, one not in the service, one with another tax there. Get tax
-    ''' tells them apart; posting the not-found one records it; posting the mismatched one adjusts it to match; commit
-    ''' commits all three.</summary>
+    ''' tells them apart; posting the not-found one records it; posting the mismatched one is refused until Force reposting
+    ''' is ticked, then adjusts it to match; commit commits all three.</summary>
     <Fact>
     Public Sub FindsPostsAdjustsAndCommits()
         Start("avatax_rcp_job", "133", "", 100, 200, 300)
