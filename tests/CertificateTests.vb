@@ -104,17 +104,7 @@ Public Class CertificateTests
         Assert.Contains("| 7 | View | C900 | 20240115 | 20270115 | c900-wa.pdf | True | False |", grid)
         Assert.Contains("| COMPLETE | Washington | WA | US | RESALE |", grid)
 
-        Dim dir = Path.Combine(Path.GetTempPath(), "avatax_ecm_cert_pdf")
-        If Directory.Exists(dir) Then Directory.Delete(dir, True)
-        Directory.CreateDirectory(dir)
-        Dim previous = Environment.CurrentDirectory
-        Environment.CurrentDirectory = dir
-        Try
-            Run("link " & Cert & " grid View 0")
-        Finally
-            Environment.CurrentDirectory = previous
-        End Try
-        Dim pdf = File.ReadAllText(Directory.GetFiles(dir, "*.pdf").Single())
+        Dim pdf = PreviewFirstRow("avatax_ecm_cert_pdf")
         Assert.StartsWith("%PDF-1.4", pdf)
         Assert.Contains("(Exemption certificate 7)", pdf)
         Assert.Contains("(Exposure zone: Washington \(WA, US\))", pdf)
@@ -133,8 +123,13 @@ Public Class CertificateTests
         Run("press " & Cert & " btnLoad")
         Run("sort " & Cert & " grid ""Customer Code""")
         Assert.Contains("  0 |  | 8 | View | C100 |", Run("show " & Cert & " grid"))
+        Assert.Contains("(Exemption certificate 8)", PreviewFirstRow("avatax_ecm_certsort_pdf"))
+    End Sub
 
-        Dim dir = Path.Combine(Path.GetTempPath(), "avatax_ecm_certsort_pdf")
+    ''' <summary>Presses the View link of the certificates grid's first row in a fresh working directory; returns the
+    ''' text of the PDF it wrote there.</summary>
+    Private Shared Function PreviewFirstRow(dirName As String) As String
+        Dim dir = Path.Combine(Path.GetTempPath(), dirName)
         If Directory.Exists(dir) Then Directory.Delete(dir, True)
         Directory.CreateDirectory(dir)
         Dim previous = Environment.CurrentDirectory
@@ -144,8 +139,8 @@ Public Class CertificateTests
         Finally
             Environment.CurrentDirectory = previous
         End Try
-        Assert.Contains("(Exemption certificate 8)", File.ReadAllText(Directory.GetFiles(dir, "*.pdf").Single()))
-    End Sub
+        Return File.ReadAllText(Directory.GetFiles(dir, "*.pdf").Single())
+    End Function
 
     <Fact>
     Public Sub ViewDataListsEachCatalogue()
