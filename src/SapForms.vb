@@ -74,18 +74,18 @@ Public Class SapForms
     Private Function CheckMustCalculate(ByVal formUID As String, ByVal formTypeEx As String) As Boolean
         Dim oForm As SAPbouiCOM.Form = HandleSAPB1.SBO_Application.Forms.Item(formUID)
         Dim mustCalculate As Boolean = False
-        Dim userdatasrc As String
+        Dim cachedDecision As String
         Try
             ' Item throws when the source does not exist. The first call on a form creates it,
             ' with length 1, which fits "Y" or "N".
-            userdatasrc = oForm.DataSources.UserDataSources.Item("warning").Value
+            cachedDecision = oForm.DataSources.UserDataSources.Item("warning").Value
         Catch ex As Exception
             oForm.DataSources.UserDataSources.Add("warning", BoDataType.dt_SHORT_TEXT, 1)
             oForm.DataSources.UserDataSources.Item("warning").Value = ""
-            userdatasrc = ""
+            cachedDecision = ""
         End Try
 
-        Select Case userdatasrc
+        Select Case cachedDecision
             Case ""
                 If AvataxCommonBiz.GetAvaTaxAutoCalculation(formTypeEx) = False Then
                     ' Only these types prompt the user when auto calculation is off. A True
@@ -353,12 +353,12 @@ Public Class SapForms
         ' Default anchor and offset for form 134. The position uses the anchor and offset as they
         ' stand after GetButtonDisplayLocation.
         Dim vAnchorElement As String = "2"
-        Dim VanchorOffset As Int32 = 6
+        Dim vAnchorOffset As Int32 = 6
 
         Dim vForm As SAPbouiCOM.Form = HandleSAPB1.SBO_Application.Forms.Item(pFormUID)
         vForm.Freeze(True)
         Try
-            Dim vateButt As SAPbouiCOM.Button
+            Dim vValidateButton As SAPbouiCOM.Button
             Dim vItemleft As Int32
             Dim vItemTop As Int32
             Dim vItemHeight As Int32
@@ -372,8 +372,8 @@ Public Class SapForms
                     vItemTop = (vForm.Items.Item("1")).Top
                     vItemHeight = (vForm.Items.Item("1")).Height
                 Case "134"
-                    AvataxCommonBiz.GetButtonDisplayLocation(vAnchorElement, VanchorOffset, "validate")
-                    vItemleft = (vForm.Items.Item(vAnchorElement).Left + (vForm.Items.Item(vAnchorElement)).Width + VanchorOffset)
+                    AvataxCommonBiz.GetButtonDisplayLocation(vAnchorElement, vAnchorOffset, "validate")
+                    vItemleft = (vForm.Items.Item(vAnchorElement).Left + (vForm.Items.Item(vAnchorElement)).Width + vAnchorOffset)
                     vItemTop = (vForm.Items.Item("1")).Top + 1
                     vItemHeight = (vForm.Items.Item("1")).Height
                 Case "13000000"
@@ -389,12 +389,12 @@ Public Class SapForms
             ' This UID must match the "btnValAdd" case in Event_ItemPressed. A second add on the
             ' same form throws, and the error is logged.
             With vForm.Items.Add("btnValAdd", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
-                vateButt = .Specific
+                vValidateButton = .Specific
                 .Left = vItemleft
                 .Top = vItemTop
                 .Height = vItemHeight
                 .Width = 100
-                vateButt.Caption = AvataxSettings.ValButtCaption
+                vValidateButton.Caption = AvataxSettings.ValButtCaption
             End With
             If AvataxSettings.UseAisAddress Then
                 With vForm.Items.Add("AisValAdd", SAPbouiCOM.BoFormItemTypes.it_BUTTON)
@@ -422,16 +422,16 @@ Public Class SapForms
         Dim result As New Valrabex.Common.FunctionResult
 
         Try
-            Dim vDocType As String
+            Dim vMatrixUid As String
             Dim matrix As SAPbouiCOM.Matrix
             Select Case pForm.TypeEx
                 Case "133", "139", "140", "149", "179", "180", "60090", "60091", "65300", "234234567"
                     ' A service document (DocType "S") keeps its lines in matrix "39". Every other
                     ' value uses "38".
                     If pForm.DataSources.DBDataSources.Item(Valrabex.AvataxLogic.Data.SapFormGetMainDatatable(pForm.TypeEx)).GetValue("DocType", 0).Trim() <> "S" Then
-                        vDocType = "38"
+                        vMatrixUid = "38"
                     Else
-                        vDocType = "39"
+                        vMatrixUid = "39"
                     End If
                 Case Else
                     result.SetSucceed(False)
@@ -439,7 +439,7 @@ Public Class SapForms
             End Select
 
 
-            matrix = pForm.Items.Item(vDocType).Specific
+            matrix = pForm.Items.Item(vMatrixUid).Specific
 
             Dim vValidStatus As Boolean = True
 
@@ -482,19 +482,19 @@ Public Class SapForms
     ''' source counts as not calculated.
     ''' </summary>
     Private Function WasCalculated(ByVal pForm As SAPbouiCOM.Form) As Boolean
-        Dim vIsExpected As String
+        Dim vCalculatedFlag As String
         Try
 
-            Dim vValrabexData As DBDataSource = AvataxCommonBiz.GetDataSource(pForm, "master")
+            Dim vMasterDataSource As DBDataSource = AvataxCommonBiz.GetDataSource(pForm, "master")
 
 
-            If vValrabexData.Size > 0 Then
-                vIsExpected = vValrabexData.GetValue("U_VALRABEX_ATCAL", 0).ToString()
+            If vMasterDataSource.Size > 0 Then
+                vCalculatedFlag = vMasterDataSource.GetValue("U_VALRABEX_ATCAL", 0).ToString()
             Else
-                vIsExpected = ""
+                vCalculatedFlag = ""
             End If
 
-            If vIsExpected = "Y" Then
+            If vCalculatedFlag = "Y" Then
                 AvataxCommonBiz.SetStatusBarMessage("Document has a previous calculation or is copied from a calculated document. Calculation is mandatory", "warning", "SapForms", True, False)
                 Return True
             Else
