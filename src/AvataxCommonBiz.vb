@@ -21,17 +21,17 @@ Public Class AvataxCommonBiz
     Public Shared Function GetButtonDisplayLocation(ByRef fromItem As String, ByRef distance As Integer, ByVal button As String) As Boolean
         ' Any button value other than "validate" falls back to the calculate prefix "c".
         Dim oRs As SAPbobsCOM.Recordset = Nothing
-        Dim str_button As String = "c"
+        Dim buttonPrefix As String = "c"
         Try
             If button = "validate" Then
-                str_button = "av"
+                buttonPrefix = "av"
             End If
             If button = "calculate" Then
-                str_button = "c"
+                buttonPrefix = "c"
             End If
             oRs = DirectCast(oCompany.GetBusinessObject(BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
             ' The same prefix fills both placeholders of the stored query.
-            Dim stQ As String = String.Format(DbRes.GetString("AvataxCommonBiz01"), str_button, str_button)
+            Dim stQ As String = String.Format(DbRes.GetString("AvataxCommonBiz01"), buttonPrefix, buttonPrefix)
             oRs.DoQuery(stQ)
 
             ' With no matching row the ByRef outputs keep the caller's values, yet the function
@@ -292,28 +292,28 @@ Public Class AvataxCommonBiz
     ''' <param name="oForm">Base document form</param>
     Public Shared Sub calculateInstallments(ByRef oForm As SAPbouiCOM.Form)
         Dim i As Integer
-        Dim u As Integer
+        Dim installmentCount As Integer
         Dim amount_inst As Double = 0
         Dim amount_inst2 As Double = 0
-        Dim subtotal As Double
+        Dim taxAmount As Double
         Dim total As Double
         Try
             Dim oMatrix As SAPbouiCOM.Matrix = CType(oForm.Items.Item("3").Specific, SAPbouiCOM.Matrix)
             ' Item 5 holds the instalment count. With zero the loop never runs, so no division by
             ' zero occurs.
-            u = Integer.Parse(oForm.Items.Item("5").Specific.String.ToString())
-            ' Despite its name, subtotal holds the document tax. The form must carry an OINV data
+            installmentCount = Integer.Parse(oForm.Items.Item("5").Specific.String.ToString())
+            ' taxAmount holds the document tax. The form must carry an OINV data
             ' source, or this throws and is only logged.
-            subtotal = Double.Parse(oForm.DataSources.DBDataSources.Item("OINV").GetValue("U_VALRABEX_TAXSATAX", 0).Trim()) 'tax
+            taxAmount = Double.Parse(oForm.DataSources.DBDataSources.Item("OINV").GetValue("U_VALRABEX_TAXSATAX", 0).Trim()) 'tax
             total = Double.Parse(oForm.DataSources.DBDataSources.Item("OINV").GetValue("DocTotal", 0).Trim()) 'total
 
             ' Calculation only necessary in case it result in rounding differences
-            If total > subtotal Then
-                For i = 1 To u
+            If total > taxAmount Then
+                For i = 1 To installmentCount
                     ' Tax first: row 1 gets the tax plus an equal share of the net amount. For
                     ' example, total 100, tax 10 and 3 rows give 40, 30 and 30.
-                    If i = 1 And oForm.DataSources.DBDataSources.Item("OINV").GetValue("VATFirst", 0) = "Y" Then ' subtotal>instalments
-                        oMatrix.Columns.Item("19").Cells.Item(i).Specific.String = ToSAPPrice(((total - subtotal) / u + subtotal).ToString())
+                    If i = 1 And oForm.DataSources.DBDataSources.Item("OINV").GetValue("VATFirst", 0) = "Y" Then ' taxAmount>instalments
+                        oMatrix.Columns.Item("19").Cells.Item(i).Specific.String = ToSAPPrice(((total - taxAmount) / installmentCount + taxAmount).ToString())
                         ' The sum is taken from the rounded value read back from the cell, so it
                         ' matches what is displayed.
                         amount_inst += SAPStringToDecimal(oMatrix.Columns.Item("19").Cells.Item(i).Specific.String, "")
@@ -322,20 +322,20 @@ Public Class AvataxCommonBiz
                         If oForm.DataSources.DBDataSources.Item("OINV").GetValue("VATFirst", 0) = "N" Then
                             ' Without tax first, the total is split evenly. For example, 100 over
                             ' 3 shows 33.33 per row.
-                            oMatrix.Columns.Item("19").Cells.Item(i).Specific.String = ToSAPPrice((total / u).ToString())
+                            oMatrix.Columns.Item("19").Cells.Item(i).Specific.String = ToSAPPrice((total / installmentCount).ToString())
                             amount_inst += SAPStringToDecimal(oMatrix.Columns.Item("19").Cells.Item(i).Specific.String, "")
                             amount_inst2 += SAPStringToDecimal(oMatrix.Columns.Item("2").Cells.Item(i).Specific.String, "")
                         Else
                             ' Rows after the first under tax first, and every row when VATFirst is
                             ' neither Y nor N, get only the net share.
-                            oMatrix.Columns.Item("19").Cells.Item(i).Specific.String = ToSAPPrice(((total - subtotal) / u).ToString())
+                            oMatrix.Columns.Item("19").Cells.Item(i).Specific.String = ToSAPPrice(((total - taxAmount) / installmentCount).ToString())
                             amount_inst += SAPStringToDecimal(oMatrix.Columns.Item("19").Cells.Item(i).Specific.String, "")
                             amount_inst2 += SAPStringToDecimal(oMatrix.Columns.Item("2").Cells.Item(i).Specific.String, "")
                         End If
                     End If
                     ' The last row absorbs the whole difference to the total. In the 100 over 3
                     ' case it becomes 33.34, and if VATFirst is blank it also takes the whole tax.
-                    If (i = u) AndAlso amount_inst <> total Then
+                    If (i = installmentCount) AndAlso amount_inst <> total Then
                         oMatrix.Columns.Item("19").Cells.Item(i).Specific.String = ToSAPPrice((CDbl(SAPStringToDecimal(oMatrix.Columns.Item("19").Cells.Item(i).Specific.String, "")) + (total - amount_inst)).ToString())
                     End If
                 Next
