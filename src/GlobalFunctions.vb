@@ -213,14 +213,14 @@ Module GlobalFunctions
         End Try
     End Sub
     ''' <summary>
-    ''' obj names a resource. Its XML is parsed before it reaches LoadBatchActions, so malformed XML
+    ''' resourceName names a resource. Its XML is parsed before it reaches LoadBatchActions, so malformed XML
     ''' is logged and never sent.
     ''' </summary>
-    Public Sub LoadXmlObject(ByVal obj As String)
+    Public Sub LoadXmlObject(ByVal resourceName As String)
         Dim xmlData = New XmlDocument
         Dim XMLString As String
         Try
-            xmlData.LoadXml(My.Resources.ResourceManager.GetObject(obj).ToString)
+            xmlData.LoadXml(My.Resources.ResourceManager.GetObject(resourceName).ToString)
             XMLString = xmlData.OuterXml.ToString
             HandleSAPB1.SBO_Application.LoadBatchActions(XMLString)
         Catch ex As Exception

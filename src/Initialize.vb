@@ -283,20 +283,20 @@ Public Class Initialize
     Private Function Util_ToSystemDateNew(ByRef aCompany As SAPbobsCOM.Company, ByVal pVal As String) As Date
         Try
             Dim rs As SAPbobsCOM.Recordset
-            Dim obj As SAPbobsCOM.SBObob
-            obj = aCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge)
+            Dim sboBob As SAPbobsCOM.SBObob
+            sboBob = aCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge)
             rs = aCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
             If pVal <> "" Then
                 GlobalFunctions.Util_ReleaseObject(rs)
-                rs = obj.Format_StringToDate(pVal)
+                rs = sboBob.Format_StringToDate(pVal)
                 Util_ToSystemDateNew = CDate(rs.Fields.Item(0).Value)
             Else
                 Util_ToSystemDateNew = Now()
             End If
 
             GlobalFunctions.Util_ReleaseObject(rs)
-            GlobalFunctions.Util_ReleaseObject(obj)
+            GlobalFunctions.Util_ReleaseObject(sboBob)
         Catch ex As Exception
             Logger.Ex(ex, "", True)
         End Try
