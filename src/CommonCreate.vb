@@ -29,7 +29,7 @@ Public Class CommonCreate
             oRecordSet = oCompany.GetBusinessObject(BoObjectTypes.BoRecordset)
             Try
                 ' The table name is upper-cased before it goes into the stored query.
-                oRecordSet.DoQuery(String.Format(DbRes.GetString("CommonCreateCreate01"), pTableName.ToString.ToUpper, pUDF))
+                oRecordSet.DoQuery(String.Format(DbRes.GetString("CommonCreateCreate01"), pTableName.ToUpper, pUDF))
 
                 If oRecordSet.RecordCount > 0 Then
                     CheckUDF = True

@@ -192,7 +192,7 @@ Module GlobalFunctions
             End If
 
             For Each item As KeyValuePair(Of String, Object) In data
-                stKey = item.Key.ToString()
+                stKey = item.Key
 
                 Try
                     If Not item.Value Is Nothing Then
@@ -221,7 +221,7 @@ Module GlobalFunctions
         Dim XMLString As String
         Try
             xmlData.LoadXml(My.Resources.ResourceManager.GetObject(resourceName).ToString)
-            XMLString = xmlData.OuterXml.ToString
+            XMLString = xmlData.OuterXml
             HandleSAPB1.SBO_Application.LoadBatchActions(XMLString)
         Catch ex As Exception
             Logger.Ex(ex)

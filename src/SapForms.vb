@@ -489,7 +489,7 @@ Public Class SapForms
 
 
             If vMasterDataSource.Size > 0 Then
-                vCalculatedFlag = vMasterDataSource.GetValue("U_VALRABEX_ATCAL", 0).ToString()
+                vCalculatedFlag = vMasterDataSource.GetValue("U_VALRABEX_ATCAL", 0)
             Else
                 vCalculatedFlag = ""
             End If
