@@ -65,7 +65,7 @@ Namespace Global.Valrabex.AvataxLogic
                     bd.ProcessMessage = "Base document " & bd.BaseDocEntry & " not found: " & Globals.SBOCompany.GetLastErrorDescription()
                     Return Nothing
                 End If
-                Dim r As New BaseRead With {.Model = bd, .IsDraft = CInt(bd.DocType) = 112, .ObjType = CInt(doc.DocObjectCode), .DocNum = doc.DocNum,
+                Dim r As New BaseRead With {.Model = bd, .IsDraft = bd.DocType = SAPbobsCOM.BoObjectTypes.oDrafts, .ObjType = CInt(doc.DocObjectCode), .DocNum = doc.DocNum,
                     .CardCode = doc.CardCode, .NumAtCard = doc.NumAtCard, .ShipToCode = doc.ShipToCode, .Currency = doc.DocCurrency,
                     .DocDate = doc.DocDate, .TaxDate = doc.TaxDate}
                 If doc.DocumentStatus = SAPbobsCOM.BoStatus.bost_Close Then

@@ -113,7 +113,7 @@ Namespace Global.Valrabex.AvataxLogic
         ' After the target is added: closes the base document if it is still open (not for a draft target),
         ' deletes a base draft; "" when all went well, else what failed.
         Private Shared Function AfterAdd(s As DocGenBaseDocModel, d As DocGenTargetDocument, data As DocGenProcessModel) As String
-            Dim isBaseDraft = CInt(s.DocType) = 112
+            Dim isBaseDraft = s.DocType = SAPbobsCOM.BoObjectTypes.oDrafts
             If isBaseDraft AndAlso Not data.DeleteDraft Then Return ""
             If Not isBaseDraft AndAlso (d.IsDraft OrElse Not data.CloseBaseDocs) Then Return ""
             Dim company = Globals.SBOCompany
