@@ -218,11 +218,9 @@ Module GlobalFunctions
     ''' </summary>
     Public Sub LoadXmlObject(ByVal resourceName As String)
         Dim xmlData = New XmlDocument
-        Dim XMLString As String
         Try
             xmlData.LoadXml(My.Resources.ResourceManager.GetObject(resourceName).ToString)
-            XMLString = xmlData.OuterXml
-            HandleSAPB1.SBO_Application.LoadBatchActions(XMLString)
+            HandleSAPB1.SBO_Application.LoadBatchActions(xmlData.OuterXml)
         Catch ex As Exception
             Logger.Ex(ex)
         End Try
