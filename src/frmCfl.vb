@@ -151,8 +151,8 @@ Public Class frmCfl
     Private Shared Sub SetToCaller()
         Dim oForm As SAPbouiCOM.Form = Nothing
         Dim oGrid As SAPbouiCOM.Grid
-        Dim indice As Integer
-        Dim li As New List(Of CflData)
+        Dim dataRowIndex As Integer
+        Dim selectedEntries As New List(Of CflData)
 
         Try
             oForm = HandleSAPB1.SBO_Application.Forms.Item(formid)
@@ -165,15 +165,15 @@ Public Class frmCfl
                 Dim entry As New CflData
                 ' Each selected grid row is mapped to its DataTable row, so the values come from
                 ' the data row behind the grid row, not from its screen position.
-                indice = oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))
-                entry.Id = dt.GetValue("id", indice)
-                entry.Name = dt.GetValue("name", indice)
-                entry.Desc = dt.GetValue("desc", indice)
-                li.Add(entry)
+                dataRowIndex = oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))
+                entry.Id = dt.GetValue("id", dataRowIndex)
+                entry.Name = dt.GetValue("name", dataRowIndex)
+                entry.Desc = dt.GetValue("desc", dataRowIndex)
+                selectedEntries.Add(entry)
             Next
 
             ' The callback also runs with an empty list when nothing is selected.
-            gCallback(li)
+            gCallback(selectedEntries)
 
         Catch ex As Exception
             Logger.Ex(ex, "", True)
