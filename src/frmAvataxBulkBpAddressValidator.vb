@@ -108,8 +108,8 @@ Public Class frmAvataxBulkBpAddressValidator
     Private Sub Event_ItemPressed(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
         Try
             Dim oForm As SAPbouiCOM.Form
-            Dim oMatrix As SAPbouiCOM.DataTable
-            Dim oCount As Integer
+            Dim oDataTable As SAPbouiCOM.DataTable
+            Dim row As Integer
             Select Case pVal.ItemUID
                 Case "btnLoad"
 
@@ -127,23 +127,23 @@ Public Class frmAvataxBulkBpAddressValidator
 
                 Case "btnStop"
                     oForm = SBO_Application.Forms.Item(FormUID)
-                    oMatrix = oForm.DataSources.DataTables.Item("dt")
-                    oMatrix.SetValue("flag", 0, 1)
+                    oDataTable = oForm.DataSources.DataTables.Item("dt")
+                    oDataTable.SetValue("flag", 0, 1)
 
                 Case "btnChkAll"
                     oForm = SBO_Application.Forms.Item(FormUID)
-                    oMatrix = oForm.DataSources.DataTables.Item("dtgrid")
+                    oDataTable = oForm.DataSources.DataTables.Item("dtgrid")
                     oForm.Freeze(True)
-                    For oCount = 0 To oMatrix.Rows.Count - 1
-                        oMatrix.SetValue("Sel", oCount, "Y")
+                    For row = 0 To oDataTable.Rows.Count - 1
+                        oDataTable.SetValue("Sel", row, "Y")
                     Next
                     oForm.Freeze(False)
                 Case "btnCleAll"
                     oForm = SBO_Application.Forms.Item(FormUID)
-                    oMatrix = oForm.DataSources.DataTables.Item("dtgrid")
+                    oDataTable = oForm.DataSources.DataTables.Item("dtgrid")
                     oForm.Freeze(True)
-                    For oCount = 0 To oMatrix.Rows.Count - 1
-                        oMatrix.SetValue("Sel", oCount, "N")
+                    For row = 0 To oDataTable.Rows.Count - 1
+                        oDataTable.SetValue("Sel", row, "N")
                     Next
                     oForm.Freeze(False)
 
@@ -195,7 +195,7 @@ Public Class frmAvataxBulkBpAddressValidator
 #Region "Methods"
 
     Private Sub LoadAddress()
-        Dim rowsCount As Integer
+        Dim row As Integer
         Dim oForm = SBO_Application.Forms.Item("VALRABEX_ATX_BPBV")
         Dim odt As SAPbouiCOM.DataTable
         Dim filter As New bulkBpAddressFiltersVO
@@ -209,9 +209,9 @@ Public Class frmAvataxBulkBpAddressValidator
             With filter
                 .CardCode = ""
                 If odt.Rows.Count > 0 Then
-                    For rowsCount = 0 To odt.Rows.Count - 1
+                    For row = 0 To odt.Rows.Count - 1
                         With filter
-                            .CardCode &= "'" & odt.GetValue("CardCode", rowsCount) & "', "
+                            .CardCode &= "'" & odt.GetValue("CardCode", row) & "', "
                         End With
 
                     Next
@@ -293,8 +293,8 @@ Public Class frmAvataxBulkBpAddressValidator
 
 
             End With
-            If Trim(sql).Substring(CInt(Trim(sql).Length - 4)).Trim = "AND" Then
-                sql = sql.Substring(0, CInt(Trim(sql).Length - 4))
+            If Trim(sql).Substring(Trim(sql).Length - 4).Trim = "AND" Then
+                sql = sql.Substring(0, Trim(sql).Length - 4)
             End If
 
             pFilters.DT.ExecuteQuery(sql)
