@@ -425,16 +425,16 @@ Public Class frmAvataxReconcilePostingDocuments
             If pVal.BeforeAction = False Then
 
                 Dim oCFLEvento As SAPbouiCOM.IChooseFromListEvent
-                Dim val As String
+                Dim cflId As String
                 Dim oForm As SAPbouiCOM.Form
                 Dim odt As SAPbouiCOM.DataTable
 
                 oForm = HandleSAPB1.SBO_Application.Forms.Item(FormUID)
                 oCFLEvento = pVal
-                val = oCFLEvento.ChooseFromListUID
+                cflId = oCFLEvento.ChooseFromListUID
 
                 Dim oCFL As SAPbouiCOM.ChooseFromList
-                oCFL = oForm.ChooseFromLists.Item(val)
+                oCFL = oForm.ChooseFromLists.Item(cflId)
 
                 odt = oCFLEvento.SelectedObjects
 
@@ -446,7 +446,7 @@ Public Class frmAvataxReconcilePostingDocuments
 
                 ' CopyFrom replaces any earlier selection in dtBP; it does not add to it. The "bp"
                 ' text is what turns the BP filter on in GetFilteredBPs.
-                If val = "CFL_BP" Then
+                If cflId = "CFL_BP" Then
 
                     oForm.DataSources.DataTables.Item("dtBP").CopyFrom(odt)
 
@@ -600,24 +600,24 @@ Public Class frmAvataxReconcilePostingDocuments
 
                 ' "N/A" stays for any DataSource code not listed below.
                 dtdata.SetValue("Source", i, "N/A")
-                Dim s As String = oRs.Fields.Item("DataSource").Value.ToString
-                If s = "N" Then
+                Dim sourceCode As String = oRs.Fields.Item("DataSource").Value.ToString
+                If sourceCode = "N" Then
                     dtdata.SetValue("Source", i, "Unknown")
-                ElseIf s = "I" Then
+                ElseIf sourceCode = "I" Then
                     dtdata.SetValue("Source", i, "Interface")
-                ElseIf s = "U" Then
+                ElseIf sourceCode = "U" Then
                     dtdata.SetValue("Source", i, "Upgrade")
-                ElseIf s = "M" Then
+                ElseIf sourceCode = "M" Then
                     dtdata.SetValue("Source", i, "Import")
-                ElseIf s = "O" Then
+                ElseIf sourceCode = "O" Then
                     dtdata.SetValue("Source", i, "DI API")
-                ElseIf s = "A" Then
+                ElseIf sourceCode = "A" Then
                     dtdata.SetValue("Source", i, "Auto Summary")
-                ElseIf s = "D" Then
+                ElseIf sourceCode = "D" Then
                     dtdata.SetValue("Source", i, "Restore Wizard")
-                ElseIf s = "P" Then
+                ElseIf sourceCode = "P" Then
                     dtdata.SetValue("Source", i, "Partner Implementation")
-                ElseIf s = "T" Then
+                ElseIf sourceCode = "T" Then
                     dtdata.SetValue("Source", i, "Year Transfer")
                 End If
 
@@ -792,8 +792,8 @@ Public Class frmAvataxReconcilePostingDocuments
         Dim odtdata, odt As SAPbouiCOM.DataTable
         Dim oForm As SAPbouiCOM.Form = Nothing
         Dim i As Integer
-        Dim cantDocs As Integer = 0
-        Dim cantDocsProc As Integer = 0
+        Dim selectedDocCount As Integer = 0
+        Dim queriedDocCount As Integer = 0
 
         Try
             oForm = HandleSAPB1.SBO_Application.Forms.Item("VALRABEX_ATX_RCP")
@@ -817,10 +817,10 @@ Public Class frmAvataxReconcilePostingDocuments
                 Exit Sub
             End If
 
-            'GETTING CANT OF DOCS SELECTED
+            'GETTING COUNT OF DOCS SELECTED
             For i = 0 To odtdata.Rows.Count - 1
                 If odtdata.GetValue("Sel", i) = "Y" Then
-                    cantDocs += 1
+                    selectedDocCount += 1
                 End If
             Next
 
@@ -845,11 +845,11 @@ Public Class frmAvataxReconcilePostingDocuments
                 If odtdata.GetValue("Sel", i) = "Y" Then
                     Dim docCode As String
 
-                    cantDocsProc += 1
+                    queriedDocCount += 1
 
                     docCode = odtdata.GetValue("SAP DocNum", i).ToString
                     Dim docType As Avalara.AvaTax.RestClient.DocumentType = Avalara.AvaTax.RestClient.DocumentType.SalesInvoice
-                    lblStatus.Caption = "Querying document " & docCode & ". " & cantDocsProc & " of " & cantDocs
+                    lblStatus.Caption = "Querying document " & docCode & ". " & queriedDocCount & " of " & selectedDocCount
 
                     ' This adds the document code prefixes for the query: "C" for cancellations
                     ' and "DP" for down payments. Example: a canceled invoice with DocNum 1050 is
@@ -963,7 +963,7 @@ Public Class frmAvataxReconcilePostingDocuments
         Dim docType As SAPbobsCOM.BoObjectTypes
         Dim cancel As Boolean
         Dim result As Valrabex.Common.FunctionResult
-        Dim FilteredDocs As Boolean
+        Dim forceRepost As Boolean
         Dim usepaydat As Boolean
 
         Dim docsToPost = New List(Of ReconcileLineModel)
@@ -980,7 +980,7 @@ Public Class frmAvataxReconcilePostingDocuments
 
             odt.SetValue("working", 0, 1)
             ' chkRePost is the Force Reposting checkbox.
-            FilteredDocs = odt.GetValue("chkRePost", 0) = "Y"
+            forceRepost = odt.GetValue("chkRePost", 0) = "Y"
             usepaydat = odt.GetValue("usepaydat", 0) = "Y"
             Dim commit = odt.GetValue("commit", 0).ToString.ToUpper
 
@@ -1040,7 +1040,7 @@ Public Class frmAvataxReconcilePostingDocuments
 
                     line.SapDocType = docType
 
-                    If line.ExistsInAvatax And Not FilteredDocs Then
+                    If line.ExistsInAvatax And Not forceRepost Then
                         oForm.Freeze(True)
                         odtdata.SetValue("Post Result", i, "Document exists in avatax, check the Force Reposting checkbox if required.")
                         oForm.Freeze(False)
@@ -1138,7 +1138,7 @@ Public Class frmAvataxReconcilePostingDocuments
         Dim docType As SAPbobsCOM.BoObjectTypes
         Dim cancel As Boolean
         Dim result As Valrabex.Common.FunctionResult
-        Dim FilteredDocs As Boolean
+        Dim forceRepost As Boolean
 
 
         Dim docsToPost = New List(Of ReconcileLineModel)
@@ -1155,7 +1155,7 @@ Public Class frmAvataxReconcilePostingDocuments
             odt = oForm.DataSources.DataTables.Item("dt")
 
             odt.SetValue("working", 0, 1)
-            FilteredDocs = odt.GetValue("chkRePost", 0) = "Y"
+            forceRepost = odt.GetValue("chkRePost", 0) = "Y"
 
             LockButtons()
 
