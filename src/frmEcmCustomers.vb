@@ -175,11 +175,9 @@ Public Class frmEcmCustomers
                         dt = oForm.DataSources.DataTables.Item("dt")
 
                         Dim pageNum As Integer
-                        Dim res As Boolean
                         ' Prev on page 1 stays on page 1, so it reloads page 1. An unreadable
                         ' value also becomes 1.
-                        res = Integer.TryParse(dt.GetValue("page", 0), pageNum)
-                        If res Then
+                        If Integer.TryParse(dt.GetValue("page", 0), pageNum) Then
                             If pageNum > 1 Then
                                 pageNum = pageNum - 1
                             Else
@@ -199,11 +197,9 @@ Public Class frmEcmCustomers
                         dt = oForm.DataSources.DataTables.Item("dt")
 
                         Dim pageNum As Integer
-                        Dim res As Boolean
                         ' There is no upper bound. A page past the last remote customer loads
                         ' nothing and shows the No records found warning.
-                        res = Integer.TryParse(dt.GetValue("page", 0), pageNum)
-                        If res Then
+                        If Integer.TryParse(dt.GetValue("page", 0), pageNum) Then
                             If pageNum >= 1 Then
                                 pageNum = pageNum + 1
                             Else
@@ -761,7 +757,7 @@ Public Class frmEcmCustomers
         Dim oDtCustomers As SAPbouiCOM.DataTable
         Dim i As Integer
         Dim expzon As Boolean, expzonbt As Boolean
-        Dim setState As Boolean = True
+        Dim showCompleted As Boolean = True
         Try
             oForm = HandleSAPB1.SBO_Application.Forms.Item(formId)
             Dim dtFilter As SAPbouiCOM.DataTable = oForm.DataSources.DataTables.Item("dt") 'Form filter
@@ -773,13 +769,13 @@ Public Class frmEcmCustomers
             ' The rows are read from an XML snapshot taken once, so ticking or clearing Sel after
             ' the upsert starts has no effect. Node i is row i of dtgridsap, which is why Result
             ' can be written back by the same index.
-            Dim resQuery As String = oDtCustomers.GetAsXML
+            Dim gridXml As String = oDtCustomers.GetAsXML
             Dim xmlDoc As New XmlDocument
-            xmlDoc.LoadXml(resQuery)
-            Dim xmlDoc2 As New XmlDocument
-            Dim xmlNode2 As XmlNode = xmlDoc2.ImportNode(xmlDoc.SelectSingleNode("//*[local-name()='Rows']"), True)
+            xmlDoc.LoadXml(gridXml)
+            Dim rowsDoc As New XmlDocument
+            Dim rowsNode As XmlNode = rowsDoc.ImportNode(xmlDoc.SelectSingleNode("//*[local-name()='Rows']"), True)
 
-            Dim nodes As XmlNodeList = xmlNode2.SelectNodes(".//*[local-name()='Row']")
+            Dim nodes As XmlNodeList = rowsNode.SelectNodes(".//*[local-name()='Row']")
 
             ' Fetched once before the loop and shared by every selected row.
             res = Valrabex.AvataxLogic.Ecm.EcmClient.ExposureZonesGetAll()
@@ -822,7 +818,7 @@ Public Class frmEcmCustomers
                 If Not res.succeed Then
                     ' Only a CustomerAdd failure suppresses the final message. A lookup or zone
                     ' failure, or a Stop, still ends with Operation completed.
-                    setState = False
+                    showCompleted = False
                     oDtCustomers.SetValue("Result", i, "Error:  " + res.error)
                 Else
                     oDtCustomers.SetValue("Result", i, "Customer saved to ECM")
@@ -831,7 +827,7 @@ Public Class frmEcmCustomers
                 oForm.Freeze(False)
             Next
 
-            If setState = True Then
+            If showCompleted = True Then
                 AvataxCommonBiz.SetStatusBarMessage("Operation completed", "success")
             End If
 
