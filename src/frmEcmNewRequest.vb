@@ -91,9 +91,9 @@ Public Class frmEcmNewRequest
           ' "bp" holds the card code that is posted. "reqbp" holds a JSON object with
           ' customer_number and is only checked for emptiness before posting.
           oForm.DataSources.DataTables.Item("dt").SetValue("bp", 0, oDataTable.GetValue("CardCode", 0))
-          Dim obj As Newtonsoft.Json.Linq.JObject = New Newtonsoft.Json.Linq.JObject
-          obj.Add("customer_number", oDataTable.GetValue("CardCode", 0).ToString())
-          oForm.DataSources.DataTables.Item("dt").SetValue("reqbp", 0, obj.ToString())
+          Dim bpJson As Newtonsoft.Json.Linq.JObject = New Newtonsoft.Json.Linq.JObject
+          bpJson.Add("customer_number", oDataTable.GetValue("CardCode", 0).ToString())
+          oForm.DataSources.DataTables.Item("dt").SetValue("reqbp", 0, bpJson.ToString())
         End If
       End If
 
@@ -267,9 +267,9 @@ Public Class frmEcmNewRequest
         ' only used by validation.
         dt.SetValue("letter", 0, cflData(0).Name)
 
-        Dim obj As Newtonsoft.Json.Linq.JObject = New Newtonsoft.Json.Linq.JObject
-        obj.Add("id", cflData(0).Id)
-        oForm.DataSources.DataTables.Item("dt").SetValue("reqletter", 0, obj.ToString())
+        Dim letterJson As Newtonsoft.Json.Linq.JObject = New Newtonsoft.Json.Linq.JObject
+        letterJson.Add("id", cflData(0).Id)
+        oForm.DataSources.DataTables.Item("dt").SetValue("reqletter", 0, letterJson.ToString())
       End If
     Catch e As Exception
       Logger.Ex(e)
@@ -437,14 +437,14 @@ Public Class frmEcmNewRequest
       Dim cert As CreateCertExpressInvitationModel = New CreateCertExpressInvitationModel()
       cert.coverLetterTitle = (dt.GetValue("letter", 0)).ToString()
 
-      Dim type As String = (dt.GetValue("dtype", 0)).ToString()
+      Dim deliveryType As String = (dt.GetValue("dtype", 0)).ToString()
 
       ' Any other value leaves deliveryMethod at the model's default.
-      If type = "Email" Then
+      If deliveryType = "Email" Then
         cert.deliveryMethod = CertificateRequestDeliveryMethod.Email
-      ElseIf type = "Fax" Then
+      ElseIf deliveryType = "Fax" Then
         cert.deliveryMethod = CertificateRequestDeliveryMethod.Fax
-      ElseIf type = "Download" Then
+      ElseIf deliveryType = "Download" Then
         cert.deliveryMethod = CertificateRequestDeliveryMethod.Download
       End If
 
