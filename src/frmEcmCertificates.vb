@@ -128,9 +128,8 @@ Public Class frmEcmCertificates
     Private Shared Sub Event_ItemPressed(FormUID As String, ByRef pVal As ItemEvent, ByRef BubbleEvent As Boolean)
         Try
             Dim objForm As Form = HandleSAPB1.SBO_Application.Forms.Item(FormUID)
-            Dim IP As String = pVal.ItemUID
 
-            Select Case IP
+            Select Case pVal.ItemUID
                 Case "btnLoad"
                     If pVal.BeforeAction Then
                         Return

@@ -32,8 +32,7 @@ Public Class frmEcmViewData
                 oForm.Visible = True
             Catch
                 Try
-                    Dim xmlName As String = "VALRABEX_EcmViewData"
-                    LoadXmlObject(xmlName)
+                    LoadXmlObject("VALRABEX_EcmViewData")
 
                     Try
                         ' If loading the XML did not produce the form, there is nothing to set up,
