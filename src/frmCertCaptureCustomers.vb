@@ -138,7 +138,7 @@ Public Class frmCertCaptureCustomers
 
                 Dim oCFLEvento As SAPbouiCOM.IChooseFromListEvent
                 oCFLEvento = pVal
-                Dim val As String
+                Dim cflId As String
 
                 form.ChooseFromLists.Item(oCFLEvento.ChooseFromListUID)
 
@@ -148,11 +148,11 @@ Public Class frmCertCaptureCustomers
                     Exit Sub
                 End If
 
-                val = oCFLEvento.ChooseFromListUID
+                cflId = oCFLEvento.ChooseFromListUID
 
                 ' Only these two lists are handled. Any other choose-from-list UID falls through
                 ' without effect.
-                Select Case val
+                Select Case cflId
                     Case Is = "cflbpfrom"
                         form.DataSources.DataTables.Item("dt").SetValue("bpfrom", 0, oDT.GetValue("CardCode", 0))
                     Case Is = "cflbpto"
@@ -171,7 +171,7 @@ Public Class frmCertCaptureCustomers
     Private Shared Sub Event_ItemPressed(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
         Dim form As SAPbouiCOM.Form
         Dim dt As SAPbouiCOM.DataTable
-        Dim tmp As Integer
+        Dim pageNum As Integer
 
         Try
             form = SBO_Application.Forms.Item(FormUID)
@@ -193,16 +193,16 @@ Public Class frmCertCaptureCustomers
                         dt = form.DataSources.DataTables.Item("dt")
                         ' An unparsable or non-positive page becomes 1, so Prev never goes below
                         ' page 1. For example, page 3 goes to 2 and page 1 stays at 1.
-                        If Integer.TryParse(dt.GetValue("page", 0), tmp) Then
-                            If tmp > 1 Then
-                                tmp = tmp - 1
+                        If Integer.TryParse(dt.GetValue("page", 0), pageNum) Then
+                            If pageNum > 1 Then
+                                pageNum = pageNum - 1
                             Else
-                                tmp = 1
+                                pageNum = 1
                             End If
                         Else
-                            tmp = 1
+                            pageNum = 1
                         End If
-                        dt.SetValue("page", 0, tmp)
+                        dt.SetValue("page", 0, pageNum)
                         LoadFromCertCapture()
                     End If
 
@@ -213,16 +213,16 @@ Public Class frmCertCaptureCustomers
                         ' For example, page 3 goes to 4. There is no upper bound: past the last
                         ' page the grid is empty and shows "No records found", but the page number
                         ' stays advanced.
-                        If Integer.TryParse(dt.GetValue("page", 0), tmp) Then
-                            If tmp >= 1 Then
-                                tmp = tmp + 1
+                        If Integer.TryParse(dt.GetValue("page", 0), pageNum) Then
+                            If pageNum >= 1 Then
+                                pageNum = pageNum + 1
                             Else
-                                tmp = 1
+                                pageNum = 1
                             End If
                         Else
-                            tmp = 1
+                            pageNum = 1
                         End If
-                        dt.SetValue("page", 0, tmp)
+                        dt.SetValue("page", 0, pageNum)
                         LoadFromCertCapture()
                     End If
 
@@ -493,22 +493,22 @@ Public Class frmCertCaptureCustomers
                 grid.Columns.Item(i).Editable = False
             Next
 
-            CType(grid.Columns.Item("Result").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("Id").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("ExistsInSAP").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("ClientId").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("Customer Number").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("Name").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("Created").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("Modified").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("Address Line1").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("Address Line2").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("City").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("Zip").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("State").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("Country").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("Email").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("Contact").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
+            grid.Columns.Item("Result").TitleObject.Sortable = True
+            grid.Columns.Item("Id").TitleObject.Sortable = True
+            grid.Columns.Item("ExistsInSAP").TitleObject.Sortable = True
+            grid.Columns.Item("ClientId").TitleObject.Sortable = True
+            grid.Columns.Item("Customer Number").TitleObject.Sortable = True
+            grid.Columns.Item("Name").TitleObject.Sortable = True
+            grid.Columns.Item("Created").TitleObject.Sortable = True
+            grid.Columns.Item("Modified").TitleObject.Sortable = True
+            grid.Columns.Item("Address Line1").TitleObject.Sortable = True
+            grid.Columns.Item("Address Line2").TitleObject.Sortable = True
+            grid.Columns.Item("City").TitleObject.Sortable = True
+            grid.Columns.Item("Zip").TitleObject.Sortable = True
+            grid.Columns.Item("State").TitleObject.Sortable = True
+            grid.Columns.Item("Country").TitleObject.Sortable = True
+            grid.Columns.Item("Email").TitleObject.Sortable = True
+            grid.Columns.Item("Contact").TitleObject.Sortable = True
 
             ' Object type "2" is the business partner, so the cell gets a link arrow that opens
             ' the partner record.
@@ -733,21 +733,21 @@ Public Class frmCertCaptureCustomers
             grid.Columns.Item("RowsHeader").Width = 30
             grid.Columns.Item("Sel").Width = 30
 
-            CType(grid.Columns.Item("Code").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("Result").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("Name").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("Sel").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("ExistsInCertCapture").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("Data match").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("Contact Person").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("Email").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("Phone").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("Fax").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("Street").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("City").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("State").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("Zip").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
-            CType(grid.Columns.Item("Country").TitleObject, SAPbouiCOM.ColumnTitle).Sortable = True
+            grid.Columns.Item("Code").TitleObject.Sortable = True
+            grid.Columns.Item("Result").TitleObject.Sortable = True
+            grid.Columns.Item("Name").TitleObject.Sortable = True
+            grid.Columns.Item("Sel").TitleObject.Sortable = True
+            grid.Columns.Item("ExistsInCertCapture").TitleObject.Sortable = True
+            grid.Columns.Item("Data match").TitleObject.Sortable = True
+            grid.Columns.Item("Contact Person").TitleObject.Sortable = True
+            grid.Columns.Item("Email").TitleObject.Sortable = True
+            grid.Columns.Item("Phone").TitleObject.Sortable = True
+            grid.Columns.Item("Fax").TitleObject.Sortable = True
+            grid.Columns.Item("Street").TitleObject.Sortable = True
+            grid.Columns.Item("City").TitleObject.Sortable = True
+            grid.Columns.Item("State").TitleObject.Sortable = True
+            grid.Columns.Item("Zip").TitleObject.Sortable = True
+            grid.Columns.Item("Country").TitleObject.Sortable = True
 
             ' Starts at 1, so column 0 ("Sel") stays editable as the checkbox.
             For i As Integer = 1 To grid.Columns.Count - 1
@@ -783,16 +783,16 @@ Public Class frmCertCaptureCustomers
             ' Iterates over an XML snapshot, so the ticks as they were at the start decide which
             ' rows are sent. The position of each Row in the snapshot is the row index used for
             ' dt.SetValue.
-            Dim data As String = dt.GetAsXML()
-            Dim adoc As New Xml.XmlDocument
-            adoc.LoadXml(data)
+            Dim gridXml As String = dt.GetAsXML()
+            Dim gridDoc As New Xml.XmlDocument
+            gridDoc.LoadXml(gridXml)
 
-            Dim tmp As New Xml.XmlDocument
+            Dim rowsDoc As New Xml.XmlDocument
             ' local-name() matches the elements regardless of any namespace in the XML.
-            Dim nr As Xml.XmlNodeList = tmp.ImportNode(adoc.SelectSingleNode("//*[local-name()='Rows']"), True).SelectNodes(".//*[local-name()='Row']")
+            Dim rowNodes As Xml.XmlNodeList = rowsDoc.ImportNode(gridDoc.SelectSingleNode("//*[local-name()='Rows']"), True).SelectNodes(".//*[local-name()='Row']")
 
-            For i As Integer = 0 To nr.Count - 1
-                Dim node As Xml.XmlNode = nr(i)
+            For i As Integer = 0 To rowNodes.Count - 1
+                Dim node As Xml.XmlNode = rowNodes(i)
 
                 If running = False Then Exit For
 
@@ -807,11 +807,11 @@ Public Class frmCertCaptureCustomers
                         Continue For
                     End If
 
-                    Dim jobj As JObject = TryCast(result.returnObject, JObject)
+                    Dim customerJson As JObject = TryCast(result.returnObject, JObject)
 
                     ' result is reused below, so the add outcome is only kept through the Result
                     ' cell written next.
-                    result = CertCaptureClient.CustomerAdd(jobj).Result
+                    result = CertCaptureClient.CustomerAdd(customerJson).Result
 
                     form.Freeze(True)
 
@@ -825,7 +825,7 @@ Public Class frmCertCaptureCustomers
                     ' send expzon but not expzonbt.
                     If expStates Or expStatesBt Then
 
-                        result = CertCaptureData.BpStatesGet(jobj("customer_number"), expStates, expStatesBt)
+                        result = CertCaptureData.BpStatesGet(customerJson("customer_number"), expStates, expStatesBt)
                         ' A failure to read states overwrites the add outcome in the Result cell.
                         If result.succeed = False Then
                             dt.SetValue("Result", i, result.error)
@@ -835,7 +835,7 @@ Public Class frmCertCaptureCustomers
 
                         Dim statesJArr As JArray = TryCast(result.returnObject, JArray)
                         ' A failure to add the ship-to states overwrites the add outcome in the Result cell too.
-                        result = CertCaptureClient.CustomerShipTosAdd(jobj("customer_number"), statesJArr).Result
+                        result = CertCaptureClient.CustomerShipTosAdd(customerJson("customer_number"), statesJArr).Result
                         If result.succeed = False Then
                             dt.SetValue("Result", i, result.error)
                         End If
@@ -907,8 +907,8 @@ Public Class frmCertCaptureCustomers
             rs.MoveFirst()
 
             Dim result_obj As New JObject
-            Dim address_obj As New JObject
-            Dim option_obj1, option_obj2 As JToken
+            Dim country_obj As New JObject
+            Dim country_match, state_match As JToken
 
             result_obj.Add("customer_number", rs.Fields.Item("CardCode").Value.ToString.Trim)
             result_obj.Add("name", rs.Fields.Item("CardName").Value.ToString.Trim)
@@ -925,23 +925,23 @@ Public Class frmCertCaptureCustomers
 
             ' The country is matched on "initials" against the local country code. With no match,
             ' an empty "country" object is sent.
-            option_obj1 = (From x In certCaptureCountries Where x("initials") = rs.Fields.Item("Country").Value.ToString.Trim).FirstOrDefault
-            If Not option_obj1 Is Nothing Then
-                address_obj.Add("id", option_obj1("id").ToString)
-                address_obj.Add("name", option_obj1("name").ToString)
+            country_match = (From x In certCaptureCountries Where x("initials") = rs.Fields.Item("Country").Value.ToString.Trim).FirstOrDefault
+            If Not country_match Is Nothing Then
+                country_obj.Add("id", country_match("id").ToString)
+                country_obj.Add("name", country_match("name").ToString)
             End If
-            result_obj.Add("country", address_obj)
+            result_obj.Add("country", country_obj)
 
-            Dim address_obj1 As New JObject
+            Dim state_obj As New JObject
             ' States are matched on initials alone, not within the country. If two countries share
             ' state initials, the first listed wins; with no match, an empty "state" object is
             ' sent.
-            option_obj2 = (From x In certCaptureStates Where x("initials") = rs.Fields.Item("State").Value.ToString.Trim).FirstOrDefault
-            If Not option_obj2 Is Nothing Then
-                address_obj1.Add("id", option_obj2("id").ToString)
-                address_obj1.Add("name", option_obj2("name").ToString)
+            state_match = (From x In certCaptureStates Where x("initials") = rs.Fields.Item("State").Value.ToString.Trim).FirstOrDefault
+            If Not state_match Is Nothing Then
+                state_obj.Add("id", state_match("id").ToString)
+                state_obj.Add("name", state_match("name").ToString)
             End If
-            result_obj.Add("state", address_obj1)
+            result_obj.Add("state", state_obj)
 
             result.SetSucceed(result_obj)
             Return result
