@@ -81,17 +81,17 @@ Public Class frmCertCaptureCertificates
             If pVal.ItemUID = "grid" Then
                 If pVal.ColUID = "View" Then
                     Dim oForm As SAPbouiCOM.Form = HandleSAPB1.SBO_Application.Forms.Item(FormUID)
-                    Dim cll As EditTextColumn = TryCast(CType(oForm.Items.Item(pVal.ItemUID).Specific, SAPbouiCOM.Grid).Columns.Item("View"), SAPbouiCOM.EditTextColumn)
+                    Dim viewColumn As EditTextColumn = TryCast(CType(oForm.Items.Item(pVal.ItemUID).Specific, SAPbouiCOM.Grid).Columns.Item("View"), SAPbouiCOM.EditTextColumn)
                     ' The link column's object type is set to "-1" only for the before-action part
                     ' of the click, while the preview opens, and is set back to "2" afterwards so
                     ' the link arrow is still shown.
                     If pVal.BeforeAction Then
-                        cll.LinkedObjectType = "-1"
+                        viewColumn.LinkedObjectType = "-1"
                         ' pVal.Row is the grid row; the grid gives the dtgrid row shown there, which differs once the grid is sorted.
                         Dim certId As String = CType(oForm.DataSources.DataTables.Item("dtgrid").GetValue("Id", CType(oForm.Items.Item(pVal.ItemUID).Specific, SAPbouiCOM.Grid).GetDataTableRowIndex(pVal.Row)), String)
                         PreviewCertificate(certId)
                     Else
-                        cll.LinkedObjectType = "2"
+                        viewColumn.LinkedObjectType = "2"
                     End If
                 End If
             End If

@@ -44,17 +44,17 @@ Public Class frmCertCaptureNewRequest
 				' Every read and write on "dt" uses row 0, so the table needs this one row.
 				objDataTable.Rows.Add(1)
 
-				Dim oCombo As SAPbouiCOM.ComboBox = CType(objForm.Items.Item("cmbtype").Specific, SAPbouiCOM.ComboBox)
-				oCombo.ValidValues.Add("letterOnly", "Cover letter only")
-				oCombo.ValidValues.Add("letterwcustom", "Cover letter with custom email")
-				oCombo.ValidValues.Add("expexc", "Exposure zone and exempt reason")
-				oCombo.SelectExclusive(0, BoSearchKey.psk_Index)
+				Dim cmbType As SAPbouiCOM.ComboBox = CType(objForm.Items.Item("cmbtype").Specific, SAPbouiCOM.ComboBox)
+				cmbType.ValidValues.Add("letterOnly", "Cover letter only")
+				cmbType.ValidValues.Add("letterwcustom", "Cover letter with custom email")
+				cmbType.ValidValues.Add("expexc", "Exposure zone and exempt reason")
+				cmbType.SelectExclusive(0, BoSearchKey.psk_Index)
 
-				Dim oCombo2 As SAPbouiCOM.ComboBox = CType(objForm.Items.Item("cmbdtype").Specific, SAPbouiCOM.ComboBox)
-				oCombo2.ValidValues.Add("Email", "")
-				oCombo2.ValidValues.Add("Fax", "")
-				oCombo2.ValidValues.Add("Download", "")
-				oCombo2.SelectExclusive(0, BoSearchKey.psk_Index)
+				Dim cmbDtype As SAPbouiCOM.ComboBox = CType(objForm.Items.Item("cmbdtype").Specific, SAPbouiCOM.ComboBox)
+				cmbDtype.ValidValues.Add("Email", "")
+				cmbDtype.ValidValues.Add("Fax", "")
+				cmbDtype.ValidValues.Add("Download", "")
+				cmbDtype.SelectExclusive(0, BoSearchKey.psk_Index)
 
 				' Runs after the first type is selected, so the form opens showing only the fields
 				' for that type.
@@ -260,13 +260,13 @@ Public Class frmCertCaptureNewRequest
 
 			' Cover letters take their display name from "title", where zones and reasons use
 			' "name".
-			Dim cls As JArray = TryCast(TryCast(result.returnObject, JObject)("data"), JArray)
-			If cls.Count < 1 Then
+			Dim records As JArray = TryCast(TryCast(result.returnObject, JObject)("data"), JArray)
+			If records.Count < 1 Then
 				AvataxCommonBiz.SetStatusBarMessage("No records found", "warning", "", False, False)
 				Exit Sub
 			End If
 
-			For Each tkn As JObject In cls
+			For Each tkn As JObject In records
 
 				Dim cfl = New CflData
 				cfl.Id = tkn("id").ToString
@@ -325,13 +325,13 @@ Public Class frmCertCaptureNewRequest
 				Exit Sub
 			End If
 
-			Dim cls As JArray = TryCast(TryCast(result.returnObject, JObject)("data"), JArray)
-			If cls.Count < 1 Then
+			Dim records As JArray = TryCast(TryCast(result.returnObject, JObject)("data"), JArray)
+			If records.Count < 1 Then
 				AvataxCommonBiz.SetStatusBarMessage("No records found", "warning", "", False, False)
 				Exit Sub
 			End If
 
-			For Each tkn As JObject In cls
+			For Each tkn As JObject In records
 
 				Dim cfl = New CflData
 				cfl.Id = tkn("id").ToString
@@ -366,11 +366,11 @@ Public Class frmCertCaptureNewRequest
 
 			' Each selected entry becomes {"id": ...} in a JSON array stored in "reqzones" ("" when
 			' nothing is selected, so the post check asks for zones), while the names are shown comma-separated.
-			For Each Config As CflData In cflData
-				Names = Names & Config.Name & ", "
+			For Each entry As CflData In cflData
+				Names = Names & entry.Name & ", "
 
 				Dim reqobj As New JObject
-				reqobj.Add("id", Config.Id)
+				reqobj.Add("id", entry.Id)
 				objIds.Add(reqobj)
 			Next
 
@@ -404,13 +404,13 @@ Public Class frmCertCaptureNewRequest
 				Exit Sub
 			End If
 
-			Dim cls As JArray = TryCast(TryCast(result.returnObject, JObject)("data"), JArray)
-			If cls.Count < 1 Then
+			Dim records As JArray = TryCast(TryCast(result.returnObject, JObject)("data"), JArray)
+			If records.Count < 1 Then
 				AvataxCommonBiz.SetStatusBarMessage("No records found", "warning", "", False, False)
 				Exit Sub
 			End If
 
-			For Each tkn As JObject In cls
+			For Each tkn As JObject In records
 
 				Dim cfl = New CflData
 				cfl.Id = tkn("id").ToString
@@ -442,11 +442,11 @@ Public Class frmCertCaptureNewRequest
 			Dim Names As String = ""
 			Dim objIds As New JArray
 
-			For Each Config As CflData In cflData
-				Names = Names & Config.Name & ", "
+			For Each entry As CflData In cflData
+				Names = Names & entry.Name & ", "
 
 				Dim reqobj As New JObject
-				reqobj.Add("id", Config.Id)
+				reqobj.Add("id", entry.Id)
 				objIds.Add(reqobj)
 			Next
 
@@ -480,8 +480,8 @@ Public Class frmCertCaptureNewRequest
 			If SBO_Application.MessageBox("Confirm to post this request to CertCapture", 4, "Yes", "No", "") <> 1 Then Exit Sub
 
 			Dim result As FunctionResult
-			Dim frqtype As String = objDT.GetValue("type", 0).ToString
-			If frqtype = "letterOnly" Then
+			Dim requestType As String = objDT.GetValue("type", 0).ToString
+			If requestType = "letterOnly" Then
 				result = CertCapture.CertCaptureClient.RequestCoverLetterOnly(
 												objDT.GetValue("reqbp", 0).ToString,
 												objDT.GetValue("reqletter", 0).ToString,
@@ -494,7 +494,7 @@ Public Class frmCertCaptureNewRequest
 				End If
 				ClearData()
 				AvataxCommonBiz.SetStatusBarMessage("Request successfully posted", "success", "", False, False)
-			ElseIf frqtype = "letterwcustom" Then
+			ElseIf requestType = "letterwcustom" Then
 				result = CertCapture.CertCaptureClient.RequestCoverLetterCustomEmail(
 												objDT.GetValue("reqbp", 0).ToString,
 												objDT.GetValue("email", 0).ToString,
@@ -506,7 +506,7 @@ Public Class frmCertCaptureNewRequest
 				End If
 				ClearData()
 				AvataxCommonBiz.SetStatusBarMessage("Request successfully posted", "success", "", False, False)
-			ElseIf frqtype = "expexc" Then
+			ElseIf requestType = "expexc" Then
 				result = CertCapture.CertCaptureClient.RequestExpZoneExemptReasons(
 												objDT.GetValue("reqbp", 0).ToString,
 												 objDT.GetValue("reqletter", 0).ToString,
@@ -544,15 +544,15 @@ Public Class frmCertCaptureNewRequest
 				Return False
 			End If
 
-			Dim frqtype As String = objDT.GetValue("type", 0).ToString
+			Dim requestType As String = objDT.GetValue("type", 0).ToString
 			' This type needs nothing beyond the business partner and cover letter checked above.
-			If frqtype = "letterOnly" Then
-			ElseIf frqtype = "letterwcustom" Then
+			If requestType = "letterOnly" Then
+			ElseIf requestType = "letterwcustom" Then
 				If objDT.GetValue("email", 0).ToString = "" Then
 					AvataxCommonBiz.SetStatusBarMessage("Complete a custom email", "error", "", False, False)
 					Return False
 				End If
-			ElseIf frqtype = "expexc" Then
+			ElseIf requestType = "expexc" Then
 				If objDT.GetValue("reqzones", 0).ToString = "" Then
 					AvataxCommonBiz.SetStatusBarMessage("Select exposure zones", "error", "", False, False)
 					Return False

@@ -153,7 +153,7 @@ Public Class frmCertCaptureRequests
         Dim oForm As SAPbouiCOM.Form = Nothing
         Dim dt As SAPbouiCOM.DataTable
         Dim row As Integer
-        Dim coverLettersResults As JArray
+        Dim requests As JArray
 
         Try
             SetControlsStatus(False)
@@ -175,19 +175,19 @@ Public Class frmCertCaptureRequests
                 Return
             End If
 
-            Dim jobject = TryCast(response.returnObject, JObject)
+            Dim responseJson = TryCast(response.returnObject, JObject)
 
-            coverLettersResults = TryCast(jobject("data"), JArray)
+            requests = TryCast(responseJson("data"), JArray)
 
             ' With no requests the grid is left empty and only a warning is shown.
-            If coverLettersResults.Count < 1 Then
+            If requests.Count < 1 Then
                 AvataxCommonBiz.SetStatusBarMessage("No records found", "warning")
                 Return
             End If
 
             ' Rows were cleared, so the index of each added row starts at 0 and follows Rows.Add.
             row = 0
-            For Each item As JObject In coverLettersResults
+            For Each item As JObject In requests
                 dt.Rows.Add()
                 dt.SetValue("Id", row, item("id").ToString())
                 dt.SetValue("Created", row, item("created").ToString())

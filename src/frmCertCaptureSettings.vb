@@ -19,15 +19,15 @@ Public Class frmCertCaptureSettings
                     ' Process.Start opens the dashboard on the machine running the add-in, so the
                     ' link is hidden when hosted.
                     If SBO_Application.IsHostedEnvironment Then oForm.Items.Item("lnkSite").Visible = False
-                    Dim oCondsDept As New SAPbouiCOM.Conditions
-                    Dim oCondDept As SAPbouiCOM.Condition
+                    Dim oConds As New SAPbouiCOM.Conditions
+                    Dim oCond As SAPbouiCOM.Condition
 
-                    oCondDept = oCondsDept.Add()
-                    oCondDept.Alias = "Code"
-                    oCondDept.CondVal = "1"
-                    oCondDept.Operation = SAPbouiCOM.BoConditionOperation.co_EQUAL
+                    oCond = oConds.Add()
+                    oCond.Alias = "Code"
+                    oCond.CondVal = "1"
+                    oCond.Operation = SAPbouiCOM.BoConditionOperation.co_EQUAL
                     ' Settings are a single row with Code "1", so only that row is loaded.
-                    oForm.DataSources.DBDataSources.Item("@VALRABEX_CERTCAP").Query(oCondsDept)
+                    oForm.DataSources.DBDataSources.Item("@VALRABEX_CERTCAP").Query(oConds)
                     oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
                     oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_Ok
                     oForm.Visible = True

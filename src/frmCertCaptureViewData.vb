@@ -108,7 +108,7 @@ Public Class frmCertCaptureViewData
         Try
             oForm = HandleSAPB1.SBO_Application.Forms.Item(formId)
             oForm.Freeze(True)
-            Dim questionGrid As SAPbouiCOM.Grid = oForm.Items.Item("grid").Specific
+            Dim oGrid As SAPbouiCOM.Grid = oForm.Items.Item("grid").Specific
             Dim dt As SAPbouiCOM.DataTable = oForm.DataSources.DataTables.Item("dtgrid")
             ' Clear drops both the rows and the columns, so each layout rebuilds its columns from
             ' scratch.
@@ -123,18 +123,18 @@ Public Class frmCertCaptureViewData
 
             ' These settings must follow the Columns.Add calls, because the grid columns named
             ' here exist only once the table has them.
-            questionGrid.Columns.Item("Id").TitleObject.Sortable = True
-            questionGrid.Columns.Item("Title").TitleObject.Sortable = True
-            questionGrid.Columns.Item("Subject").TitleObject.Sortable = True
-            questionGrid.Columns.Item("Description").TitleObject.Sortable = True
-            questionGrid.Columns.Item("Page Count").TitleObject.Sortable = True
-            questionGrid.Columns.Item("Active").TitleObject.Sortable = True
-            questionGrid.Columns.Item("Version").TitleObject.Sortable = True
+            oGrid.Columns.Item("Id").TitleObject.Sortable = True
+            oGrid.Columns.Item("Title").TitleObject.Sortable = True
+            oGrid.Columns.Item("Subject").TitleObject.Sortable = True
+            oGrid.Columns.Item("Description").TitleObject.Sortable = True
+            oGrid.Columns.Item("Page Count").TitleObject.Sortable = True
+            oGrid.Columns.Item("Active").TitleObject.Sortable = True
+            oGrid.Columns.Item("Version").TitleObject.Sortable = True
 
-            questionGrid.Columns.Item("RowsHeader").Width = 30
+            oGrid.Columns.Item("RowsHeader").Width = 30
             ' Makes every column read-only, including the row header.
-            For i As Integer = 0 To questionGrid.Columns.Count - 1
-                questionGrid.Columns.Item(i).Editable = False
+            For i As Integer = 0 To oGrid.Columns.Count - 1
+                oGrid.Columns.Item(i).Editable = False
             Next
         Catch ex As Exception
             Logger.Ex(ex, "", True)
@@ -160,11 +160,10 @@ Public Class frmCertCaptureViewData
             ' an AggregateException, which the Catch logs.
             Dim result As FunctionResult = CertCaptureClient.CoverLettersGetAll().Result
             If Not result.succeed Then
-                Dim msg As String = "Error getting cover letters: " & result.error
-                AvataxCommonBiz.SetStatusBarMessage(msg, "error", "", False, False)
+                AvataxCommonBiz.SetStatusBarMessage("Error getting cover letters: " & result.error, "error", "", False, False)
             Else
-                Dim obj As JObject = result.returnObject
-                Dim letters As JArray = obj("data")
+                Dim responseJson As JObject = result.returnObject
+                Dim letters As JArray = responseJson("data")
                 ' An empty "data" array leaves only the column headers and shows a warning instead
                 ' of the success message.
                 If letters.Count() < 1 Then
@@ -203,7 +202,7 @@ Public Class frmCertCaptureViewData
         Try
             oForm = HandleSAPB1.SBO_Application.Forms.Item(formId)
             oForm.Freeze(True)
-            Dim questionGrid As SAPbouiCOM.Grid = oForm.Items.Item("grid").Specific
+            Dim oGrid As SAPbouiCOM.Grid = oForm.Items.Item("grid").Specific
             Dim dt As SAPbouiCOM.DataTable = oForm.DataSources.DataTables.Item("dtgrid")
             dt.Clear()
             dt.Columns.Add("Id", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric, 254)
@@ -213,9 +212,9 @@ Public Class frmCertCaptureViewData
             dt.Columns.Add("Denotes Exemption", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric, 254)
             dt.Columns.Add("Enabled", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric, 254)
             dt.Columns.Add("In Use", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric, 254)
-            questionGrid.Columns.Item("RowsHeader").Width = 30
-            For i As Integer = 0 To questionGrid.Columns.Count - 1
-                questionGrid.Columns.Item(i).Editable = False
+            oGrid.Columns.Item("RowsHeader").Width = 30
+            For i As Integer = 0 To oGrid.Columns.Count - 1
+                oGrid.Columns.Item(i).Editable = False
             Next
         Catch ex As Exception
             Logger.Ex(ex, "", True)
@@ -237,11 +236,10 @@ Public Class frmCertCaptureViewData
 
             Dim result As FunctionResult = CertCaptureClient.ExemptReasonsGetAll().Result
             If Not result.succeed Then
-                Dim msg As String = "Error getting exempt reasons: " & result.error
-                AvataxCommonBiz.SetStatusBarMessage(msg, "error", "", False, False)
+                AvataxCommonBiz.SetStatusBarMessage("Error getting exempt reasons: " & result.error, "error", "", False, False)
             Else
-                Dim obj As JObject = result.returnObject
-                Dim exemptReasons As JArray = obj("data")
+                Dim responseJson As JObject = result.returnObject
+                Dim exemptReasons As JArray = responseJson("data")
                 ' An empty "data" array shows a warning and leaves the grid with headers only.
                 If exemptReasons.Count() < 1 Then
                     AvataxCommonBiz.SetStatusBarMessage("No records found", "warning", "", False, False)
@@ -275,7 +273,7 @@ Public Class frmCertCaptureViewData
         Try
             oForm = HandleSAPB1.SBO_Application.Forms.Item(formId)
             oForm.Freeze(True)
-            Dim questionGrid As SAPbouiCOM.Grid = oForm.Items.Item("grid").Specific
+            Dim oGrid As SAPbouiCOM.Grid = oForm.Items.Item("grid").Specific
             Dim dt As SAPbouiCOM.DataTable = oForm.DataSources.DataTables.Item("dtgrid")
             dt.Clear()
             dt.Columns.Add("Id", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric, 254)
@@ -284,9 +282,9 @@ Public Class frmCertCaptureViewData
             dt.Columns.Add("State", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric, 254)
             dt.Columns.Add("Country", SAPbouiCOM.BoFieldsType.ft_AlphaNumeric, 254)
 
-            questionGrid.Columns.Item("RowsHeader").Width = 30
-            For i As Integer = 0 To questionGrid.Columns.Count - 1
-                questionGrid.Columns.Item(i).Editable = False
+            oGrid.Columns.Item("RowsHeader").Width = 30
+            For i As Integer = 0 To oGrid.Columns.Count - 1
+                oGrid.Columns.Item(i).Editable = False
             Next
         Catch ex As Exception
             Logger.Ex(ex, "", True)
@@ -308,11 +306,10 @@ Public Class frmCertCaptureViewData
 
             Dim result As FunctionResult = CertCaptureClient.ExposureZonesGetAll().Result
             If Not result.succeed Then
-                Dim msg As String = "Error getting exposure zones: " & result.error
-                AvataxCommonBiz.SetStatusBarMessage(msg, "error", "", False, False)
+                AvataxCommonBiz.SetStatusBarMessage("Error getting exposure zones: " & result.error, "error", "", False, False)
             Else
-                Dim obj As JObject = result.returnObject
-                Dim exposureZones As JArray = obj("data")
+                Dim responseJson As JObject = result.returnObject
+                Dim exposureZones As JArray = responseJson("data")
                 If exposureZones.Count() < 1 Then
                     AvataxCommonBiz.SetStatusBarMessage("No records found", "warning", "", False, False)
                 Else
