@@ -1,4 +1,4 @@
-' Own library class: the add-on's settings, read from the settings record "@VALRABEX_ATX_SETT" (Code "1")
+' The add-on's settings, read from the settings record "@VALRABEX_ATX_SETT" (Code "1")
 ' and the service layer settings "@VALRABEX_ATX_SLSETT".
 Namespace Global.Valrabex.AvataxLogic
 

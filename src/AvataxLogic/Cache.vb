@@ -1,4 +1,4 @@
-' Own library class: look-ups cached during a run of the add-on.
+' Look-ups cached during a run of the add-on.
 Namespace Global.Valrabex.AvataxLogic
 
     Public Class Cache

@@ -1,4 +1,4 @@
-' Own library class: fills the settings screen's combo boxes of the tax modes and of the company's dimensions.
+' Fills the settings screen's combo boxes of the tax modes and of the company's dimensions.
 Namespace Global.Valrabex.AvataxLogic
 
     Public Class ComboData

@@ -1,4 +1,4 @@
-' Own library class: the add-on's objects in the ERP database that are not user tables or fields
+' The add-on's objects in the ERP database that are not user tables or fields
 ' (its user permissions).
 Namespace Global.Valrabex.AvataxLogic
 

@@ -1,4 +1,4 @@
-' Own library module: data look-ups of the add-on (user permissions, document tables, sales tax codes).
+' Data look-ups of the add-on (user permissions, document tables, sales tax codes).
 Namespace Global.Valrabex.AvataxLogic
 
     Public Module Data

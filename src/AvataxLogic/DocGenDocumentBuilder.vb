@@ -1,4 +1,4 @@
-' Own library class: plans the document wizard's target documents from its base documents. Reads each base
+' Plans the document wizard's target documents from its base documents. Reads each base
 ' document (DI), groups the base documents as the consolidation options say and fills each target's header,
 ' dates, lines, freight and user fields. Shared by the standard run (DocGenWizard adds the plans through the DI
 ' API) and the service-layer run (which posts the same plans).

@@ -1,4 +1,4 @@
-' Own library module: the add-on's shared state (ERP company and application, company localization,
+' The add-on's shared state (ERP company and application, company localization,
 ' freight window) and the running of the library's query resources.
 Imports System.Resources
 Imports System.Runtime.InteropServices

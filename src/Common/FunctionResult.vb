@@ -1,4 +1,4 @@
-' Own library class: the outcome of a library call (success flag, error text and payload).
+' The outcome of a library call (success flag, error text and payload).
 Namespace Global.Valrabex.Common
 
     Public Class FunctionResult

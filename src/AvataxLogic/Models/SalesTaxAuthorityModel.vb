@@ -1,4 +1,4 @@
-' Own library model: a tax authority of a sales tax code (code, authority type and its name).
+' A tax authority of a sales tax code (code, authority type and its name).
 Namespace Global.Valrabex.AvataxLogic.Models
 
     Public Class SalesTaxAuthorityModel

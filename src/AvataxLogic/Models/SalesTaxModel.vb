@@ -1,4 +1,4 @@
-' Own library model: a sales tax code of the ERP with its tax authorities.
+' A sales tax code of the ERP with its tax authorities.
 Namespace Global.Valrabex.AvataxLogic.Models
 
     Public Class SalesTaxModel

@@ -1,4 +1,4 @@
-' Own library model: one line of a sales document sent to the tax service (an item or service line, or a freight row).
+' One line of a sales document sent to the tax service (an item or service line, or a freight row).
 Namespace Global.Valrabex.AvataxLogic.Models
 
     Public Class TaxDocumentLineModel

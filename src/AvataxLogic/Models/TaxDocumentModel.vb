@@ -1,4 +1,4 @@
-' Own library model: a sales document as the tax calculation reads it (header, customer, addresses and the lines sent).
+' A sales document as the tax calculation reads it (header, customer, addresses and the lines sent).
 Namespace Global.Valrabex.AvataxLogic.Models
 
     Public Class TaxDocumentModel

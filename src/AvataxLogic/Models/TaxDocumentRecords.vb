@@ -1,4 +1,4 @@
-' Own library model: the records of one table of a sales document read from the database (its header, lines, freight
+' The records of one table of a sales document read from the database (its header, lines, freight
 ' rows or addresses), read as the tax calculation reads a form's DB data source: GetValue(field, record) as text, Size.
 Imports System.Globalization
 
