@@ -58,7 +58,7 @@ Partial Public Class frmAvataxDocGenWiz
                     oDt.SetValue("docdate", 0, Now())
                     oDt.SetValue("consbp", 0, "N")
                     oDt.SetValue("chkAddCapt", 0, "Y")
-                    oDt.SetValue("chkQtyZe", 0, "Y")  'AB-36
+                    oDt.SetValue("chkQtyZe", 0, "Y")
                     oDt.SetValue("chkUpdUDF", 0, "N")
                     oDt.SetValue("chkCloBas", 0, "Y")
                     oDt.SetValue("chkKeepDrf", 0, "N")
@@ -132,7 +132,6 @@ Partial Public Class frmAvataxDocGenWiz
             odic.Add("ChkSO", odt.GetValue("chkSO", 0))
             odic.Add("ChkDLV", odt.GetValue("chkDLV", 0))
             odic.Add("ChkARI", odt.GetValue("chkARI", 0))
-            ''AB-77
             odic.Add("ChkPrinted", odt.GetValue("chkPrinted", 0))
             odic.Add("ChkTaxCode", odt.GetValue("chkTaxCode", 0))
             odic.Add("chkCloBas", odt.GetValue("chkCloBas", 0))
