@@ -60,7 +60,7 @@ Partial Public Class frmAvaTaxConnection
                     oForm.DataSources.DBDataSources.Item("@VALRABEX_ATX_SET3").Query(oConds)
 
                     oForm.Mode = BoFormMode.fm_OK_MODE
-                    oForm.SupportedModes = 1
+                    oForm.SupportedModes = SAPbouiCOM.BoAutoFormMode.afm_Ok
 
                 Catch ex As Exception
                     Logger.Ex(ex)

@@ -208,8 +208,8 @@ Partial Public Class frmAvataxSettings
                     oForm.Items.Item("84").TextStyle = 1
                     oForm.Items.Item("87").TextStyle = 1
                     ' TextStyle 4 underlines these labels, while 1 sets bold and 2 italic.
-                    oForm.Items.Item("chkallstt").TextStyle = 4
-                    oForm.Items.Item("cleallstt").TextStyle = 4
+                    oForm.Items.Item("chkallstt").TextStyle = SAPbouiCOM.BoTextStyle.ts_UNDERLINE
+                    oForm.Items.Item("cleallstt").TextStyle = SAPbouiCOM.BoTextStyle.ts_UNDERLINE
 
                     oForm.Items.Item("11").TextStyle = 1
                     oForm.Items.Item("27").TextStyle = 1
@@ -229,13 +229,13 @@ Partial Public Class frmAvataxSettings
                     oForm.Items.Item("lblcfee").TextStyle = 1
                     ' The underlined blue label acts as a link. Its press is handled in
                     ' Event_AvaTaxConnection_ItemPressed.
-                    oForm.Items.Item("hlpcfee").TextStyle = 4
+                    oForm.Items.Item("hlpcfee").TextStyle = SAPbouiCOM.BoTextStyle.ts_UNDERLINE
                     oForm.Items.Item("hlpcfee").ForeColor = RGB(0, 0, 255)
 
 
                     oForm.Items.Item("101").TextStyle = 1
                     oForm.Items.Item("1101").TextStyle = 1
-                    oForm.Items.Item("hlpstudf").TextStyle = 4
+                    oForm.Items.Item("hlpstudf").TextStyle = SAPbouiCOM.BoTextStyle.ts_UNDERLINE
                     oForm.Items.Item("hlpstudf").ForeColor = RGB(0, 0, 255)
 
                     oForm.Items.Item("1000005").TextStyle = 1
