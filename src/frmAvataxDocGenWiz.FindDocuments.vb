@@ -160,9 +160,9 @@ Partial Public Class frmAvataxDocGenWiz
 		End If
 		Dim rs As Recordset = Nothing
 		Try
-			Dim select1 As String = String.Format(GlobalObjects.DbRes.GetString("ValidateMarketingFieldExists"), [field])
+			Dim query As String = String.Format(GlobalObjects.DbRes.GetString("ValidateMarketingFieldExists"), [field])
 			rs = DirectCast(GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.BoRecordset), Recordset)
-			rs.DoQuery(select1)
+			rs.DoQuery(query)
 			If rs.RecordCount = 0 Then
 				Return False
 			End If

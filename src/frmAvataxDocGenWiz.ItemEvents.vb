@@ -19,11 +19,11 @@ Partial Public Class frmAvataxDocGenWiz
             SetStepLabel(FormUID, pVal)
             Dim objForm As SAPbouiCOM.Form = HandleSAPB1.SBO_Application.Forms.Item(FormUID)
             Dim dt As SAPbouiCOM.DataTable
-            Dim x As Integer
+            Dim row As Integer
 
-            ' Despite the variable name, this is the Next button. Its caption switches between
+            ' This is the Next button. Its caption switches between
             ' "Next >" and "Finish".
-            Dim oButtonBack As SAPbouiCOM.Button = CType(objForm.Items.Item("btnNext").Specific, SAPbouiCOM.Button)
+            Dim oButtonNext As SAPbouiCOM.Button = CType(objForm.Items.Item("btnNext").Specific, SAPbouiCOM.Button)
             Select Case pVal.ItemUID
                 Case "btnNext"
                     If pVal.BeforeAction = True Then
@@ -38,7 +38,7 @@ Partial Public Class frmAvataxDocGenWiz
 
                         ' The caption is reset on every Next press. Only the pane 5/6 branch sets
                         ' "Finish" again.
-                        oButtonBack.Caption = "Next >"
+                        oButtonNext.Caption = "Next >"
                         ' Settings are written on every Next press, before any pane-specific
                         ' validation, so values are stored even when validation then blocks the
                         ' move.
@@ -117,7 +117,7 @@ Partial Public Class frmAvataxDocGenWiz
 
                                 PrepareConfirmDisplay()
                                 objForm.PaneLevel = 7
-                                oButtonBack.Caption = "Finish"
+                                oButtonNext.Caption = "Finish"
 
 
                                 Dim oRunMod As SAPbouiCOM.OptionBtn
@@ -232,7 +232,7 @@ Partial Public Class frmAvataxDocGenWiz
 
                 Case "btnBack"
                     If pVal.BeforeAction = True Then
-                        oButtonBack.Caption = "Next >"
+                        oButtonNext.Caption = "Next >"
                         objForm = HandleSAPB1.SBO_Application.Forms.Item(FormUID)
 
                         ' Back mapping: 2→1 (Back disabled), 3→2, 4 and 5→3, 6→5, 7→5, 8→7.
@@ -297,8 +297,8 @@ Partial Public Class frmAvataxDocGenWiz
                     objForm = HandleSAPB1.SBO_Application.Forms.Item(FormUID)
                     dt = objForm.DataSources.DataTables.Item("dtgridSel")
                     objForm.Freeze(True)
-                    For x = 0 To dt.Rows.Count - 1
-                        dt.SetValue("Sel", x, "Y")
+                    For row = 0 To dt.Rows.Count - 1
+                        dt.SetValue("Sel", row, "Y")
                     Next
                     objForm.Freeze(False)
 
@@ -308,8 +308,8 @@ Partial Public Class frmAvataxDocGenWiz
                     objForm = HandleSAPB1.SBO_Application.Forms.Item(FormUID)
                     dt = objForm.DataSources.DataTables.Item("dtgridSel")
                     objForm.Freeze(True)
-                    For x = 0 To dt.Rows.Count - 1
-                        dt.SetValue("Sel", x, "N")
+                    For row = 0 To dt.Rows.Count - 1
+                        dt.SetValue("Sel", row, "N")
                     Next
                     objForm.Freeze(False)
 
@@ -448,20 +448,20 @@ Partial Public Class frmAvataxDocGenWiz
     Private Sub LoadTargetDocSeries()
         Try
             Dim objForm As SAPbouiCOM.Form
-            Dim oTargetDocCmb As SAPbouiCOM.ComboBox
+            Dim oSeriesCmb As SAPbouiCOM.ComboBox
             ' Looks up the form by its fixed UID, not by an event's FormUID.
             objForm = HandleSAPB1.SBO_Application.Forms.Item("VALRABEX_ATX_DGW")
-            oTargetDocCmb = CType(objForm.Items.Item("cmbSeries").Specific, SAPbouiCOM.ComboBox)
+            oSeriesCmb = CType(objForm.Items.Item("cmbSeries").Specific, SAPbouiCOM.ComboBox)
             Dim cmb As New ComboData
 
             Dim doctype As Integer = GlobalFunctions.GetDocumentType(CStr(objForm.DataSources.DataTables.Item("dt").GetValue("tardoc", 0)))
             ' A document type of 0 or less means tardoc maps to no known type. The series list is
             ' cleared, disabled and set blank.
             If doctype > 0 Then
-                ComboData.LoadDocumentSeries(oTargetDocCmb, doctype)
+                ComboData.LoadDocumentSeries(oSeriesCmb, doctype)
                 objForm.Items.Item("cmbSeries").Enabled = True
             Else
-                ComboData.ClearValidValues(oTargetDocCmb.ValidValues)
+                ComboData.ClearValidValues(oSeriesCmb.ValidValues)
                 objForm.Items.Item("cmbSeries").Enabled = False
                 objForm.DataSources.DataTables.Item("dt").SetValue("series", 0, "")
             End If

@@ -18,7 +18,7 @@ Partial Public Class frmAvataxDocGenWiz
         Try
             Dim oForm As SAPbouiCOM.Form
             Dim oParaSetMatrix As SAPbouiCOM.Matrix
-            Dim oDataTat As SAPbouiCOM.DataTable
+            Dim oDataTable As SAPbouiCOM.DataTable
 
             'Search: Software\Rentevio\Avatax
             key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Rentevio\Avatax", True)
@@ -29,9 +29,9 @@ Partial Public Class frmAvataxDocGenWiz
             End If
 
             oForm = SBO_Application.Forms.Item("VALRABEX_ATX_DGW")
-            oDataTat = oForm.DataSources.DataTables.Item("dt")
+            oDataTable = oForm.DataSources.DataTables.Item("dt")
 
-            oDataTat.SetValue("consudf", 0, key.GetValue("ConsolidateUdf"))
+            oDataTable.SetValue("consudf", 0, key.GetValue("ConsolidateUdf"))
             ' A missing ConsolidateUdf value (the store may drop an empty one) reads as "".
             If key.GetValue("ConsolidateUdf", "").ToString.Trim.ToUpper = "Y" Then
                 ' The base and target freight combos take input only while consolidation by this
@@ -42,10 +42,10 @@ Partial Public Class frmAvataxDocGenWiz
                 oForm.Items.Item("cmbBaseUdf").Enabled = False
                 oForm.Items.Item("cmbTarFre").Enabled = False
             End If
-            oDataTat.SetValue("baseudf", 0, key.GetValue("ConsolidateUdf_BaseUdf"))
-            oDataTat.SetValue("tarfreight", 0, key.GetValue("ConsolidateUdf_TargetFreight"))
+            oDataTable.SetValue("baseudf", 0, key.GetValue("ConsolidateUdf_BaseUdf"))
+            oDataTable.SetValue("tarfreight", 0, key.GetValue("ConsolidateUdf_TargetFreight"))
 
-            oDataTat.SetValue("consudf2", 0, key.GetValue("ConsolidateUdf2"))
+            oDataTable.SetValue("consudf2", 0, key.GetValue("ConsolidateUdf2"))
             If key.GetValue("ConsolidateUdf2", "").ToString.Trim.ToUpper = "Y" Then
                 ' Same rule as the first UDF, for the second base/target pair.
                 oForm.Items.Item("cmbBasUdf2").Enabled = True
@@ -54,69 +54,69 @@ Partial Public Class frmAvataxDocGenWiz
                 oForm.Items.Item("cmbBasUdf2").Enabled = False
                 oForm.Items.Item("cmbTarFre2").Enabled = False
             End If
-            oDataTat.SetValue("baseudf2", 0, key.GetValue("ConsolidateUdf_BaseUdf2"))
-            oDataTat.SetValue("tarfreight2", 0, key.GetValue("ConsolidateUdf_TargetFreight2"))
+            oDataTable.SetValue("baseudf2", 0, key.GetValue("ConsolidateUdf_BaseUdf2"))
+            oDataTable.SetValue("tarfreight2", 0, key.GetValue("ConsolidateUdf_TargetFreight2"))
 
-            oDataTat.SetValue("delmode", 0, key.GetValue("DueDateMode"))
-            oDataTat.SetValue("consbp", 0, key.GetValue("ConsolidateBP"))
-            oDataTat.SetValue("consdef", 0, key.GetValue("ConsolidateDefault"))
-            oDataTat.SetValue("consst", 0, key.GetValue("ConsolidateShipTo"))
-            oDataTat.SetValue("consnac", 0, key.GetValue("ConsolidateNumAtCard"))
-            oDataTat.SetValue("tardoc", 0, key.GetValue("TargetDocument"))
+            oDataTable.SetValue("delmode", 0, key.GetValue("DueDateMode"))
+            oDataTable.SetValue("consbp", 0, key.GetValue("ConsolidateBP"))
+            oDataTable.SetValue("consdef", 0, key.GetValue("ConsolidateDefault"))
+            oDataTable.SetValue("consst", 0, key.GetValue("ConsolidateShipTo"))
+            oDataTable.SetValue("consnac", 0, key.GetValue("ConsolidateNumAtCard"))
+            oDataTable.SetValue("tardoc", 0, key.GetValue("TargetDocument"))
 
-            oDataTat.SetValue("chkSQ", 0, key.GetValue("ChkSQ"))
-            oDataTat.SetValue("chkSO", 0, key.GetValue("ChkSO"))
-            oDataTat.SetValue("chkDLV", 0, key.GetValue("ChkDLV"))
-            oDataTat.SetValue("chkARI", 0, key.GetValue("ChkARI"))
+            oDataTable.SetValue("chkSQ", 0, key.GetValue("ChkSQ"))
+            oDataTable.SetValue("chkSO", 0, key.GetValue("ChkSO"))
+            oDataTable.SetValue("chkDLV", 0, key.GetValue("ChkDLV"))
+            oDataTable.SetValue("chkARI", 0, key.GetValue("ChkARI"))
 
             'New Registry Fields
-            oDataTat.SetValue("chkDRAFT", 0, key.GetValue("chkDRAFT"))
-            oDataTat.SetValue("chkPrinted", 0, key.GetValue("ChkPrinted"))
-            oDataTat.SetValue("chkTaxCode", 0, key.GetValue("ChkTaxCode"))
-            oDataTat.SetValue("chkCloBas", 0, key.GetValue("chkCloBas"))
-            oDataTat.SetValue("chkKeepDrf", 0, key.GetValue("chkKeepDrf"))
-            oDataTat.SetValue("chkUpdUDF", 0, key.GetValue("ChkUpdUDF"))
-            oDataTat.SetValue("chkCpAvF", 0, key.GetValue("chkCpAvF"))
-            oDataTat.SetValue("posDFrom", 0, key.GetValue("PosDFrom"))
-            oDataTat.SetValue("posDTo", 0, key.GetValue("PosDTo"))
-            oDataTat.SetValue("delDFrom", 0, key.GetValue("DelDFrom"))
-            oDataTat.SetValue("posdom", 0, key.GetValue("posdom"))
-            oDataTat.SetValue("deldom", 0, key.GetValue("deldom"))
+            oDataTable.SetValue("chkDRAFT", 0, key.GetValue("chkDRAFT"))
+            oDataTable.SetValue("chkPrinted", 0, key.GetValue("ChkPrinted"))
+            oDataTable.SetValue("chkTaxCode", 0, key.GetValue("ChkTaxCode"))
+            oDataTable.SetValue("chkCloBas", 0, key.GetValue("chkCloBas"))
+            oDataTable.SetValue("chkKeepDrf", 0, key.GetValue("chkKeepDrf"))
+            oDataTable.SetValue("chkUpdUDF", 0, key.GetValue("ChkUpdUDF"))
+            oDataTable.SetValue("chkCpAvF", 0, key.GetValue("chkCpAvF"))
+            oDataTable.SetValue("posDFrom", 0, key.GetValue("PosDFrom"))
+            oDataTable.SetValue("posDTo", 0, key.GetValue("PosDTo"))
+            oDataTable.SetValue("delDFrom", 0, key.GetValue("DelDFrom"))
+            oDataTable.SetValue("posdom", 0, key.GetValue("posdom"))
+            oDataTable.SetValue("deldom", 0, key.GetValue("deldom"))
 
 
-            oDataTat.SetValue("consby1", 0, key.GetValue("ConsBy1"))
-            oDataTat.SetValue("consby2", 0, key.GetValue("ConsBy2"))
-            oDataTat.SetValue("consby3", 0, key.GetValue("ConsBy3"))
-            oDataTat.SetValue("consby4", 0, key.GetValue("ConsBy4"))
-            oDataTat.SetValue("noconsblank", 0, key.GetValue("noconsblank"))
+            oDataTable.SetValue("consby1", 0, key.GetValue("ConsBy1"))
+            oDataTable.SetValue("consby2", 0, key.GetValue("ConsBy2"))
+            oDataTable.SetValue("consby3", 0, key.GetValue("ConsBy3"))
+            oDataTable.SetValue("consby4", 0, key.GetValue("ConsBy4"))
+            oDataTable.SetValue("noconsblank", 0, key.GetValue("noconsblank"))
 
-            oDataTat.SetValue("sort1", 0, key.GetValue("Sort1"))
-            oDataTat.SetValue("sort2", 0, key.GetValue("Sort2"))
-            oDataTat.SetValue("sort3", 0, key.GetValue("Sort3"))
-            oDataTat.SetValue("selSrt1", 0, key.GetValue("SelSrt1"))
-            oDataTat.SetValue("selSrt2", 0, key.GetValue("SelSrt2"))
-            oDataTat.SetValue("selSrt3", 0, key.GetValue("SelSrt3"))
+            oDataTable.SetValue("sort1", 0, key.GetValue("Sort1"))
+            oDataTable.SetValue("sort2", 0, key.GetValue("Sort2"))
+            oDataTable.SetValue("sort3", 0, key.GetValue("Sort3"))
+            oDataTable.SetValue("selSrt1", 0, key.GetValue("SelSrt1"))
+            oDataTable.SetValue("selSrt2", 0, key.GetValue("SelSrt2"))
+            oDataTable.SetValue("selSrt3", 0, key.GetValue("SelSrt3"))
 
-            oDataTat.SetValue("chkNot1", 0, key.GetValue("ChkNot1"))
-            oDataTat.SetValue("chkNot2", 0, key.GetValue("ChkNot2"))
-            oDataTat.SetValue("chkNot3", 0, key.GetValue("ChkNot3"))
-            oDataTat.SetValue("chkNot4", 0, key.GetValue("ChkNot4"))
-            oDataTat.SetValue("chkNot5", 0, key.GetValue("ChkNot5"))
-            oDataTat.SetValue("field1", 0, key.GetValue("Field1"))
-            oDataTat.SetValue("field2", 0, key.GetValue("Field2"))
-            oDataTat.SetValue("field3", 0, key.GetValue("Field3"))
-            oDataTat.SetValue("field4", 0, key.GetValue("Field4"))
-            oDataTat.SetValue("field5", 0, key.GetValue("Field5"))
-            oDataTat.SetValue("from1", 0, key.GetValue("From1"))
-            oDataTat.SetValue("from2", 0, key.GetValue("From2"))
-            oDataTat.SetValue("from3", 0, key.GetValue("From3"))
-            oDataTat.SetValue("from4", 0, key.GetValue("From4"))
-            oDataTat.SetValue("from5", 0, key.GetValue("From5"))
-            oDataTat.SetValue("to1", 0, key.GetValue("To1"))
-            oDataTat.SetValue("to2", 0, key.GetValue("To2"))
-            oDataTat.SetValue("to3", 0, key.GetValue("To3"))
-            oDataTat.SetValue("to4", 0, key.GetValue("To4"))
-            oDataTat.SetValue("to5", 0, key.GetValue("To5"))
+            oDataTable.SetValue("chkNot1", 0, key.GetValue("ChkNot1"))
+            oDataTable.SetValue("chkNot2", 0, key.GetValue("ChkNot2"))
+            oDataTable.SetValue("chkNot3", 0, key.GetValue("ChkNot3"))
+            oDataTable.SetValue("chkNot4", 0, key.GetValue("ChkNot4"))
+            oDataTable.SetValue("chkNot5", 0, key.GetValue("ChkNot5"))
+            oDataTable.SetValue("field1", 0, key.GetValue("Field1"))
+            oDataTable.SetValue("field2", 0, key.GetValue("Field2"))
+            oDataTable.SetValue("field3", 0, key.GetValue("Field3"))
+            oDataTable.SetValue("field4", 0, key.GetValue("Field4"))
+            oDataTable.SetValue("field5", 0, key.GetValue("Field5"))
+            oDataTable.SetValue("from1", 0, key.GetValue("From1"))
+            oDataTable.SetValue("from2", 0, key.GetValue("From2"))
+            oDataTable.SetValue("from3", 0, key.GetValue("From3"))
+            oDataTable.SetValue("from4", 0, key.GetValue("From4"))
+            oDataTable.SetValue("from5", 0, key.GetValue("From5"))
+            oDataTable.SetValue("to1", 0, key.GetValue("To1"))
+            oDataTable.SetValue("to2", 0, key.GetValue("To2"))
+            oDataTable.SetValue("to3", 0, key.GetValue("To3"))
+            oDataTable.SetValue("to4", 0, key.GetValue("To4"))
+            oDataTable.SetValue("to5", 0, key.GetValue("To5"))
 
             ' A failed read closes the key in the catch below.
             key.Close()
@@ -186,10 +186,10 @@ Partial Public Class frmAvataxDocGenWiz
         Dim oParameterSetDataTable As SAPbouiCOM.DataTable = Nothing
         oParameterSetDataTable = oForm.DataSources.DataTables.Item("dtParaSet")
         Try
-            For A = 0 To oParameterSetDataTable.Rows.Count - 1
+            For row = 0 To oParameterSetDataTable.Rows.Count - 1
                 ' Option Compare Text makes this comparison case-insensitive, so "y" also counts
                 ' as selected.
-                If oParameterSetDataTable.GetValue("Sel", A) = "Y" Then
+                If oParameterSetDataTable.GetValue("Sel", row) = "Y" Then
                     Return True
                 End If
             Next

@@ -83,12 +83,12 @@ Partial Public Class frmAvataxDocGenWiz
                         ' Convert.ToInt32 throws on a non-numeric value, and the catch then leaves
                         ' every later field unloaded. Zero or negative leaves the current
                         ' day-of-month value in place.
-                        Dim postdomString = Convert.ToInt32(rsDtls.Fields.Item("U_PostingDoM").Value)
-                        If postdomString > 0 Then
+                        Dim postDoM = Convert.ToInt32(rsDtls.Fields.Item("U_PostingDoM").Value)
+                        If postDoM > 0 Then
                             oDtHDoc.SetValue("posdom", 0, Convert.ToInt32(rsDtls.Fields.Item("U_PostingDoM").Value))
                         End If
-                        Dim deldomString = Convert.ToInt32(rsDtls.Fields.Item("U_DeliveryDoM").Value)
-                        If deldomString > 0 Then
+                        Dim delDoM = Convert.ToInt32(rsDtls.Fields.Item("U_DeliveryDoM").Value)
+                        If delDoM > 0 Then
                             oDtHDoc.SetValue("deldom", 0, Convert.ToInt32(rsDtls.Fields.Item("U_DeliveryDoM").Value))
                         End If
                         oDtHDoc.SetValue("delmode", 0, rsDtls.Fields.Item("U_TrgtDelDueDtMde").Value.ToString())

@@ -196,32 +196,32 @@ Partial Public Class frmAvataxDocGenWiz
 
             ' Only one target type is chosen for the whole run, and every queued base document is
             ' converted to it.
-            Dim oDoc As Object = oDtParams.GetValue("tardoc", 0)
+            Dim oTargetDoc As Object = oDtParams.GetValue("tardoc", 0)
 
-            If oDoc = "Sales Order" Then
+            If oTargetDoc = "Sales Order" Then
                 oDocGenWizModel.TargetDoc = SAPbobsCOM.BoObjectTypes.oOrders
-            ElseIf oDoc = "Delivery" Then
+            ElseIf oTargetDoc = "Delivery" Then
                 oDocGenWizModel.TargetDoc = SAPbobsCOM.BoObjectTypes.oDeliveryNotes
-            ElseIf oDoc = "Return" Then
+            ElseIf oTargetDoc = "Return" Then
                 oDocGenWizModel.TargetDoc = SAPbobsCOM.BoObjectTypes.oReturns
-            ElseIf oDoc = "A/R Invoice" Then
+            ElseIf oTargetDoc = "A/R Invoice" Then
                 oDocGenWizModel.TargetDoc = SAPbobsCOM.BoObjectTypes.oInvoices
-            ElseIf oDoc = "A/R Reserve Invoice" Then
+            ElseIf oTargetDoc = "A/R Reserve Invoice" Then
                 ' A reserve invoice uses the same invoice object type as a normal invoice and is
                 ' distinguished only by IsReserveInvoice.
                 oDocGenWizModel.TargetDoc = SAPbobsCOM.BoObjectTypes.oInvoices
                 oDocGenWizModel.IsReserveInvoice = True
-            ElseIf oDoc = "A/R Credit Memo" Then
+            ElseIf oTargetDoc = "A/R Credit Memo" Then
                 oDocGenWizModel.TargetDoc = SAPbobsCOM.BoObjectTypes.oCreditNotes
             End If
 
             oDocGenWizModel.Series = oDtParams.GetValue("series", 0)
             oDocGenWizModel.IsDraft = IIf(oDtParams.GetValue("draft", 0) = "Y", True, False)
 
-            Dim oCon As New DocGenWizardServiceLayer
+            Dim oWizard As New DocGenWizardServiceLayer
             ' Wait blocks the UI thread until every queued base document has been processed, and
             ' any failure inside surfaces here as an exception that the Catch below logs.
-            oCon.Process(oDocGenWizModel, gDataServiceLayer).Wait()
+            oWizard.Process(oDocGenWizModel, gDataServiceLayer).Wait()
 
             ' The form stays frozen while all result rows are written, and the Finally block
             ' unfreezes it.

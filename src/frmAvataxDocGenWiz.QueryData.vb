@@ -142,8 +142,8 @@ Partial Public Class frmAvataxDocGenWiz
     Public Shared Function GetCommaSeparatedForInClause(ByVal pList As List(Of String)) As String
         Dim str As String = ""
         Try
-            For Each prj As String In pList
-                str &= "'" & Replace(prj, "'", "") & "', "
+            For Each item As String In pList
+                str &= "'" & Replace(item, "'", "") & "', "
             Next
             If str.Length > 2 Then
                 Return str.Substring(0, str.Length() - 2)

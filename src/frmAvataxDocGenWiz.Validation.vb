@@ -57,11 +57,11 @@ Partial Public Class frmAvataxDocGenWiz
             Select Case pVal.ItemUID
                 Case "gridSel", "gridGen"
                     If pVal.BeforeAction = True Then
-                        Dim oMatrix As SAPbouiCOM.Grid = HandleSAPB1.SBO_Application.Forms.Item(FormUID).Items.Item(pVal.ItemUID).Specific
-                        Dim docNumCol As SAPbouiCOM.EditTextColumn = oMatrix.Columns.Item("Doc")
+                        Dim oGrid As SAPbouiCOM.Grid = HandleSAPB1.SBO_Application.Forms.Item(FormUID).Items.Item(pVal.ItemUID).Specific
+                        Dim docNumCol As SAPbouiCOM.EditTextColumn = oGrid.Columns.Item("Doc")
                         ' GetDataTableRowIndex maps the clicked grid row to its data table row, so
                         ' the correct document type is still read when the grid is sorted.
-                        Select Case oMatrix.DataTable.GetValue("Document", oMatrix.GetDataTableRowIndex(pVal.Row)).ToString.ToLower
+                        Select Case oGrid.DataTable.GetValue("Document", oGrid.GetDataTableRowIndex(pVal.Row)).ToString.ToLower
                             Case "a/r invoice"
                                 docNumCol.LinkedObjectType = "13"
                             Case "delivery"
@@ -166,11 +166,11 @@ Partial Public Class frmAvataxDocGenWiz
         ' An empty field name skips its check. A query that returns no rows or fails sets hasErr.
         If fldnamecby1 <> "" Then
             Try
-                Dim cmp As SAPbobsCOM.Recordset = DirectCast(GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
+                Dim oRecordset As SAPbobsCOM.Recordset = DirectCast(GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
 
-                cmp.DoQuery(sqlValExistBy1)
+                oRecordset.DoQuery(sqlValExistBy1)
 
-                If cmp.RecordCount = 0 Then
+                If oRecordset.RecordCount = 0 Then
                     hasErr = True
                     ' Names are appended with no separator, so missing U_A and U_B give "...Value:
                     ' 'U_A''U_B'".
@@ -185,11 +185,11 @@ Partial Public Class frmAvataxDocGenWiz
 
         If fldnamecby2 <> "" Then
             Try
-                Dim cmp As SAPbobsCOM.Recordset = DirectCast(GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
+                Dim oRecordset As SAPbobsCOM.Recordset = DirectCast(GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
 
-                cmp.DoQuery(sqlValExistBy2)
+                oRecordset.DoQuery(sqlValExistBy2)
 
-                If cmp.RecordCount = 0 Then
+                If oRecordset.RecordCount = 0 Then
                     hasErr = True
                     msg += "'" + fldnamecby2 + "'"
                 End If
@@ -202,11 +202,11 @@ Partial Public Class frmAvataxDocGenWiz
 
         If fldnamecby3 <> "" Then
             Try
-                Dim cmp As SAPbobsCOM.Recordset = DirectCast(GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
+                Dim oRecordset As SAPbobsCOM.Recordset = DirectCast(GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
 
-                cmp.DoQuery(sqlValExistBy3)
+                oRecordset.DoQuery(sqlValExistBy3)
 
-                If cmp.RecordCount = 0 Then
+                If oRecordset.RecordCount = 0 Then
                     hasErr = True
                     msg += "'" + fldnamecby3 + "'"
                 End If
@@ -220,11 +220,11 @@ Partial Public Class frmAvataxDocGenWiz
 
         If fldnamecby4 <> "" Then
             Try
-                Dim cmp As SAPbobsCOM.Recordset = DirectCast(GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
+                Dim oRecordset As SAPbobsCOM.Recordset = DirectCast(GlobalObjects.oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
 
-                cmp.DoQuery(sqlValExistBy4)
+                oRecordset.DoQuery(sqlValExistBy4)
 
-                If cmp.RecordCount = 0 Then
+                If oRecordset.RecordCount = 0 Then
                     hasErr = True
                     msg += "'" + fldnamecby4 + "'"
                 End If

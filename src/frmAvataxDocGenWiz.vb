@@ -32,7 +32,7 @@ Partial Public Class frmAvataxDocGenWiz
                 oForm.Visible = True
             Catch ex As Exception
                 Dim oDt As SAPbouiCOM.DataTable
-                Dim oForms As SAPbouiCOM.Form
+                Dim oWizardForm As SAPbouiCOM.Form
                 Try
                     ' The defaults and lists below are set only when the form is created, so
                     ' reopening an open wizard keeps the user's current values.
@@ -40,13 +40,13 @@ Partial Public Class frmAvataxDocGenWiz
                     Try
                         ' If the form still cannot be found after loading its definition, the
                         ' method ends without showing anything.
-                        oForms = HandleSAPB1.SBO_Application.Forms.Item("VALRABEX_ATX_DGW")
+                        oWizardForm = HandleSAPB1.SBO_Application.Forms.Item("VALRABEX_ATX_DGW")
                     Catch ex6 As Exception
                         Exit Sub
                     End Try
 
                     'Sets default values into fields
-                    oDt = oForms.DataSources.DataTables.Item("dt")
+                    oDt = oWizardForm.DataSources.DataTables.Item("dt")
                     ' Adds the single row 0 that every SetValue here and every GetValue in
                     ' WinRegWriteSettings uses.
                     oDt.Rows.Add(1)
@@ -65,28 +65,28 @@ Partial Public Class frmAvataxDocGenWiz
                     oDt.SetValue("chkCpAvF", 0, "N")
 
                     'Load ComboBoxes
-                    ComboData.LoadTargetDocumentTypes(oForms.Items.Item("cmbTarDoc").Specific, True)
-                    ComboData.LoadSortCombos(oForms.Items.Item("cmbSelSrt1").Specific, False)
-                    ComboData.LoadSortCombos(oForms.Items.Item("cmbSelSrt2").Specific, False)
-                    ComboData.LoadSortCombos(oForms.Items.Item("cmbSelSrt3").Specific, False)
-                    ComboData.LoadDueDateModes(oForms.Items.Item("cmbDelMod").Specific)
-                    ComboData.LoadMarketingDocumentUDFs(oForms.Items.Item("cmbBaseUdf").Specific, "B")
-                    ComboData.LoadMarketingDocumentUDFs(oForms.Items.Item("cmbBasUdf2").Specific, "B")
-                    ComboData.LoadAdditionalExpenses(New List(Of SAPbouiCOM.ComboBox) From {oForms.Items.Item("cmbTarFre").Specific,
-                                                                                            oForms.Items.Item("cmbTarFre2").Specific}, False)
+                    ComboData.LoadTargetDocumentTypes(oWizardForm.Items.Item("cmbTarDoc").Specific, True)
+                    ComboData.LoadSortCombos(oWizardForm.Items.Item("cmbSelSrt1").Specific, False)
+                    ComboData.LoadSortCombos(oWizardForm.Items.Item("cmbSelSrt2").Specific, False)
+                    ComboData.LoadSortCombos(oWizardForm.Items.Item("cmbSelSrt3").Specific, False)
+                    ComboData.LoadDueDateModes(oWizardForm.Items.Item("cmbDelMod").Specific)
+                    ComboData.LoadMarketingDocumentUDFs(oWizardForm.Items.Item("cmbBaseUdf").Specific, "B")
+                    ComboData.LoadMarketingDocumentUDFs(oWizardForm.Items.Item("cmbBasUdf2").Specific, "B")
+                    ComboData.LoadAdditionalExpenses(New List(Of SAPbouiCOM.ComboBox) From {oWizardForm.Items.Item("cmbTarFre").Specific,
+                                                                                            oWizardForm.Items.Item("cmbTarFre2").Specific}, False)
 
                     ' The wizard starts on pane 1, and Back is disabled because there is no
                     ' earlier step.
-                    oForms.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
-                    oForms.PaneLevel = 1
-                    oForms.Items.Item("btnBack").Enabled = False
+                    oWizardForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
+                    oWizardForm.PaneLevel = 1
+                    oWizardForm.Items.Item("btnBack").Enabled = False
 
                     'Fill Data Combo Parameters Set
-                    oForms.DataSources.DataTables.Item("dtParaSet").ExecuteQuery(DbRes.GetString("DgwParametersSetFind").ToString())
+                    oWizardForm.DataSources.DataTables.Item("dtParaSet").ExecuteQuery(DbRes.GetString("DgwParametersSetFind").ToString())
 
                     ' The form is shown only after the defaults, lists and parameter sets are
                     ' loaded, so the user never sees a half-filled wizard.
-                    oForms.Visible = True
+                    oWizardForm.Visible = True
 
 
                 Catch ex7 As Exception
