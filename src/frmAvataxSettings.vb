@@ -14,7 +14,7 @@ Partial Public Class frmAvataxSettings
         Dim oForm As SAPbouiCOM.Form
         Dim oItem As SAPbouiCOM.Item
         Dim oCombo As SAPbouiCOM.ComboBox
-        Dim sObj As String = ""
+        Dim priceList As String = ""
         Dim objects As New List(Of SAPbouiCOM.ComboBox)
 
 
@@ -121,10 +121,10 @@ Partial Public Class frmAvataxSettings
                     comboPriceLists.Add(oCombo)
 
                     ComboData.LoadPriceLists(comboPriceLists, False)
-                    GetItemPriceMode(sObj)
+                    GetItemPriceMode(priceList)
 
-                    If Not sObj = "" Then
-                        ComboData.SelectItemValue(oForm.Items.Item("cmbplist").Specific, sObj)
+                    If Not priceList = "" Then
+                        ComboData.SelectItemValue(oForm.Items.Item("cmbplist").Specific, priceList)
                     End If
                     Dim comboPostAs As New List(Of SAPbouiCOM.ComboBox)
                     oCombo = oForm.Items.Item("cmbpostas").Specific
@@ -228,7 +228,7 @@ Partial Public Class frmAvataxSettings
                     oForm.Items.Item("Item_90").TextStyle = 1
                     oForm.Items.Item("lblcfee").TextStyle = 1
                     ' The underlined blue label acts as a link. Its press is handled in
-                    ' Event_AvaTaxConnection_ItemPressed.
+                    ' Event_ItemPressed.
                     oForm.Items.Item("hlpcfee").TextStyle = SAPbouiCOM.BoTextStyle.ts_UNDERLINE
                     oForm.Items.Item("hlpcfee").ForeColor = RGB(0, 0, 255)
 
@@ -507,12 +507,12 @@ Partial Public Class frmAvataxSettings
                 Exit Sub
             End If
 
-            Dim loEnObjStaxs = CType(funcResult.returnObject, List(Of Valrabex.AvataxLogic.Models.SalesTaxModel))
+            Dim salesTaxes = CType(funcResult.returnObject, List(Of Valrabex.AvataxLogic.Models.SalesTaxModel))
             cbSalTax = oForm.Items.Item("cmbSalTax").Specific
             ' Cleared first so that repeated loads do not stack entries.
             ComboData.ClearValidValues(cbSalTax.ValidValues)
-            For Each sObjStax In loEnObjStaxs
-                cbSalTax.ValidValues.Add(sObjStax.Code, sObjStax.Name)
+            For Each salesTax In salesTaxes
+                cbSalTax.ValidValues.Add(salesTax.Code, salesTax.Name)
             Next
 
             ' The jurisdiction choices depend on the stored sales tax code, so they are refreshed
@@ -527,7 +527,7 @@ Partial Public Class frmAvataxSettings
         Dim oForm As SAPbouiCOM.Form
         Dim aCbsJurTypes As New List(Of SAPbouiCOM.ComboBox)
         Dim funcResult As Valrabex.Common.FunctionResult
-        Dim loEnObjStaxsAll As List(Of Valrabex.AvataxLogic.Models.SalesTaxModel)
+        Dim allSalesTaxes As List(Of Valrabex.AvataxLogic.Models.SalesTaxModel)
         Dim objSTaxSelected As Valrabex.AvataxLogic.Models.SalesTaxModel
         Try
             oForm = SBO_Application.Forms.Item("VALRABEX_ATX_SETT")
@@ -540,7 +540,7 @@ Partial Public Class frmAvataxSettings
                 Logger.ErrorMsg(funcResult.error)
                 Exit Sub
             End If
-            loEnObjStaxsAll = CType(funcResult.returnObject, List(Of Valrabex.AvataxLogic.Models.SalesTaxModel))
+            allSalesTaxes = CType(funcResult.returnObject, List(Of Valrabex.AvataxLogic.Models.SalesTaxModel))
 
             aCbsJurTypes.Add(oForm.Items.Item("cmbExtCtr").Specific)
             aCbsJurTypes.Add(oForm.Items.Item("cmbExtSta").Specific)
@@ -553,7 +553,7 @@ Partial Public Class frmAvataxSettings
 
             ' If the stored code is not in the list, the five combos stay empty after the clearing
             ' above.
-            objSTaxSelected = (From x In loEnObjStaxsAll
+            objSTaxSelected = (From x In allSalesTaxes
                                Where x.Code = oForm.DataSources.DBDataSources.Item("@VALRABEX_ATX_SETT").GetValue("U_extax", 0).ToString.Trim
                                Select x).FirstOrDefault
 
@@ -581,10 +581,10 @@ Partial Public Class frmAvataxSettings
         Dim oForm As SAPbouiCOM.Form
         Dim oDs As SAPbouiCOM.DBDataSource
         Dim funcResult As Valrabex.Common.FunctionResult
-        Dim loEnObjStaxsAll As List(Of Valrabex.AvataxLogic.Models.SalesTaxModel)
+        Dim allSalesTaxes As List(Of Valrabex.AvataxLogic.Models.SalesTaxModel)
         Dim objSTaxSelected As Valrabex.AvataxLogic.Models.SalesTaxModel
         Dim splittedValues(-1) As String
-        Dim objSta As Valrabex.AvataxLogic.Models.SalesTaxAuthorityModel
+        Dim authority As Valrabex.AvataxLogic.Models.SalesTaxAuthorityModel
         Try
             oForm = SBO_Application.Forms.Item("VALRABEX_ATX_SETT")
             oDs = oForm.DataSources.DBDataSources.Item("@VALRABEX_ATX_SETT")
@@ -594,8 +594,8 @@ Partial Public Class frmAvataxSettings
                 Logger.ErrorMsg(funcResult.error)
                 Exit Sub
             End If
-            loEnObjStaxsAll = CType(funcResult.returnObject, List(Of Valrabex.AvataxLogic.Models.SalesTaxModel))
-            objSTaxSelected = (From x In loEnObjStaxsAll
+            allSalesTaxes = CType(funcResult.returnObject, List(Of Valrabex.AvataxLogic.Models.SalesTaxModel))
+            objSTaxSelected = (From x In allSalesTaxes
                                Where x.Code = oDs.GetValue("U_extax", 0).ToString.Trim
                                Select x).FirstOrDefault
 
@@ -609,44 +609,44 @@ Partial Public Class frmAvataxSettings
                         ' Both code and type name must match, because one code may appear under
                         ' several types. If the sales tax code or the authority is not found, the
                         ' access below throws and the Catch logs it without writing a type.
-                        objSta = (From x In objSTaxSelected.STA
+                        authority = (From x In objSTaxSelected.STA
                                   Where x.Code = splittedValues(0) And x.TypeName = splittedValues(1)
                                   Select x).FirstOrDefault
-                        oDs.SetValue("U_extaxctrt", 0, objSta.Type.ToString)
+                        oDs.SetValue("U_extaxctrt", 0, authority.Type.ToString)
                     End If
                 Case "cmbExtSta"
                     splittedValues = oDs.GetValue("U_extaxsta", 0).ToString.Trim.Split(New String() {" -- "}, 2, StringSplitOptions.None)
                     If splittedValues.Length = 2 Then
-                        objSta = (From x In objSTaxSelected.STA
+                        authority = (From x In objSTaxSelected.STA
                                   Where x.Code = splittedValues(0) And x.TypeName = splittedValues(1)
                                   Select x).FirstOrDefault
-                        oDs.SetValue("U_extaxstat", 0, objSta.Type.ToString)
+                        oDs.SetValue("U_extaxstat", 0, authority.Type.ToString)
                     End If
                 ' cmbExtCty is the county combo (the form binds it to U_extaxcou) and cmbExtCit below
                 ' the city one (U_extaxcty).
                 Case "cmbExtCty"
                     splittedValues = oDs.GetValue("U_extaxcou", 0).ToString.Trim.Split(New String() {" -- "}, 2, StringSplitOptions.None)
                     If splittedValues.Length = 2 Then
-                        objSta = (From x In objSTaxSelected.STA
+                        authority = (From x In objSTaxSelected.STA
                                   Where x.Code = splittedValues(0) And x.TypeName = splittedValues(1)
                                   Select x).FirstOrDefault
-                        oDs.SetValue("U_extaxcout", 0, objSta.Type.ToString)
+                        oDs.SetValue("U_extaxcout", 0, authority.Type.ToString)
                     End If
                 Case "cmbExtCit"
                     splittedValues = oDs.GetValue("U_extaxcty", 0).ToString.Trim.Split(New String() {" -- "}, 2, StringSplitOptions.None)
                     If splittedValues.Length = 2 Then
-                        objSta = (From x In objSTaxSelected.STA
+                        authority = (From x In objSTaxSelected.STA
                                   Where x.Code = splittedValues(0) And x.TypeName = splittedValues(1)
                                   Select x).FirstOrDefault
-                        oDs.SetValue("U_extaxctyt", 0, objSta.Type.ToString)
+                        oDs.SetValue("U_extaxctyt", 0, authority.Type.ToString)
                     End If
                 Case "cmbExtSpe"
                     splittedValues = oDs.GetValue("U_extaxspc", 0).ToString.Trim.Split(New String() {" -- "}, 2, StringSplitOptions.None)
                     If splittedValues.Length = 2 Then
-                        objSta = (From x In objSTaxSelected.STA
+                        authority = (From x In objSTaxSelected.STA
                                   Where x.Code = splittedValues(0) And x.TypeName = splittedValues(1)
                                   Select x).FirstOrDefault
-                        oDs.SetValue("U_extaxspct", 0, objSta.Type.ToString)
+                        oDs.SetValue("U_extaxspct", 0, authority.Type.ToString)
                     End If
             End Select
         Catch ex As Exception
@@ -661,7 +661,7 @@ Partial Public Class frmAvataxSettings
         Try
             Select Case pVal.EventType
                 Case SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED
-                    Event_AvaTaxConnection_ItemPressed(FormUID, pVal, BubbleEvent)
+                    Event_ItemPressed(FormUID, pVal, BubbleEvent)
                 Case SAPbouiCOM.BoEventTypes.et_CHOOSE_FROM_LIST
                     Event_ChooseFromList(FormUID, pVal, BubbleEvent)
                 Case SAPbouiCOM.BoEventTypes.et_COMBO_SELECT
@@ -829,7 +829,7 @@ Partial Public Class frmAvataxSettings
         End Try
     End Sub
 
-    Private Sub Event_AvaTaxConnection_ItemPressed(FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
+    Private Sub Event_ItemPressed(FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
         Try
             Dim oForm = SBO_Application.Forms.Item(FormUID)
 
