@@ -20,10 +20,10 @@ Partial Public Class CreateUserTables
             End If
 
             Dim oUserFieldsMD As UserFieldsMD
-            Dim sTable As String
+            Dim sModule As String
 
             ' Passed to every AddUDF call. It is a label, not the database table name.
-            sTable = "Avatax Log Lines 1"
+            sModule = "Avatax Log Lines 1"
             ' Each field gets a fresh metadata object, so Size or SubType set for one field never
             ' carries over to the next.
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
@@ -34,7 +34,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD.Description = "ItemCode"
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 50
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG1"
@@ -42,7 +42,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD.Description = "No"
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 10
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG1"
@@ -52,7 +52,7 @@ Partial Public Class CreateUserTables
             ' quantity decimal settings.
             oUserFieldsMD.Type = BoFieldTypes.db_Float
             oUserFieldsMD.SubType = BoFldSubTypes.st_Quantity
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG1"
@@ -62,7 +62,7 @@ Partial Public Class CreateUserTables
             ' The price subtype ties the stored decimals to the company's price precision rather
             ' than its quantity precision.
             oUserFieldsMD.SubType = BoFldSubTypes.st_Price
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG1"
@@ -71,7 +71,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             ' Holds a single character only.
             oUserFieldsMD.Size = 1
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG1"
@@ -79,7 +79,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD.Description = "CustomerUsageType"
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 50
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG1"
@@ -87,7 +87,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD.Description = "EntityUseCode"
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 50
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG1"
@@ -95,7 +95,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD.Description = "Ref1"
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 20
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG1"
@@ -103,7 +103,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD.Description = "ExemptionNo"
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 50
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG1"
@@ -111,7 +111,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD.Description = "Description"
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 200
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG1"
@@ -119,7 +119,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD.Description = "TaxCode"
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 50
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG1"
@@ -127,7 +127,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD.Description = "Result TaxCode"
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 50
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG1"
@@ -135,7 +135,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD.Description = "Result Exemption"
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 50
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG1"
@@ -143,7 +143,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD.Description = "Result Discount"
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 50
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG1"
@@ -151,7 +151,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD.Description = "Result Taxable"
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 50
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG1"
@@ -161,7 +161,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD.Description = "Result Rate"
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 50
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG1"
@@ -169,7 +169,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD.Description = "Result Tax"
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 50
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG1"
@@ -179,7 +179,7 @@ Partial Public Class CreateUserTables
             ' Only 8 characters fit here and in the other size-8 fields below. Longer values will
             ' not fit without widening the field.
             oUserFieldsMD.Size = 8
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG1"
@@ -187,7 +187,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD.Description = "Boundary"
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 8
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG1"
@@ -196,7 +196,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             ' Exemption certificate IDs are capped at 32 characters.
             oUserFieldsMD.Size = 32
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG1"
@@ -204,7 +204,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD.Description = "Taxability"
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 8
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG1"
@@ -213,7 +213,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             ' Wider than the neighbouring size-8 fields; values up to 64 characters fit.
             oUserFieldsMD.Size = 64
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
             oUserFieldsMD = GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "@VALRABEX_ATX_LOG1"
@@ -221,7 +221,7 @@ Partial Public Class CreateUserTables
             oUserFieldsMD.Description = "Tax Included"
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 8
-            oCommon.AddUDF(oUserFieldsMD, sTable)
+            oCommon.AddUDF(oUserFieldsMD, sModule)
 
         Catch ex As Exception
             ' A thrown exception is logged and skips every remaining field. The table keeps only

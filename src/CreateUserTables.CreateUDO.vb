@@ -224,7 +224,7 @@ Partial Public Class CreateUserTables
         ''' metadata object cannot be obtained, so callers skip creation in that case too.
         ''' </summary>
         Private Function CheckUDO(ByVal pCode As String) As Boolean
-            Dim ret As Boolean
+            Dim exists As Boolean
             Dim oUDO As SAPbobsCOM.UserObjectsMD
 
             Try
@@ -234,9 +234,9 @@ Partial Public Class CreateUserTables
             End Try
             ' An exception from GetByKey is not caught here. It reaches the caller's handler,
             ' which logs it.
-            ret = oUDO.GetByKey(pCode)
+            exists = oUDO.GetByKey(pCode)
             GlobalFunctions.Util_ReleaseObject(oUDO)
-            Return ret
+            Return exists
         End Function
 
 #End Region
