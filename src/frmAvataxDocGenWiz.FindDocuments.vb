@@ -142,7 +142,7 @@ Partial Public Class frmAvataxDocGenWiz
 				oForm.DataSources.DataTables.Item("dt").SetValue(formField, 0, "U_" & field)
 				Return "U_" & field
 			Else
-				If Not field.ToString.Trim = "" Then AvataxCommonBiz.SetStatusBarMessage("Cannot find field: " & field.ToString, "error", "GetFieldName", False, False)
+				If Not field.Trim = "" Then AvataxCommonBiz.SetStatusBarMessage("Cannot find field: " & field, "error", "GetFieldName", False, False)
 			End If
 		End If
 		Return ""

@@ -533,7 +533,7 @@ Partial Public Class frmAvataxSettings
             oForm = SBO_Application.Forms.Item("VALRABEX_ATX_SETT")
             ' With no sales tax code selected, the sub returns before clearing, so the
             ' jurisdiction combos keep their current entries.
-            If oForm.DataSources.DBDataSources.Item("@VALRABEX_ATX_SETT").GetValue("U_extax", 0).ToString.Trim = "" Then Exit Sub
+            If oForm.DataSources.DBDataSources.Item("@VALRABEX_ATX_SETT").GetValue("U_extax", 0).Trim = "" Then Exit Sub
 
             funcResult = Valrabex.AvataxLogic.Data.SalesTaxesGetAll()
             If funcResult.succeed = False Then
@@ -554,7 +554,7 @@ Partial Public Class frmAvataxSettings
             ' If the stored code is not in the list, the five combos stay empty after the clearing
             ' above.
             objSTaxSelected = (From x In allSalesTaxes
-                               Where x.Code = oForm.DataSources.DBDataSources.Item("@VALRABEX_ATX_SETT").GetValue("U_extax", 0).ToString.Trim
+                               Where x.Code = oForm.DataSources.DBDataSources.Item("@VALRABEX_ATX_SETT").GetValue("U_extax", 0).Trim
                                Select x).FirstOrDefault
 
             If objSTaxSelected IsNot Nothing Then
@@ -596,7 +596,7 @@ Partial Public Class frmAvataxSettings
             End If
             allSalesTaxes = CType(funcResult.returnObject, List(Of Valrabex.AvataxLogic.Models.SalesTaxModel))
             objSTaxSelected = (From x In allSalesTaxes
-                               Where x.Code = oDs.GetValue("U_extax", 0).ToString.Trim
+                               Where x.Code = oDs.GetValue("U_extax", 0).Trim
                                Select x).FirstOrDefault
 
             Select Case comboId
@@ -604,7 +604,7 @@ Partial Public Class frmAvataxSettings
                     ' The split stops at the first " -- " and keeps at most two parts, so "10 --
                     ' State" gives "10" and "State". An empty value, or one without the separator,
                     ' gives one part, and the stored type is left unchanged.
-                    splittedValues = oDs.GetValue("U_extaxctr", 0).ToString.Trim.Split(New String() {" -- "}, 2, StringSplitOptions.None)
+                    splittedValues = oDs.GetValue("U_extaxctr", 0).Trim.Split(New String() {" -- "}, 2, StringSplitOptions.None)
                     If splittedValues.Length = 2 Then
                         ' Both code and type name must match, because one code may appear under
                         ' several types. If the sales tax code or the authority is not found, the
@@ -615,7 +615,7 @@ Partial Public Class frmAvataxSettings
                         oDs.SetValue("U_extaxctrt", 0, authority.Type.ToString)
                     End If
                 Case "cmbExtSta"
-                    splittedValues = oDs.GetValue("U_extaxsta", 0).ToString.Trim.Split(New String() {" -- "}, 2, StringSplitOptions.None)
+                    splittedValues = oDs.GetValue("U_extaxsta", 0).Trim.Split(New String() {" -- "}, 2, StringSplitOptions.None)
                     If splittedValues.Length = 2 Then
                         authority = (From x In objSTaxSelected.STA
                                   Where x.Code = splittedValues(0) And x.TypeName = splittedValues(1)
@@ -625,7 +625,7 @@ Partial Public Class frmAvataxSettings
                 ' cmbExtCty is the county combo (the form binds it to U_extaxcou) and cmbExtCit below
                 ' the city one (U_extaxcty).
                 Case "cmbExtCty"
-                    splittedValues = oDs.GetValue("U_extaxcou", 0).ToString.Trim.Split(New String() {" -- "}, 2, StringSplitOptions.None)
+                    splittedValues = oDs.GetValue("U_extaxcou", 0).Trim.Split(New String() {" -- "}, 2, StringSplitOptions.None)
                     If splittedValues.Length = 2 Then
                         authority = (From x In objSTaxSelected.STA
                                   Where x.Code = splittedValues(0) And x.TypeName = splittedValues(1)
@@ -633,7 +633,7 @@ Partial Public Class frmAvataxSettings
                         oDs.SetValue("U_extaxcout", 0, authority.Type.ToString)
                     End If
                 Case "cmbExtCit"
-                    splittedValues = oDs.GetValue("U_extaxcty", 0).ToString.Trim.Split(New String() {" -- "}, 2, StringSplitOptions.None)
+                    splittedValues = oDs.GetValue("U_extaxcty", 0).Trim.Split(New String() {" -- "}, 2, StringSplitOptions.None)
                     If splittedValues.Length = 2 Then
                         authority = (From x In objSTaxSelected.STA
                                   Where x.Code = splittedValues(0) And x.TypeName = splittedValues(1)
@@ -641,7 +641,7 @@ Partial Public Class frmAvataxSettings
                         oDs.SetValue("U_extaxctyt", 0, authority.Type.ToString)
                     End If
                 Case "cmbExtSpe"
-                    splittedValues = oDs.GetValue("U_extaxspc", 0).ToString.Trim.Split(New String() {" -- "}, 2, StringSplitOptions.None)
+                    splittedValues = oDs.GetValue("U_extaxspc", 0).Trim.Split(New String() {" -- "}, 2, StringSplitOptions.None)
                     If splittedValues.Length = 2 Then
                         authority = (From x In objSTaxSelected.STA
                                   Where x.Code = splittedValues(0) And x.TypeName = splittedValues(1)
@@ -995,8 +995,8 @@ Partial Public Class frmAvataxSettings
     Private Sub SetComponentsStatus()
         Try
             Dim oForm = SBO_Application.Forms.Item("VALRABEX_ATX_SETT")
-            oForm.Items.Item("Item_101").Enabled = (oForm.DataSources.DBDataSources.Item("@VALRABEX_ATX_SETT").GetValue("U_sndicfdludf", 0).ToString.Trim = "Y")
-            oForm.Items.Item("cmbitmcod").Enabled = (oForm.DataSources.DBDataSources.Item("@VALRABEX_ATX_SETT").GetValue("U_sndicfdludf", 0).ToString.Trim = "N")
+            oForm.Items.Item("Item_101").Enabled = (oForm.DataSources.DBDataSources.Item("@VALRABEX_ATX_SETT").GetValue("U_sndicfdludf", 0).Trim = "Y")
+            oForm.Items.Item("cmbitmcod").Enabled = (oForm.DataSources.DBDataSources.Item("@VALRABEX_ATX_SETT").GetValue("U_sndicfdludf", 0).Trim = "N")
         Catch ex As Exception
             Logger.Ex(ex, "", True)
         End Try
