@@ -142,7 +142,7 @@ Partial Public Class frmAvataxDocGenWiz
 				oForm.DataSources.DataTables.Item("dt").SetValue(formField, 0, "U_" & field)
 				Return "U_" & field
 			Else
-				If Not field.ToString.Trim = "" Then AvataxCommonBiz.SetStatusBarMessage("Cannot find field: " & field.ToString, "error", "GetFieldName", False, False)
+				If Not field.Trim = "" Then AvataxCommonBiz.SetStatusBarMessage("Cannot find field: " & field, "error", "GetFieldName", False, False)
 			End If
 		End If
 		Return ""
@@ -160,9 +160,9 @@ Partial Public Class frmAvataxDocGenWiz
 		End If
 		Dim rs As Recordset = Nothing
 		Try
-			Dim select1 As String = String.Format(GlobalObjects.DbRes.GetString("ValidateMarketingFieldExists"), [field])
+			Dim query As String = String.Format(GlobalObjects.DbRes.GetString("ValidateMarketingFieldExists"), [field])
 			rs = DirectCast(GlobalObjects.oCompany.GetBusinessObject(BoObjectTypes.BoRecordset), Recordset)
-			rs.DoQuery(select1)
+			rs.DoQuery(query)
 			If rs.RecordCount = 0 Then
 				Return False
 			End If
