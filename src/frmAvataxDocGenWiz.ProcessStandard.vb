@@ -132,7 +132,7 @@ Partial Public Class frmAvataxDocGenWiz
                         ' This check must stay after the Select Case so that any "Draft…" label
                         ' overrides whatever type was matched above.
                         If oDtMatSel.GetValue("Document", i).ToString.StartsWith("Draft") Then 'special case we send from draft, we use type otdrf: 112
-                            setDoc.DocType = 112 'draft, special case
+                            setDoc.DocType = BoObjectTypes.oDrafts 'draft, special case
                         End If
 
                         gCountTotalRows += 1
