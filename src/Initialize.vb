@@ -90,8 +90,8 @@ Public Class Initialize
 
             If GlobalObjects.oCompany.Connected Then GlobalObjects.oCompany.Disconnect()
             GlobalObjects.oCompany = HandleSAPB1.SBO_Application.Company.GetDICompany
-            Logger.g.Info(String.Format("SAP Company {0} Version {1}", GlobalObjects.oCompany.CompanyDB, GlobalObjects.oCompany.Version))
-            Logger.g.Info(String.Format("DB Server Type is {0}", GlobalObjects.oCompany.DbServerType.ToString))
+            Logger.Log.Info(String.Format("SAP Company {0} Version {1}", GlobalObjects.oCompany.CompanyDB, GlobalObjects.oCompany.Version))
+            Logger.Log.Info(String.Format("DB Server Type is {0}", GlobalObjects.oCompany.DbServerType.ToString))
 
         Catch ex As Exception
             Logger.Ex(ex, "", True)

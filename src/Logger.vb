@@ -5,7 +5,7 @@ Public Class Logger
     ''' <summary>
     ''' log4net resolves this logger by name from its configuration.
     ''' </summary>
-    Public Shared g As ILog = log4net.LogManager.GetLogger("RollingFileAppender")
+    Public Shared Log As ILog = log4net.LogManager.GetLogger("RollingFileAppender")
 
     ''' <summary>
     ''' Errors raised while logging are themselves logged and swallowed, so a caller's catch block
@@ -13,22 +13,22 @@ Public Class Logger
     ''' </summary>
     Public Shared Sub Ex(ByVal ex As Exception, Optional ByVal msg As String = "", Optional showStatusBar As Boolean = True)
         Try
-            g.Error(ex)
+            Log.Error(ex)
             If (showStatusBar) Then
                 AvataxCommonBiz.SetStatusBarMessage(msg + " - Exception. " + ex.Message)
             End If
         Catch exInner As Exception
-            g.Error(exInner)
+            Log.Error(exInner)
         End Try
     End Sub
 
     Public Shared Sub ErrorMsg(ByVal msg As String)
         Try
             ' Only the log copy is HTML-encoded; the status bar shows the raw text.
-            g.Error(HttpUtility.HtmlEncode(msg))
+            Log.Error(HttpUtility.HtmlEncode(msg))
             AvataxCommonBiz.SetStatusBarMessage(msg)
         Catch exInner As Exception
-            g.Error(exInner)
+            Log.Error(exInner)
         End Try
     End Sub
 

@@ -301,7 +301,7 @@ Public Class frmAvataxBulkBpAddressValidator
 
         Catch ex As Exception
             Logger.Ex(ex, "", True)
-            Logger.g.Info(sql)
+            Logger.Log.Info(sql)
             AvataxCommonBiz.SetStatusBarMessage("Error getting addresses. " & ex.Message, "error", "QueryAddresses", False, False)
         End Try
     End Sub

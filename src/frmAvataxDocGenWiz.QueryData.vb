@@ -133,7 +133,7 @@ Partial Public Class frmAvataxDocGenWiz
             params.DT.ExecuteQuery(query)
         Catch ex As Exception
             Logger.Ex(ex, query, True)
-            Logger.g.Info(query)
+            Logger.Log.Info(query)
             AvataxCommonBiz.SetStatusBarMessage("Error getting documents. " & ex.Message, "error", "", False, False)
         End Try
     End Sub

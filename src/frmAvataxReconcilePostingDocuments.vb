@@ -647,7 +647,7 @@ Public Class frmAvataxReconcilePostingDocuments
             AvataxCommonBiz.SetStatusBarMessage("Loading completed", "success", "", False, False)
 
         Catch ex As Exception
-            Logger.g.Info(sqlStr)
+            Logger.Log.Info(sqlStr)
             Logger.Ex(ex, "", True)
         Finally
             oForm.Freeze(False)

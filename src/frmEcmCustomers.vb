@@ -677,7 +677,7 @@ Public Class frmEcmCustomers
             Return
         Catch ex As Exception
             ' The built statement is logged so a failing filter combination can be reproduced.
-            Logger.g.Info(sqlString)
+            Logger.Log.Info(sqlString)
             Logger.Ex(ex)
         Finally
             GlobalFunctions.Util_ReleaseObject(rs)
