@@ -122,7 +122,7 @@ Namespace SAPbouiCOM
                     AddMenus(menus, "", errors)
                 Next
                 For Each action As XmlElement In doc.SelectNodes("/Application/forms/action")
-                    If action.GetAttribute("type") <> "add" Then Throw New NotImplementedException("Application.LoadBatchActions: form action '" & action.GetAttribute("type") & "' comes with the issue that needs it")
+                    If action.GetAttribute("type") <> "add" Then Throw New NotImplementedException("Application.LoadBatchActions: form action '" & action.GetAttribute("type") & "' is not implemented in the client stand-in")
                     For Each f As XmlElement In action.SelectNodes("form")
                         Try
                             FormXml.Build(Me, f)
@@ -146,7 +146,7 @@ Namespace SAPbouiCOM
         Private Sub AddMenus(menus As XmlElement, father As String, errors As List(Of String))
             For Each action As XmlElement In menus.SelectNodes("action")
                 Dim kind = action.GetAttribute("type")
-                If kind <> "add" Then Throw New NotImplementedException("Application.LoadBatchActions: menu action '" & kind & "' comes with the issue that needs it")
+                If kind <> "add" Then Throw New NotImplementedException("Application.LoadBatchActions: menu action '" & kind & "' is not implemented in the client stand-in")
                 For Each m As XmlElement In action.SelectNodes("Menu")
                     Dim err = AddMenu(m, father)
                     If err IsNot Nothing Then errors.Add(err)
