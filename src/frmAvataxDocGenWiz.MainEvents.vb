@@ -17,7 +17,6 @@ Partial Public Class frmAvataxDocGenWiz
         Dim key As Microsoft.Win32.RegistryKey = Nothing
         Try
             Dim oForm As SAPbouiCOM.Form
-            Dim oParaSetMatrix As SAPbouiCOM.Matrix
             Dim oDataTable As SAPbouiCOM.DataTable
 
             'Search: Software\Rentevio\Avatax
@@ -140,7 +139,6 @@ Partial Public Class frmAvataxDocGenWiz
     Public Sub Main_Events(ByVal FormUID As String, ByRef pVal As ItemEvent, ByRef BubbleEvent As Boolean)
         Try
 
-            Dim A As Integer = 0
             ''-------------------------Validate Event ----------------------------
             Select Case pVal.EventType
                 Case SAPbouiCOM.BoEventTypes.et_VALIDATE
@@ -180,7 +178,6 @@ Partial Public Class frmAvataxDocGenWiz
     ''' Returns True as soon as one parameter-set row has Sel = "Y".
     ''' </summary>
     Private Function AreParametersSelected(oForm As SAPbouiCOM.Form)
-        Dim oParaSetMatrix As SAPbouiCOM.Matrix
         Dim oDataSet As SAPbouiCOM.DataTable = oForm.DataSources.DataTables.Item("dt")
 
         Dim oParameterSetDataTable As SAPbouiCOM.DataTable = Nothing

@@ -11,8 +11,6 @@ Partial Public Class frmAvataxDocGenWiz
 #Region "Events"
 
     Public Sub MenuEvent(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
-        Dim LsComboPeriods As List(Of SAPbouiCOM.ComboBox)
-        LsComboPeriods = New List(Of SAPbouiCOM.ComboBox)
 
         ' Runs only after the menu action, once the click has been handled.
         If pVal.BeforeAction = False Then

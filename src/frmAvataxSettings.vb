@@ -5,7 +5,6 @@ Imports Avatax.GlobalFunctions
 Imports Avatax.AvataxCommonBiz
 Partial Public Class frmAvataxSettings
 
-    Dim gFileName As String = ""
 
     ''' <summary>
     ''' Acts only on the after pass of the menu event.
